@@ -850,6 +850,8 @@ Public Class clsGeoIPDatabase
             Command = MetaData.CreateCommand
             Command.CommandText = SQL
             Command.ExecuteNonQuery()
+            ' Disposing finalizes the statement, so Close really closes the file and frees its lock
+            Command.Dispose()
             Return True
         Catch
             MetaError("ExecuteSQL")
@@ -937,6 +939,7 @@ Public Class clsGeoIPDatabase
                 End If
             End If
             Reader.Close()
+            Command.Dispose()
             Return Result
         Catch
             MetaError("GetRowColumnValue")

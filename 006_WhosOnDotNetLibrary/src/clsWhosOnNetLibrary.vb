@@ -722,7 +722,7 @@ Public Class clsWhosOnNetLibrary
             Dim thisRequest As New clsRequest
             thisRequest.IP = IP
             thisRequest.MyParent = Me
-            If Requests(IP) Is Nothing Then
+            If Requests.RequestForIP(IP) Is Nothing Then
                 'Test for cache on start to prevent possibility of requests not progressing due to failures on previous
                 If Requests.Add(thisRequest) IsNot Nothing Then
                     Return thisRequest.ID

@@ -68,7 +68,7 @@ Public Class clsWhosOnRegistry
     ''' This is the default member, so an instance can be indexed by setting name. A missing or
     ''' empty value gives DefaultValue, but an unopened key or a failed conversion gives "".
     ''' </summary>
-    Default Property StringValue(ByVal Setting As String, Optional ByVal DefaultValue As String = "") As String
+    Default Property Value(ByVal Setting As String, Optional ByVal DefaultValue As String = "") As String
         Get
             Try
                 If Not rootRegKey Is Nothing Then

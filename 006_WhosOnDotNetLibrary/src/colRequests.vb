@@ -25,11 +25,13 @@ Public Class colRequests
 
             If Requests.Contains(ThisRequest.key) = False Then
 
-                ' Only requests whose lookup started are stored; Nothing signals rejection.
+                ' Only requests whose lookup started are kept; Nothing signals rejection. The request
+                ' is stored before the lookup starts, because the lookup can finish and remove it at once.
+                Requests.Add(ThisRequest, ThisRequest.key)
                 If ThisRequest.Resolve = True Then
-                    Requests.Add(ThisRequest, ThisRequest.key)
                     Add = ThisRequest
                 Else
+                    Requests.Remove(ThisRequest.key)
                     Add = Nothing
                 End If
             Else

@@ -217,6 +217,29 @@ Public Class clsChat
         End Get
     End Property
 
+    ''' <summary>
+    ''' The pre- and post-chat survey answers as a JavaScript array literal for a transcript page,
+    ''' one [survey, name, value] entry an answer, e.g. [["pre","Name","Ann"],["post","Rating","5"]].
+    ''' Internal fields are left out, as in ChatHTML. The answers carry no links, so the web charts
+    ''' address the transcript passes is not needed here.
+    ''' </summary>
+    Public ReadOnly Property SurveysJavascriptArray(Optional UseWebChartsURL As String = "") As String
+        Get
+            Try
+                Dim Entries As New List(Of String)
+                For Each ThisSurvey In {PreChatSurvey, PostChatSurvey}
+                    For Each field In ThisSurvey.Fields
+                        If Not field.IsInternal Then Entries.Add("[""" & IIf(ThisSurvey.IsPostChat, "post", "pre").ToString & """,""" & Web.HttpUtility.JavaScriptStringEncode(field.FieldName) & """,""" & Web.HttpUtility.JavaScriptStringEncode(field.FieldValue) & """]")
+                    Next
+                Next
+                Return "[" & String.Join(",", Entries) & "]"
+            Catch
+                SystemError("clsChat.SurveysJavascriptArray", "")
+                Return "[]"
+            End Try
+        End Get
+    End Property
+
     Public ReadOnly Property DataURL(Optional UseDataURL As String = "") As String
         Get
             Try
@@ -430,7 +453,7 @@ Public Class clsChat
                                 NewKeyWord.HasCannedResponse = True
                                 NewKeyWord.Count = 1
 
-                                If (strKeywords.Count((Function(t) t.Word = NewKeyWord.Word))) = 0 Then
+                                If (strKeywords.Where(Function(t) t.Word = NewKeyWord.Word).Count()) = 0 Then
                                     strKeywords.Add(NewKeyWord)
                                 End If
 
@@ -800,7 +823,7 @@ Public Class clsChat
                 If PreChatSurvey.Count > 0 Then
                     sb.Append("<" & IIf(UseDivs, "div", "table style='width:100%;'").ToString & " class='container'>" & vbCrLf)
                     For Each field In PreChatSurvey.Fields
-                        If Not field.IsInternal Then sb.Append(field.HTML(UseDivs))
+                        If Not field.IsInternal Then sb.Append(field.LineAsHTML(UseDivs))
                     Next
                     sb.Append(IIf(UseDivs, "</div>", "</table>").ToString & vbCrLf)
                 End If
@@ -809,7 +832,7 @@ Public Class clsChat
                 If PostChatSurvey.Count > 0 Then
                     sb.Append("<" & IIf(UseDivs, "div", "table style='width:100%;'").ToString & " class='container'>" & vbCrLf)
                     For Each field In PostChatSurvey.Fields
-                        If Not field.IsInternal Then sb.Append(field.HTML(UseDivs))
+                        If Not field.IsInternal Then sb.Append(field.LineAsHTML(UseDivs))
                     Next
                     sb.Append(IIf(UseDivs, "</div>", "</table>").ToString & vbCrLf)
                 End If

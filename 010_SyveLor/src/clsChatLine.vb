@@ -589,7 +589,7 @@ Public Class clsChatKeyword
         End Set
     End Property
 
-    Public ReadOnly Property Matches(MatchWord As String) As Boolean
+    Default Public ReadOnly Property Matches(MatchWord As String) As Boolean
         Get
             Try
                 MatchWord = MatchWord.Replace("%", "?")

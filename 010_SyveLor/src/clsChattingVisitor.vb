@@ -681,7 +681,7 @@ Public Class clsChattingVisitor
                 If lngSecons < 60 Then
                     strReturn = lngSecons.ToString & " " & TextStrings.Seconds
                 Else
-                    strReturn = lngSecons.DurationFromSecondsLong
+                    strReturn = CLng(lngSecons).DurationFromSecondsLong
                 End If
                 ' Queued is not shown for async channels.
                 If QueuePosition > 0 AndAlso ChannelIsAsync = False Then strReturn &= " (" & TextStrings.Queued & ")"
@@ -1129,7 +1129,7 @@ Public Class clsChattingVisitor
                 strURL = Replace(strURL, "{phone}", URLEncode(ContactTelephone),,, CompareMethod.Text)
                 strURL = Replace(strURL, "{chatuid}", ChatUID,,, CompareMethod.Text)
                 strURL = Replace(strURL, "{operatorname}", URLEncode(TalkingToName),,, CompareMethod.Text)
-                strURL = Replace(strURL, "{operatorusername}", URLEncode(MyServer.WhosOnServerUserName),,, CompareMethod.Text)
+                strURL = Replace(strURL, "{operatorusername}", URLEncode(MyServer.VelraRioServerUserName),,, CompareMethod.Text)
                 If Chat.ChatVisitDetail IsNot Nothing Then
                     ' Both spellings of the latitude placeholder are accepted.
                     strURL = Replace(strURL, "{lattitude}", URLEncode(Chat.ChatVisitDetail.Lattitude),,, CompareMethod.Text)

@@ -573,7 +573,7 @@ Public Class clsPreviousChat
 
                     For Each FieldResult As clsSurveyResult In Me.Chat.PreChatSurvey.Fields
                         If Not FieldResult.IsInternal Then
-                            txt.Append(FieldResult.HTML(UseDivs))
+                            txt.Append(FieldResult.LineAsHTML(UseDivs))
                         End If
                     Next
 
@@ -587,7 +587,7 @@ Public Class clsPreviousChat
                     txt.Append("<" & IIf(UseDivs, "div", "table style='width:100%;'").ToString & " class='container'>" & Chr(13) & Chr(10))
                     For Each FieldResult As clsSurveyResult In Me.Chat.PostChatSurvey.Fields
                         If Not FieldResult.IsInternal Then
-                            txt.Append(FieldResult.HTML(UseDivs))
+                            txt.Append(FieldResult.LineAsHTML(UseDivs))
                         End If
                     Next
                     txt.Append(IIf(UseDivs, "</div>", "</table>").ToString & Chr(13) & Chr(10))

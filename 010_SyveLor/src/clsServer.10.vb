@@ -475,7 +475,7 @@ Partial Public Class clsServer
         Get
             Try
                 Dim Port As String = ServerLicence.GatewayAddress
-                If Port.Length = 0 Then Port = WhosOnServer
+                If Port.Length = 0 Then Port = VelraRioServer
                 Dim pos As Integer = Port.IndexOf(":")
                 ' For "host:8080", pos is 4 and Mid keeps "host". A colon at the very start is
                 ' left in place because pos must be above 0.
@@ -496,7 +496,7 @@ Partial Public Class clsServer
             ' Unlike GatewayAddress, this has no Try, so an exception reaches the caller. Port 443
             ' and values of 0 or less are left off.
             Dim Port As String = ServerLicence.GatewayAddress
-            If Port.Length = 0 Then Port = WhosOnServer
+            If Port.Length = 0 Then Port = VelraRioServer
             Dim pos As Integer = Port.IndexOf(":")
             If pos > 0 Then Port = Mid(Port, 1, pos) 'Get rid of any port addres used to connect to the whosonserver[gateway].
             If ServerLicence.GatewayPortSSL <> 443 And ServerLicence.GatewayPortSSL > 0 Then Port = Port & ":" & ServerLicence.GatewayPortSSL.ToString
@@ -521,7 +521,7 @@ Partial Public Class clsServer
             Try
                 ' String.Contains is an ordinal, case-sensitive match that Option Compare Text
                 ' does not affect. An empty address counts as not external, even though
-                ' GatewayAddress then falls back to WhosOnServer.
+                ' GatewayAddress then falls back to VelraRioServer.
                 If ServerLicence.GatewayAddress.Contains("127.0.0.1") Or ServerLicence.GatewayAddress.Contains("localhost") Or ServerLicence.GatewayAddress.Length = 0 Then
                     Return False
                 Else

@@ -485,7 +485,7 @@ Partial Public Class clsServer
 
 #Region "Operators"
 
-    Private Sub PostOperatorStatusChanged(ByVal Status As SyveLor.ClassEnums.OperatorStatus)
+    Private Sub PostOperatorStatusChanged(ByVal Status As opStatus)
         Try
             If blnSyncEvents Then
                 SyncContext.Post(AddressOf FireOperatorStatusChanged, Status)
@@ -496,7 +496,7 @@ Partial Public Class clsServer
 
         End Try
     End Sub
-    Private Sub FireOperatorStatusChanged(ByVal Status As SyveLor.ClassEnums.OperatorStatus)
+    Private Sub FireOperatorStatusChanged(ByVal Status As opStatus)
         On Error Resume Next
         RaiseEvent MyStatusChanged(Me, Status)
     End Sub

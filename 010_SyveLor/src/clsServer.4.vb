@@ -376,7 +376,7 @@ Partial Public Class clsServer
             If ThisChattingVisitor.Chat.IsActive = False Then Return False
             ' For visitor chats the connection must still be listed in ChattingVisitors.
             If ThisChattingVisitor.IsOtherOperator = False Then
-                Dim ThisVisitor As clsVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
+                Dim ThisVisitor As clsChattingVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
                 If ThisVisitor Is Nothing Then Return False
             End If
 
@@ -511,7 +511,7 @@ Partial Public Class clsServer
             If ThisChattingVisitor.Chat.IsActive = False Then Return False
 
             If ThisChattingVisitor.IsOtherOperator = False Then
-                Dim ThisVisitor As clsVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
+                Dim ThisVisitor As clsChattingVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
                 If ThisVisitor Is Nothing Then Return False
             End If
 
@@ -554,7 +554,7 @@ Partial Public Class clsServer
             If ThisChattingVisitor.Chat.HasStartedChatting = False Then Return False
             If ThisChattingVisitor.Chat.IsActive = False Then Return False
             If ThisChattingVisitor.IsOtherOperator = False Then
-                Dim ThisVisitor As clsVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
+                Dim ThisVisitor As clsChattingVisitor = ChattingVisitors.ChattingVisitorFromConnection(ThisChattingVisitor.Connection)
                 If ThisVisitor Is Nothing Then Return False
             End If
             ThisChattingVisitor.Chat.CurrentOperator = MyConnectedUser.MyName.Trim

@@ -544,7 +544,7 @@ Partial Public Class clsServer
 
             ' In a chat with another operator, ending it means leaving it. None of the closing
             ' steps below apply.
-            If ThisChattingVisitor.IsOtherOperator() Then
+            If ThisChattingVisitor.IsOtherOperator Then
                 Return LeaveChat(ThisChattingVisitor)
             End If
             ' When only monitoring, the chat stays open locally. Only this client's monitoring
@@ -613,7 +613,7 @@ Partial Public Class clsServer
             End If
             ' This follows EndChat, but without wrap-up or CRM post, and the server is sent
             ' @SOFTCLOSECHAT instead of @CLOSECHAT.
-            If ThisChattingVisitor.IsOtherOperator() Then
+            If ThisChattingVisitor.IsOtherOperator Then
                 Return LeaveChat(ThisChattingVisitor)
             End If
             If Not (ThisChattingVisitor.Chat.IsMonitoredByMe) Then

@@ -259,7 +259,7 @@ Partial Public Class clsServer
 			If QueueNo <= 0 Then Return False
 			' The queue number must exist among the site's transfer queues; its name is used in
 			' the chat line.
-			Dim Queue = ThisChattingVisitor.Site.TransferQueues.FirstOrDefault(Function(x) x.QueueNo = QueueNo)
+			Dim Queue = ThisChattingVisitor.Site.TransferQueues.FirstOrDefault(Function(x) x.Number = QueueNo.ToString)
 			If Queue Is Nothing Then Return False
 			Dim TransferLine As New clsChatLine(ThisChattingVisitor.CurrentTime)
 			If Not ThisChattingVisitor.Chat.IsMonitoredByMe And Not ThisChattingVisitor.IsOtherOperator Then

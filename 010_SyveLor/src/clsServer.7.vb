@@ -347,7 +347,7 @@ Partial Public Class clsServer
 #Region "Connect and Disconnect"
 
     ''' <summary>
-    ''' Normalises WhosOnServer in place and sets WhosOnServerPort and WhosOnServerUseWebSocket. An
+    ''' Normalises VelraRioServer in place and sets VelraRioServerPort and VelraRioServerUseWebSocket. An
     ''' address with no colon after its first character is left unchanged and keeps the previous
     ''' WebSocket flag.
     ''' </summary>
@@ -355,30 +355,30 @@ Partial Public Class clsServer
         Try
 
             ' look for and remove 'http://, or https://' or port from whosonserver and put them into teh port fields
-            If WhosOnServer.IndexOf(":") > 0 Then
-                If Mid(WhosOnServer, 1, 7).ToLower = "http://" Then WhosOnServer = Mid(WhosOnServer, 8)
-                If Mid(WhosOnServer, 1, 8).ToLower = "https://" Then WhosOnServer = Mid(WhosOnServer, 9)
-                If Mid(WhosOnServer, 1, 5).ToLower = "ws://" Or Mid(WhosOnServer, 1, 6).ToLower = "wss://" Then
-                    WhosOnServerUseWebSocket = True
+            If VelraRioServer.IndexOf(":") > 0 Then
+                If Mid(VelraRioServer, 1, 7).ToLower = "http://" Then VelraRioServer = Mid(VelraRioServer, 8)
+                If Mid(VelraRioServer, 1, 8).ToLower = "https://" Then VelraRioServer = Mid(VelraRioServer, 9)
+                If Mid(VelraRioServer, 1, 5).ToLower = "ws://" Or Mid(VelraRioServer, 1, 6).ToLower = "wss://" Then
+                    VelraRioServerUseWebSocket = True
                 Else
-                    WhosOnServerUseWebSocket = False
+                    VelraRioServerUseWebSocket = False
                 End If
-                Dim StartOfPort As Integer = WhosOnServer.LastIndexOf(":")
+                Dim StartOfPort As Integer = VelraRioServer.LastIndexOf(":")
                 If StartOfPort > 6 Then
-                    Dim Port As String = Mid(WhosOnServer, StartOfPort + 2)
-                    WhosOnServer = Mid(WhosOnServer, 1, StartOfPort)
+                    Dim Port As String = Mid(VelraRioServer, StartOfPort + 2)
+                    VelraRioServer = Mid(VelraRioServer, 1, StartOfPort)
                     ' A non-numeric port is still cut from the address, but the previous port
                     ' value is kept.
-                    If IsNumeric(Port) Then WhosOnServerPort = CInt(Port)
-                ElseIf WhosOnServerUseWebSocket Then
-                    WhosOnServerPort = 0    'setting port to 0 causes websocket default ports to be used
+                    If IsNumeric(Port) Then VelraRioServerPort = CInt(Port)
+                ElseIf VelraRioServerUseWebSocket Then
+                    VelraRioServerPort = 0    'setting port to 0 causes websocket default ports to be used
                 End If
             End If
             ' Plain socket connections with no port fall back to 8011; 0 is left only for
             ' WebSocket connections.
-            If WhosOnServerPort = 0 And WhosOnServerUseWebSocket = False Then WhosOnServerPort = 8011
+            If VelraRioServerPort = 0 And VelraRioServerUseWebSocket = False Then VelraRioServerPort = 8011
 
-            If WhosOnServer.Length = 0 Then
+            If VelraRioServer.Length = 0 Then
                 SystemErrorLast = TextStrings.ErrorInvalidServerAddress
                 Return False
             End If
@@ -404,44 +404,44 @@ Partial Public Class clsServer
             blnNoEvents = False
 
             ' Check that can create a socket
-            If ServerAddress.Length > 0 Then WhosOnServer = ServerAddress
-            If AuthenticationString.Length > 0 Then WhosOnServerAuthString = AuthenticationString
-            If UserName.Length > 0 Then WhosOnServerUserName = UserName
-            If DisplayName.Length > 0 Then WhosOnServerDisplayName = DisplayName
-            If Department.Length > 0 Then WhosOnServerDepartment = Department
+            If ServerAddress.Length > 0 Then VelraRioServer = ServerAddress
+            If AuthenticationString.Length > 0 Then VelraRioServerAuthString = AuthenticationString
+            If UserName.Length > 0 Then VelraRioServerUserName = UserName
+            If DisplayName.Length > 0 Then VelraRioServerDisplayName = DisplayName
+            If Department.Length > 0 Then VelraRioServerDepartment = Department
             ' The password is always replaced, so an omitted password clears the stored one;
             ' ConnectCompleteLogin keeps it instead.
-            WhosOnServerPassword = Password
+            VelraRioServerPassword = Password
 
             ' Check the vars and if ok, connect
-            If WhosOnServer.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoServer
+            If VelraRioServer.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoServer
             ' Each failing check overwrites SystemErrorLast, so only the last failing check is
             ' reported. E.g. with no server and no display name, the display-name error is
             ' reported.
-            If WhosOnServerUserName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoUserName
-            If WhosOnServerAuthString.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoAuthString
-            If WhosOnServerDisplayName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoDisplayName
+            If VelraRioServerUserName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoUserName
+            If VelraRioServerAuthString.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoAuthString
+            If VelraRioServerDisplayName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoDisplayName
             If IPPort Is Nothing Then SystemErrorLast = "Could Not create socket Object."
             If MyConnectedUser Is Nothing Then SystemErrorLast = "Not user Object."
             If SystemErrorLast.Length > 0 Then Return False
 
             If ExtractServerAddress() = False Then Return False
 
-            MyConnectedUser.UserName = WhosOnServerUserName
-            MyConnectedUser.MyName = WhosOnServerDisplayName
-            MyConnectedUser.MyDepartment = WhosOnServerDepartment
+            MyConnectedUser.UserName = VelraRioServerUserName
+            MyConnectedUser.MyName = VelraRioServerDisplayName
+            MyConnectedUser.MyDepartment = VelraRioServerDepartment
 
             IPPort.ClientPlatform = strClientPlatform
             IPPort.LocalServiceConnection = False
             IPPort.ServiceConnection = False
-            IPPort.ServerAddress = WhosOnServer
-            IPPort.ServerPort = WhosOnServerPort
-            IPPort.ServerAuthenticationString = WhosOnServerAuthString
-            IPPort.UserUserName = WhosOnServerUserName
-            IPPort.UserPassword = WhosOnServerPassword
-            IPPort.UserDisplayName = WhosOnServerDisplayName
-            IPPort.UserDepartment = WhosOnServerDepartment
-            IPPort.UseWebSockets = WhosOnServerUseWebSocket
+            IPPort.ServerAddress = VelraRioServer
+            IPPort.ServerPort = VelraRioServerPort
+            IPPort.ServerAuthenticationString = VelraRioServerAuthString
+            IPPort.UserUserName = VelraRioServerUserName
+            IPPort.UserPassword = VelraRioServerPassword
+            IPPort.UserDisplayName = VelraRioServerDisplayName
+            IPPort.UserDepartment = VelraRioServerDepartment
+            IPPort.UseWebSockets = VelraRioServerUseWebSocket
 
             IPPort.FirewallType = FirewallType
             IPPort.FirewallHost = FirewallHost
@@ -465,19 +465,19 @@ Partial Public Class clsServer
     ''' re-sent; otherwise a fresh connect is made.
     ''' </summary>
     Public Function ConnectCompleteLogin(Optional ServerAddress As String = "", Optional AuthenticationString As String = "", Optional UserName As String = "", Optional Password As String = "", Optional DisplayName As String = "", Optional Department As String = "") As Boolean
-        If Not String.IsNullOrEmpty(ServerAddress) Then WhosOnServer = ServerAddress
-        If Not String.IsNullOrEmpty(AuthenticationString) Then WhosOnServerAuthString = AuthenticationString
-        If Not String.IsNullOrEmpty(UserName) Then WhosOnServerUserName = UserName
-        If Not String.IsNullOrEmpty(Password) Then WhosOnServerPassword = Password
-        If Not String.IsNullOrEmpty(DisplayName) Then WhosOnServerDisplayName = DisplayName
-        If Not String.IsNullOrEmpty(Department) Then WhosOnServerDepartment = Department
+        If Not String.IsNullOrEmpty(ServerAddress) Then VelraRioServer = ServerAddress
+        If Not String.IsNullOrEmpty(AuthenticationString) Then VelraRioServerAuthString = AuthenticationString
+        If Not String.IsNullOrEmpty(UserName) Then VelraRioServerUserName = UserName
+        If Not String.IsNullOrEmpty(Password) Then VelraRioServerPassword = Password
+        If Not String.IsNullOrEmpty(DisplayName) Then VelraRioServerDisplayName = DisplayName
+        If Not String.IsNullOrEmpty(Department) Then VelraRioServerDepartment = Department
 
-        IPPort.ServerAuthenticationString = WhosOnServerAuthString
-        IPPort.UserUserName = WhosOnServerUserName
-        IPPort.UserPassword = WhosOnServerPassword
-        IPPort.UserDisplayName = WhosOnServerDisplayName
-        IPPort.UserDepartment = WhosOnServerDepartment
-        IPPort.UseWebSockets = WhosOnServerUseWebSocket
+        IPPort.ServerAuthenticationString = VelraRioServerAuthString
+        IPPort.UserUserName = VelraRioServerUserName
+        IPPort.UserPassword = VelraRioServerPassword
+        IPPort.UserDisplayName = VelraRioServerDisplayName
+        IPPort.UserDepartment = VelraRioServerDepartment
+        IPPort.UseWebSockets = VelraRioServerUseWebSocket
 
         If IPPort.IsConnected Then
             Return IPPort.SendLogin()
@@ -490,11 +490,11 @@ Partial Public Class clsServer
         Return IPPort.OpenIdComplete(OpenIdUrl)
     End Function
 
-    Public Property OpenIdStatus As OpenIdState
+    Public Property OpenIdStatus As ClassEnums.OpenIdState
         Get
             Return IPPort.OpenIdState
         End Get
-        Set(value As OpenIdState)
+        Set(value As ClassEnums.OpenIdState)
             IPPort.OpenIdState = value
         End Set
     End Property
@@ -503,7 +503,7 @@ Partial Public Class clsServer
         Get
             ' Relies on enum order: only states strictly between NotStarted and NotInitialised
             ' count as an OpenID login in progress.
-            Return OpenIdStatus > OpenIdState.NotStarted AndAlso OpenIdStatus < OpenIdState.NotInitialised
+            Return OpenIdStatus > ClassEnums.OpenIdState.NotStarted AndAlso OpenIdStatus < ClassEnums.OpenIdState.NotInitialised
         End Get
     End Property
 
@@ -524,31 +524,31 @@ Partial Public Class clsServer
             FocusOnChats = True
 
             ' Check that can create a socket
-            If ServerAddress.Length > 0 Then WhosOnServer = ServerAddress
-            If UserName.Length > 0 Then WhosOnServerUserName = UserName
-            If Password.Length > 0 Then WhosOnServerPassword = Password
+            If ServerAddress.Length > 0 Then VelraRioServer = ServerAddress
+            If UserName.Length > 0 Then VelraRioServerUserName = UserName
+            If Password.Length > 0 Then VelraRioServerPassword = Password
 
             ' Check the vars and if ok, connect
-            If WhosOnServer.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoServer
-            If WhosOnServerUserName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoUserName
+            If VelraRioServer.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoServer
+            If VelraRioServerUserName.Length = 0 Then SystemErrorLast = TextStrings.ErrorNoUserName
             If SystemErrorLast.Length > 0 Then Return False
 
             If ExtractServerAddress() = False Then Return False
 
             MyConnectedUser.MyName = "Service Manager"
-            MyConnectedUser.UserName = WhosOnServerUserName
+            MyConnectedUser.UserName = VelraRioServerUserName
             IPPort.ClientPlatform = strClientPlatform
             IPPort.LocalServiceConnection = False
             IPPort.ServiceConnection = False
             IPPort.ServiceManagerConnection = True
-            IPPort.ServerAddress = WhosOnServer
-            IPPort.ServerPort = WhosOnServerPort
-            IPPort.ServerAuthenticationString = WhosOnServerAuthString
-            IPPort.UserUserName = WhosOnServerUserName
-            IPPort.UserPassword = WhosOnServerPassword
-            IPPort.UserDisplayName = WhosOnServerDisplayName
-            IPPort.UserDepartment = WhosOnServerDepartment
-            IPPort.UseWebSockets = WhosOnServerUseWebSocket
+            IPPort.ServerAddress = VelraRioServer
+            IPPort.ServerPort = VelraRioServerPort
+            IPPort.ServerAuthenticationString = VelraRioServerAuthString
+            IPPort.UserUserName = VelraRioServerUserName
+            IPPort.UserPassword = VelraRioServerPassword
+            IPPort.UserDisplayName = VelraRioServerDisplayName
+            IPPort.UserDepartment = VelraRioServerDepartment
+            IPPort.UseWebSockets = VelraRioServerUseWebSocket
 
             IPPort.FirewallType = FirewallType
             IPPort.FirewallHost = FirewallHost
@@ -569,7 +569,7 @@ Partial Public Class clsServer
 
     ''' <summary>
     ''' Address, port and authentication string come from the local server instance rather than
-    ''' WhosOnServer, so ExtractServerAddress is not used. The call fails before connecting if there
+    ''' VelraRioServer, so ExtractServerAddress is not used. The call fails before connecting if there
     ''' is no local instance or local authentication string.
     ''' </summary>
     Public Function ConnectAsLocalService(Optional ServiceName As String = "") As Boolean
@@ -639,9 +639,9 @@ Partial Public Class clsServer
 
             IPPort.ClientPlatform = strClientPlatform
             IPPort.ServiceConnection = True
-            IPPort.ServerAddress = WhosOnServer
-            IPPort.ServerPort = WhosOnServerPort
-            IPPort.ServerAuthenticationString = WhosOnServerAuthString
+            IPPort.ServerAddress = VelraRioServer
+            IPPort.ServerPort = VelraRioServerPort
+            IPPort.ServerAuthenticationString = VelraRioServerAuthString
             Dim res As Boolean = IPPort.Connect
             If Not res Then SystemErrorLast = IPPort.ConnectionFailedReason : Return False
             ' The call pumps IPPort events for up to 5 seconds and returns whether login

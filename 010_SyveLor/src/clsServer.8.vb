@@ -134,12 +134,12 @@ Partial Public Class clsServer
         Try
             ' Option Compare Text is on for this file, so this check ignores case. On a mismatch
             ' nothing is sent and the result is False.
-            If Not (OldPassword = WhosOnServerPassword) Then
+            If Not (OldPassword = VelraRioServerPassword) Then
                 Return False
             End If
             ' The server message is "@CHANGEPASSWORD:user:old:new", with the fields joined by
             ' colons.
-            Return Me.SendMessage("@CHANGEPASSWORD:" & Me.WhosOnServerUserName & ":" & OldPassword & ":" & NewPassword)
+            Return Me.SendMessage("@CHANGEPASSWORD:" & Me.VelraRioServerUserName & ":" & OldPassword & ":" & NewPassword)
 
         Catch ex As Exception
             SystemError("clsServer.OperatorChangePassword", "")

@@ -396,7 +396,7 @@ Partial Public Class clsServer
                             ' Only an Available operator is switched. Any other status is left
                             ' alone, and AutoBusyActive is set only when this code changed the
                             ' status.
-                            If OperatorStatus = opStatus.Available Then
+                            If OperatorStatus = opStatus.OnLine Then
                                 'Set the busy status, because max number of chats reached
                                 OperatorStatus = opStatus.Busy
                                 MyConnectedUser.AutoBusyActive = True
@@ -942,7 +942,7 @@ Partial Public Class clsServer
 
                 Case "@PASSWORDCHANGED"
                     'Password change is complete, update memory
-                    WhosOnServerPassword = Text
+                    VelraRioServerPassword = Text
                     If MyConnectedUser IsNot Nothing Then MyConnectedUser.RequirePasswordChange = False
                     ' The stored password and IPPort's password are kept the same. IPPort is
                     ' checked for Nothing first.

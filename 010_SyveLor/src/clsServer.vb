@@ -49,7 +49,7 @@ Partial Public Class clsServer
 			If _VelraRioServer <> value Then
 				' A different server means any Open Id login in progress no longer applies, so it
 				' restarts from Init. Setting the same address leaves it alone.
-				OpenIdStatus = SyveLor.OpenIdState.Init
+				OpenIdStatus = ClassEnums.OpenIdState.Init
 			End If
 			_VelraRioServer = value
 		End Set

@@ -214,7 +214,7 @@ Public Class clsSite
     ''' Returns an empty string when CRM is disabled. Every query value is URL-encoded, and "Auth"
     ''' is appended straight onto CRMEndpoint.
     ''' </summary>
-    ReadOnly Property CRMUrl(ChatUID As String, VisitorName As String, EmailAddress As String, CompanyName As String, PhoneNumber As String) As String
+    Default ReadOnly Property CRMUrl(ChatUID As String, VisitorName As String, EmailAddress As String, CompanyName As String, PhoneNumber As String) As String
         Get
             If CRMSettings.Enabled = True Then
 
@@ -358,7 +358,7 @@ Public Class clsSite
             If TranslationActive = True And TranslationUsername.Length > 0 And TranslationPassword.Length > 0 And ToLanguage.Length > 0 Then
                 If FromLanguage.Length = 0 Then FromLanguage = CurrentLanguage
                 If FromLanguage <> ToLanguage Then
-                    Return PSLTranslate.Translate("", TranslationUsername, TranslationPassword, Text, ToLanguage, FromLanguage)
+                    Return QUAROVIOTranslate.Translate("", TranslationUsername, TranslationPassword, Text, ToLanguage, FromLanguage)
                 Else
                     Return "" 'Cannot translate from and to the same language.
                 End If

@@ -410,7 +410,7 @@ Public Class clsSiteSettings
 
         ' Only a server with this auth string gets daily caps. On any other server both caps stay
         ' 0.
-        If ThisServer.WhosOnServerAuthString = "PSLHOSTED" Then
+        If ThisServer.VelraRioServerAuthString = "PSLHOSTED" Then
             MaxPageViewsDay = 15000
             MaxVisitorsDay = 10000
         End If

@@ -73,11 +73,11 @@ Namespace SyveLor
                     ' Counts only users who can chat and have a User object, leaving out the
                     ' server's own account (compared ignoring case). Any status other than Online
                     ' counts as busy.
-                    If UO.Rights.CanChat AndAlso UO.User IsNot Nothing And UO.UserName.ToLower <> ThisServer.WhosOnServerUserName.ToLower Then
+                    If UO.Rights.CanChat AndAlso UO.User IsNot Nothing And UO.UserName.ToLower <> ThisServer.VelraRioServerUserName.ToLower Then
                         If UO.User.HasSkill(Me) Then
                             UsersConnected += 1
                             UsersMaxChatsTotal += UO.MaxChats
-                            If UO.Status = UserStatus.Online Then
+                            If UO.Status = clsServer.opStatus.OnLine Then
                                 UsersOnLine += 1
                             Else
                                 UsersBusy += 1

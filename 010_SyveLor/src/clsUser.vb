@@ -146,7 +146,7 @@ Namespace SyveLor
         ''' <param name="EnteredText">Search string</param>
         ''' <returns>True if found</returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property Contains(EnteredText As String) As Boolean
+        Default Public ReadOnly Property Contains(EnteredText As String) As Boolean
             Get
                 Dim iLen As Integer
                 ' Matches a case-insensitive prefix of UserName, FullName, Department and Email,
@@ -187,11 +187,11 @@ Namespace SyveLor
         Public ReadOnly Property EmailInternal As String
             Get
                 ' Falls back in order: Email if set, then UserName if it holds "@" after its first
-                ' character, else UserName plus "@" plus ThisServer.WhosOnServer. That last value
+                ' character, else UserName plus "@" plus ThisServer.VelraRioServer. That last value
                 ' is also kept in strEmailInternal.
                 If strEmail.Length > 0 Then Return strEmail
                 If UserName.IndexOf("@") > 0 Then Return UserName
-                strEmailInternal = UserName & "@" & ThisServer.WhosOnServer
+                strEmailInternal = UserName & "@" & ThisServer.VelraRioServer
                 Return strEmailInternal
             End Get
         End Property

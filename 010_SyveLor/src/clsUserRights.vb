@@ -475,4 +475,55 @@ Public Class clsConnectedUser
     End Property
 
 End Class
+
+''' <summary>
+''' What an operator, user or user group may do. Admin, Supervisor and TeamLeader arrive in fields
+''' of their own; the other rights arrive together as Flags.
+''' </summary>
+Public Class clsUserRights
+    Public Admin As Boolean
+    Public SuperAdmin As Boolean
+    Public Supervisor As Boolean
+    Public TeamLeader As Boolean
+    Public CanChat As Boolean
+    Public CanOperatorChatStore As Boolean
+    Public CanChangeName As Boolean
+    Public CanEditLocalSettings As Boolean
+    Public CanEditProperties As Boolean
+    Public CanRespondToMissedChats As Boolean
+    Public CanSaveSettings As Boolean
+    Public CanTrain As Boolean
+    Public CanViewReports As Boolean
+    Public CanSeeOtherDepts As Boolean
+    Public Invisible As Boolean
+
+    ''' <summary>
+    ''' One Y/N character a right, in this fixed order: SuperAdmin, CanChat, CanOperatorChatStore,
+    ''' CanChangeName, CanEditLocalSettings, CanEditProperties, CanRespondToMissedChats,
+    ''' CanSaveSettings, CanTrain, CanViewReports, CanSeeOtherDepts, Invisible. This is the text of
+    ''' @RIGHTS and the rights field of the user, group and connected-user lists, and what a user's
+    ''' INI writes back. A right past the end of a shorter string is not granted.
+    ''' </summary>
+    Property Flags() As String
+        Get
+            Return YorNFromBool(SuperAdmin) & YorNFromBool(CanChat) & YorNFromBool(CanOperatorChatStore) & YorNFromBool(CanChangeName) &
+                YorNFromBool(CanEditLocalSettings) & YorNFromBool(CanEditProperties) & YorNFromBool(CanRespondToMissedChats) &
+                YorNFromBool(CanSaveSettings) & YorNFromBool(CanTrain) & YorNFromBool(CanViewReports) & YorNFromBool(CanSeeOtherDepts) & YorNFromBool(Invisible)
+        End Get
+        Set(ByVal Value As String)
+            SuperAdmin = BoolFromString(Mid(Value, 1, 1))
+            CanChat = BoolFromString(Mid(Value, 2, 1))
+            CanOperatorChatStore = BoolFromString(Mid(Value, 3, 1))
+            CanChangeName = BoolFromString(Mid(Value, 4, 1))
+            CanEditLocalSettings = BoolFromString(Mid(Value, 5, 1))
+            CanEditProperties = BoolFromString(Mid(Value, 6, 1))
+            CanRespondToMissedChats = BoolFromString(Mid(Value, 7, 1))
+            CanSaveSettings = BoolFromString(Mid(Value, 8, 1))
+            CanTrain = BoolFromString(Mid(Value, 9, 1))
+            CanViewReports = BoolFromString(Mid(Value, 10, 1))
+            CanSeeOtherDepts = BoolFromString(Mid(Value, 11, 1))
+            Invisible = BoolFromString(Mid(Value, 12, 1))
+        End Set
+    End Property
+End Class
 End Namespace

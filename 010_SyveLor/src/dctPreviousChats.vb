@@ -116,8 +116,8 @@ Public Class dctPreviousChats
                             'If this trisitor name is in the list add plus 1, else new entry
                             Dim test As Boolean
                             ' An empty JustForOperatorName means no restriction; otherwise a chat
-                            ' is counted only when TakenByUser(JustForOperatorName) is true.
-                            If JustForOperatorName.Length > 0 AndAlso (.TakenByUser(JustForOperatorName)) Then
+                            ' is counted only when ContainsTakenByName(JustForOperatorName) is true.
+                            If JustForOperatorName.Length > 0 AndAlso (.ContainsTakenByName(JustForOperatorName)) Then
                                 'Restrict to this user
                                 test = True
                             ElseIf JustForOperatorName.Length = 0 Then
@@ -205,7 +205,7 @@ Public Class dctPreviousChats
                             'This chat is from the correct day
                             'If this trisitor name is in the list add plus 1, else new entry
                             Dim test As Boolean
-                            If JustForOperatorName.Length > 0 AndAlso (.TakenByUser(JustForOperatorName)) Then
+                            If JustForOperatorName.Length > 0 AndAlso (.ContainsTakenByName(JustForOperatorName)) Then
                                 'Restrict to this user
                                 test = True
                             ElseIf JustForOperatorName.Length = 0 Then
@@ -258,7 +258,7 @@ Public Class dctPreviousChats
                             'This chat is from the correct day
                             'If this trisitor name is in the list add plus 1, else new entry
                             Dim test As Boolean
-                            If JustForOperatorName.Length > 0 AndAlso (.TakenByUser(JustForOperatorName)) Then
+                            If JustForOperatorName.Length > 0 AndAlso (.ContainsTakenByName(JustForOperatorName)) Then
                                 'Restrict to this user
                                 test = True
                             ElseIf JustForOperatorName.Length = 0 Then

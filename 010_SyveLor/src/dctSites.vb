@@ -240,7 +240,7 @@ Public Class dctSites
     ''' and can shift as sites are added or removed. An index is only meaningful within one pass,
     ''' and each ElementAt call walks from the start.
     ''' </summary>
-    Public ReadOnly Property Item(Index As Integer) As clsSite
+    Default Public ReadOnly Property Item(Index As Integer) As clsSite
         Get
             Try
                 If Index >= 0 And Index < Dictionary.Count Then
@@ -254,7 +254,7 @@ Public Class dctSites
         End Get
     End Property
 
-    Public ReadOnly Property Item(Index As String) As clsSite
+    Default Public ReadOnly Property Item(Index As String) As clsSite
         Get
             Try
                 ' Another thread can remove the key between ContainsKey and the read; the Catch
@@ -269,6 +269,14 @@ Public Class dctSites
             End Try
         End Get
     End Property
+
+    ''' <summary>
+    ''' Lets For Each walk the sites themselves: a snapshot of the values, so sites added or removed
+    ''' meanwhile don't disturb the loop.
+    ''' </summary>
+    Public Function GetEnumerator() As IEnumerator(Of clsSite)
+        Return Dictionary.Values.GetEnumerator()
+    End Function
 
     Public ReadOnly Property SiteFromGridKey(GridKey As String) As clsSite
         Get

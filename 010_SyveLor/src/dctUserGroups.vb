@@ -102,7 +102,7 @@ Public Class dctUserGroups
     ''' </summary>
     Public Function Update(ByRef Text As String) As Boolean
         Try
-            Dim arrGroups() As String = Split(Text, ControlChars.Esc)
+            Dim arrGroups() As String = Split(Text, vbEsc)
             Clear()
             For i = 0 To UBound(arrGroups)
                 If arrGroups(i).Length > 0 Then
@@ -144,7 +144,7 @@ Public Class dctUserGroups
                             ' With no work periods loaded, the lookup is skipped and WorkPeriod
                             ' keeps its current value.
                             If MyServer.WorkPeriods.Count > 0 Then
-                                .WorkPeriod = MyServer.WorkPeriods.Item(.WorkPeriodID)
+                                .WorkPeriod = MyServer.WorkPeriods.WorkPeriodFromID(.WorkPeriodID)
                             End If
                         Else
                             .WorkPeriod = Nothing

@@ -175,7 +175,7 @@ Public Class dctUsers
         Try
             ' Set before parsing, so a list that fails partway still counts as received.
             Received = True
-            Dim arrLines() As String = Split(Text, ControlChars.Esc)
+            Dim arrLines() As String = Split(Text, vbEsc)
             For i = 0 To UBound(arrLines)
                 If arrLines(i).Length > 0 Then
                     Dim arrDetail() As String = Split(arrLines(i), vbTab)
@@ -264,7 +264,7 @@ Public Class dctUsers
                         If .WorkPeriodID = "0" Then .WorkPeriodID = ""
                         If .WorkPeriodID.Length > 0 Then
                             If MyServer.WorkPeriods.Count > 0 Then
-                                .WorkPeriod = MyServer.WorkPeriods.Item(.WorkPeriodID)
+                                .WorkPeriod = MyServer.WorkPeriods.WorkPeriodFromID(.WorkPeriodID)
                             End If
                         ElseIf .WorkPeriod IsNot Nothing Then
                             .WorkPeriod = Nothing
@@ -345,7 +345,7 @@ Public Class dctUsers
                 If .WorkPeriodID = "0" Then .WorkPeriodID = ""
                 If .WorkPeriodID.Length > 0 Then
                     If MyServer.WorkPeriods.Count > 0 Then
-                        .WorkPeriod = MyServer.WorkPeriods.Item(.WorkPeriodID)
+                        .WorkPeriod = MyServer.WorkPeriods.WorkPeriodFromID(.WorkPeriodID)
                     End If
                 ElseIf .WorkPeriod IsNot Nothing Then
                     .WorkPeriod = Nothing

@@ -818,7 +818,7 @@ Public Class clsTheme
     End Property
     Public ReadOnly Property ToolbarBackGround() As SolidColorBrush
         Get
-            Return Me("ThemeToolbarBackground")
+            Return Me("ThemeToolbarBackGround")
         End Get
     End Property
     Public ReadOnly Property SideViewBackground() As SolidColorBrush

@@ -205,6 +205,8 @@ Public Class Form1
                 GEOIP = New clsWhosOnGeoIP
                 GEOIP.Init("QUAROVIO_GEOIP2018")
                 GEOIP.DatabasePath = SaveToPath
+                ' Opening reads the name and edition stored in the database, which the line below shows
+                GEOIP.OpenDatabase()
                 AddList("Database Registered To " & GEOIP.DatabaseRegisteredTo & " (" & GEOIP.DatabaseEdition & ") Created On " & GEOIP.DatabaseCreatedDate)
             End If
             If GEOIP.LookupIP(txtTest.Text) Then

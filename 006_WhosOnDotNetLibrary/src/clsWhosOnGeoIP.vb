@@ -544,13 +544,13 @@ Public Class clsWhosOnGeoIP
 
             ' All three source files must exist before the database is opened.
             If My.Computer.FileSystem.FileExists(ImportBlocksFileName) = False Or My.Computer.FileSystem.FileExists(ImportLocationsFileName) = False Or My.Computer.FileSystem.FileExists(ImportOrganizationsFileName) = False Then ' GEOIP Files Are Missing
-                strLastError = "Import Files Not Found In " & strImportPath
+                Globals.LastError = "Import Files Not Found In " & strImportPath
                 Return False
             End If
 
             'Open the database
             If Not DataBase.Open(True) Then
-                strLastError = "Could not open database " & Globals.LastError
+                Globals.LastError = "Could not open database " & Globals.LastError
                 Return False
             End If
 

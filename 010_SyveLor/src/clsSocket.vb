@@ -9,15 +9,18 @@ Namespace SyveLor
 ''' licence from the login reply and hands every other message to clsServer as OnDataIn.
 '''
 ''' FRAMING
-''' - A message is UTF-8 text in one of three forms:
+''' - A message is UTF-8 text in one of four forms:
 '''     @CMD                   a command alone
 '''     @CMD:Text              a command and its text (the text may hold colons)
 '''     @CMD:Header LF Body    a command, a header line (which may hold colons) and, after the
 '''                            first LF (one CR right before it is dropped), a body that may
 '''                            hold any text, LFs included
-'''   CMD is everything before the first colon of the first line. Received messages reach
-'''   OnDataIn(CMD, Header, Message): in the second form Header is "" and Message is the text; in
-'''   the third Header is the header line and Message the body.
+'''     @CMD LF Body           a command and a body, with no header
+'''   CMD is the first line up to its first colon (all of it without one). Received messages reach
+'''   OnDataIn(CMD, Header, Message): Header is the text between that colon and the first LF
+'''   when there is an LF, else ""; Message is the body after the first LF, or with no LF the
+'''   text after the colon. E.g. "@VISITDETAIL:1:10.0.0.1:ann" LF "data" gives ("@VISITDETAIL",
+'''   "1:10.0.0.1:ann", "data") and "@STATUS:2" gives ("@STATUS", "", "2").
 ''' - Over TCP each message is followed by one NUL byte (0x00), in both directions; a message
 '''   holds no NUL. Bytes are gathered across reads until the NUL, so a message may arrive in any
 '''   number of pieces, and one read may carry several messages.
@@ -57,6 +60,10 @@ Namespace SyveLor
 '''   and, when it shuts down, @SERVERCLOSING (raised as OnServerClosing) before it closes the
 '''   connection. A closed connection raises OnDisconnected; one lost with an error raises
 '''   OnError first.
+'''
+''' SendAndWait(Command, WaitForCmds) sends Command and returns the text of the first message
+''' whose command is in the comma list WaitForCmds (empty: Command's own command), or "" after 30
+''' seconds; that message also reaches OnDataIn.
 '''
 ''' THREADS: the messages are read and their events raised, in order, on a receive thread of the
 ''' connection; DoEvents lets that thread run while the caller waits.

@@ -1,3 +1,4 @@
+Imports Xunit
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Net.Sockets
@@ -41,7 +42,7 @@ Public Class clsSocketTests
     End Sub
 
     <Fact>
-    Public Sub Messages_split_across_reads_or_sharing_one_arrive_whole_after_the_login()
+    Public Sub MessagesSplitAcrossReadsOrSharingOneReadArriveWholeAfterTheLogin()
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
         Try
@@ -87,7 +88,7 @@ Public Class clsSocketTests
     End Sub
 
     <Fact>
-    Public Sub A_refused_login_gives_the_reason_and_leaves_the_connection_open_for_another_try()
+    Public Sub RefusedLoginGivesTheReasonAndLeavesTheConnectionOpenForAnotherTry()
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
         Listener.Start()
         Try

@@ -1,0 +1,64 @@
+' Part of stubs/ChatServer, the stand-in for the chat server that 010_SyveLor connects to: the
+' settings it runs on (ports, authentication string, users and sites), read from its settings file.
+
+''' <summary>An operator account of the stand-in.</summary>
+Public Class clsServerUser
+    Public UserName As String = ""
+    Public Password As String = ""
+    Public DisplayName As String = ""
+    Public Department As String = ""
+    Public Rights As String = ""
+
+    ''' <summary>The second rights flag (clsUserRights.CanChat).</summary>
+    Public ReadOnly Property CanChat As Boolean
+        Get
+            Return Mid(Rights, 2, 1).ToUpperInvariant = "Y"
+        End Get
+    End Property
+End Class
+
+''' <summary>A monitored web site of the stand-in.</summary>
+Public Class clsServerSite
+    Public SiteKey As String = ""
+    Public Name As String = ""
+    Public Domain As String = ""
+End Class
+
+Public Class clsSettings
+    Public Address As String = "127.0.0.1"
+    Public TcpPort As Integer = 8011
+    Public WebSocketPort As Integer = 8013
+    Public VisitorPort As Integer = 8012
+    Public Authentication As String = ""
+    Public ReadOnly Users As New List(Of clsServerUser)
+    Public ReadOnly Sites As New List(Of clsServerSite)
+
+    Public Shared Function Load(FileName As String) As clsSettings
+        Return Parse(IO.File.ReadAllLines(FileName))
+    End Function
+
+    ''' <summary>Reads "name=value" lines; blank lines and those starting with "#" are skipped.</summary>
+    Public Shared Function Parse(Lines As IEnumerable(Of String)) As clsSettings
+        Dim Settings As New clsSettings
+        For Each Line As String In Lines
+            Dim EqualsSign As Integer = Line.IndexOf("="c)
+            If Line.TrimStart.StartsWith("#") OrElse EqualsSign < 1 Then Continue For
+            Dim Value As String = Line.Substring(EqualsSign + 1).Trim
+            Dim Parts() As String = (Value & "||||").Split("|"c)
+            Select Case Line.Substring(0, EqualsSign).Trim.ToLowerInvariant
+                Case "address" : Settings.Address = Value
+                Case "tcpport" : Settings.TcpPort = CInt(Value)
+                Case "websocketport" : Settings.WebSocketPort = CInt(Value)
+                Case "visitorport" : Settings.VisitorPort = CInt(Value)
+                Case "authentication" : Settings.Authentication = Value
+                Case "user"
+                    Settings.Users.Add(New clsServerUser With {.UserName = Parts(0), .Password = Parts(1), .DisplayName = Parts(2), .Department = Parts(3), .Rights = Parts(4)})
+                Case "site"
+                    Settings.Sites.Add(New clsServerSite With {.SiteKey = Parts(0), .Name = Parts(1), .Domain = Parts(2)})
+                Case Else
+                    Throw New FormatException("Unknown setting: " & Line)
+            End Select
+        Next
+        Return Settings
+    End Function
+End Class

@@ -7,7 +7,8 @@ Partial Public Class clsServer
 
     ' The members below are called by the other pieces of clsServer and were held by none of them.
     ' The requests they send (@GETCANNEDRESPONSES, @GETDS) are answered by the messages that
-    ' HandleMessage already reads (@CANNEDRESPONSES, @DS).
+    ' HandleMessage already reads (@CANNEDRESPONSES, @DS). RequestReport sends the request that
+    ' clsUserReport.ExecuteXML builds and nothing sent (@RUNREPORT, answered by @REPORTRESULTS).
 
     ''' <summary>
     ''' Asks the server for the canned responses; they arrive as @CANNEDRESPONSES.
@@ -92,6 +93,22 @@ Partial Public Class clsServer
             SystemError("clsServer.GetuserImagesThreadStart", "")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Asks the server to run a report for the site, dates and text set in its Execute* fields
+    ''' (ExecuteXML, @RUNREPORT); the results arrive as @REPORTRESULTS, whose header repeats that
+    ''' XML, and are raised as ReportReceived.
+    ''' </summary>
+    Public Function RequestReport(ThisReport As clsUserReport) As Boolean
+        Try
+            If ThisReport Is Nothing Then Return False
+            ThisReport.RequestingData = True
+            Return SendMessage("@RUNREPORT:" & ThisReport.ExecuteXML)
+        Catch ex As Exception
+            SystemError("clsServer.RequestReport", "")
+            Return False
+        End Try
+    End Function
 
 End Class
 End Namespace

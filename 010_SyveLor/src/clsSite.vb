@@ -126,7 +126,7 @@ Public Class clsSite
     Public Sub New()
         Try
             Visitors = New dctVisitors
-            Tickets = New dctTickets
+            Tickets = New dctTickets : Tickets.Site = Me
             ' The previous-chat dictionary keeps a back-reference to its owning site.
             PreviousChats = New dctPreviousChats : PreviousChats.ThisSite = Me
             PreviousChatsRequestedForDates = New List(Of DateTime)

@@ -11,7 +11,7 @@ Module Program
         Server.Start()
         Console.WriteLine("Chat server stand-in on " & Server.Settings.Address & ": operators on TCP port " & Server.TcpPort.ToString &
                           " and WebSocket port " & Server.WebSocketPort.ToString & ", visitors (e.g. nc " & Server.Settings.Address & " " & Server.VisitorPort.ToString &
-                          ") on port " & Server.VisitorPort.ToString & ". Ctrl+C or ""stop"" stops it.")
+                          ") on port " & Server.VisitorPort.ToString & If(Server.WebPort > 0, ", web services on port " & Server.WebPort.ToString, "") & ". Ctrl+C or ""stop"" stops it.")
         Dim Stopping As New ManualResetEvent(False)
         AddHandler Console.CancelKeyPress, Sub(sender, e)
                                                e.Cancel = True

@@ -8,7 +8,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 
-Public Class clsChatServer
+Partial Public Class clsChatServer
 
     Public ReadOnly Settings As clsSettings
     Public ReadOnly Operators As New List(Of clsOperatorConnection)   'Logged-in operators
@@ -33,6 +33,7 @@ Public Class clsChatServer
         TcpPort = Listen(Settings.TcpPort, Sub(c) RunThread(AddressOf New clsOperatorConnection(Me, c, False).Run))
         WebSocketPort = Listen(Settings.WebSocketPort, Sub(c) RunThread(AddressOf New clsOperatorConnection(Me, c, True).Run))
         VisitorPort = Listen(Settings.VisitorPort, Sub(c) RunThread(AddressOf New clsVisitorConnection(Me, c).Run))
+        If Settings.WebPort >= 0 Then WebPort = Listen(Settings.WebPort, Sub(c) RunThread(Sub() WebRequest(c)))
     End Sub
 
     ' Listens on the settings' address and hands each new connection on; returns the port.
@@ -76,6 +77,7 @@ Public Class clsChatServer
 
     Public Sub WriteLog(Text As String)
         If Not Quiet Then Console.WriteLine(Now.ToString("HH:mm:ss") & " " & Text)
+        LogAdded(Now.ToString("HH:mm:ss") & " " & Text)
     End Sub
 
 #End Region
@@ -101,6 +103,10 @@ Public Class clsChatServer
                 Case "@GETSD"
                     Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
                     If Site IsNot Nothing Then Op.Send("@SD:" & SiteRecord(Site))
+                Case "@GETSDXML"
+                    ' Servers with Version19 send the site detail as XML (dctSites.UpdateFromXML reads the tags in this order).
+                    Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
+                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain></Site>")
                 Case "@GET"
                     Op.Send("@CV:" & String.Join(Chr(27), Visitors.Select(AddressOf VisitorRecord)))
                     Op.Send("@CHATTING:" & ChatList())
@@ -126,7 +132,9 @@ Public Class clsChatServer
                     If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then
                         Dim Line As String = Args.Substring(Visitor.Connection.ToString.Length + 1)
                         Visitor.Tell(Op.User.DisplayName & ": " & Line)
+                        ChatLine(Visitor, Op, Line)
                         WriteLog(Op.User.DisplayName & " to " & Visitor.Name & ": " & Line)
+                        ChatLineSaid(Visitor, Op, Line)
                     End If
                 Case "@1", "@0"
                     If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then Visitor.Tell("(" & Op.User.DisplayName & If(CMD = "@1", " is typing...)", " stopped typing.)"))
@@ -139,8 +147,10 @@ Public Class clsChatServer
                     Op.Status = LeadingNumber(Args)
                     Op.StatusDescription = If(Args.Contains(vbTab), Args.Substring(Args.IndexOf(vbTab) + 1), "")
                     WriteLog(Op.User.DisplayName & " status: " & Op.Status.ToString & " " & Op.StatusDescription)
+                    SendClientEvent(Op)
                 Case Else
-                    WriteLog("Not served: " & CMD)
+                    ' The other pieces of this class serve the remaining operator jobs.
+                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -174,10 +184,12 @@ Public Class clsChatServer
         Op.Status = If(Values.ContainsKey("status"), LeadingNumber(Values("status")), 0)
         Operators.Add(Op)
         WriteLog(User.DisplayName & " logged in on connection " & Op.Connection.ToString)
-        Op.Send("@LOGINOK" & vbLf & "connection=" & Op.Connection.ToString & vbLf & "build=1" & vbLf & "capabilities=Version18")
+        Op.Send("@LOGINOK" & vbLf & "connection=" & Op.Connection.ToString & vbLf & "build=1" & vbLf & "capabilities=" & Settings.Capabilities &
+            If(WebPort > 0, vbLf & "webchartsurl=http://" & Settings.Address & ":" & WebPort.ToString & "/", ""))
         Op.Send("@RIGHTS:" & User.Rights)
         Op.Send("@STATUS:" & Op.Status.ToString)
         Op.Send("@SITES:" & String.Join(";", Settings.Sites.Select(Function(s) s.SiteKey)) & ";")
+        LoginData2(Op) : LoginData3(Op) : LoginData4(Op)
     End Sub
 
     ''' <summary>An operator's connection has closed: their chats go back to the queue.</summary>
@@ -185,6 +197,7 @@ Public Class clsChatServer
         SyncLock Lock
             If Not Operators.Remove(Op) Then Exit Sub
             WriteLog(Op.User.DisplayName & " left (connection " & Op.Connection.ToString & ")")
+            OperatorLeft2(Op)
             For Each Visitor As clsVisitorConnection In Visitors.Where(Function(v) v.ChatOperator Is Op).ToList
                 RequeueChat(Visitor)
             Next
@@ -199,6 +212,7 @@ Public Class clsChatServer
             Exit Sub
         End If
         Visitor.ChatOperator = Op
+        ChatJoined(Visitor, Op)
         Op.Send("@CHATACCEPTED:" & Visitor.ChatUID & "::")
         SendChatList()
         SendVisitorEvent(Visitor)
@@ -211,7 +225,8 @@ Public Class clsChatServer
         Visitor.Tell(Visitor.ChatOperator.User.DisplayName & " has left the chat. Please wait for another operator.")
         Visitor.ChatOperator = Nothing
         SendChatList()
-        SendToChatOperators(ChatRequestMessage(Visitor), True)
+        ' A chat being transferred goes to the transfer's operators only (clsChatServer.2.vb).
+        If Not OfferTransfer(Visitor) Then SendToChatOperators(ChatRequestMessage(Visitor), True)
     End Sub
 
 #End Region
@@ -248,6 +263,7 @@ Public Class clsChatServer
             Visitor.ChatUID = Guid.NewGuid.ToString("N")
             Visitor.Department = Department.Replace(":", " ")
             Visitor.LastVisitorLine = Now
+            ChatOpened(Visitor)
             SendChatList()
             SendToChatOperators(ChatRequestMessage(Visitor), True)
             SendVisitorEvent(Visitor)
@@ -268,7 +284,9 @@ Public Class clsChatServer
                 If Visitor.IsTyping Then Visitor.ChatOperator.Send("@0:" & Visitor.Connection.ToString)
                 Visitor.IsTyping = False
                 Visitor.ChatOperator.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & Line)
+                ChatLine(Visitor, Nothing, Line)
                 WriteLog(Visitor.Name & " to " & Visitor.ChatOperator.User.DisplayName & ": " & Line)
+                ChatLineSaid(Visitor, Nothing, Line)
             End If
         End SyncLock
     End Sub
@@ -287,6 +305,7 @@ Public Class clsChatServer
             If Not Visitors.Remove(Visitor) Then Exit Sub
             If Visitor.ChatUID.Length > 0 Then
                 If Visitor.ChatOperator IsNot Nothing Then Visitor.ChatOperator.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & "Visitor has left the conversation.")
+                If Visitor.ChatOperator Is Nothing Then ChatMissed(Visitor)
                 EndChat(Visitor, "")
             End If
             For Each Op As clsOperatorConnection In Operators.Where(Function(o) o.VisitorEvents)
@@ -298,6 +317,7 @@ Public Class clsChatServer
 
     ' Ends the visitor's chat: the visitor gets Notice, every chat-event operator @CEND.
     Private Sub EndChat(Visitor As clsVisitorConnection, Notice As String)
+        ChatClosed(Visitor)
         Dim ChatUID As String = Visitor.ChatUID
         Visitor.ChatUID = ""
         Visitor.ChatOperator = Nothing
@@ -344,7 +364,7 @@ Public Class clsChatServer
                 CInt(Now.Subtract(Visitor.LastVisitorLine).TotalSeconds).ToString,
                 If(Visitor.ChatOperator Is Nothing, Waiting, 0).ToString,
                 If(Visitor.ChatOperator Is Nothing, 0, Visitor.ChatOperator.Connection).ToString,
-                Visitor.Department, "en", "N", Visitor.ChatUID, "", "", Visitor.UserName, "0", "", ""}))
+                Visitor.Department, "en", "N", Visitor.ChatUID, MonitorName(Visitor), "", Visitor.UserName, "0", "", ""}))
         Next
         Return String.Join(Chr(27), Lines)
     End Function
@@ -362,6 +382,9 @@ Public Class clsChatServer
         Fields(3) = "0"
         Fields(5) = "N"
         Fields(7) = "0"
+        ' Ticketing is on, mail from the site's own domain (clsServer.SendTicket needs the address).
+        Fields(21) = "Y"
+        Fields(23) = "tickets@" & Site.Domain
         Return String.Join(vbTab, Fields)
     End Function
 

@@ -8,6 +8,8 @@ Public Class clsServerUser
     Public DisplayName As String = ""
     Public Department As String = ""
     Public Rights As String = ""
+    ''' <summary>The other values of the user's record, by the names of clsUser.INIData (e.g. Admin=True).</summary>
+    Public ReadOnly Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>The second rights flag (clsUserRights.CanChat).</summary>
     Public ReadOnly Property CanChat As Boolean
@@ -29,9 +31,13 @@ Public Class clsSettings
     Public TcpPort As Integer = 8011
     Public WebSocketPort As Integer = 8013
     Public VisitorPort As Integer = 8012
+    Public WebPort As Integer = -1                  'The web services (chat search); -1: none
     Public Authentication As String = ""
+    Public Capabilities As String = "Version18"     'The ServerCapabilities flags the login reply names (comma list)
     Public ReadOnly Users As New List(Of clsServerUser)
     Public ReadOnly Sites As New List(Of clsServerSite)
+    Public ReadOnly Skills As New List(Of String())     'ID, parent ID, name, description, keywords, site keys
+    Public ReadOnly CannedResponses As New List(Of String)   'The "canned=" records as written (clsChatServer.3.vb reads them)
 
     Public Shared Function Load(FileName As String) As clsSettings
         Return Parse(IO.File.ReadAllLines(FileName))
@@ -50,11 +56,19 @@ Public Class clsSettings
                 Case "tcpport" : Settings.TcpPort = CInt(Value)
                 Case "websocketport" : Settings.WebSocketPort = CInt(Value)
                 Case "visitorport" : Settings.VisitorPort = CInt(Value)
+                Case "webport" : Settings.WebPort = CInt(Value)
                 Case "authentication" : Settings.Authentication = Value
+                Case "capabilities" : Settings.Capabilities = Value
                 Case "user"
                     Settings.Users.Add(New clsServerUser With {.UserName = Parts(0), .Password = Parts(1), .DisplayName = Parts(2), .Department = Parts(3), .Rights = Parts(4)})
+                    ' then "name=value" pairs separated by ";"
+                    For Each Pair As String In Parts(5).Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Where(Function(p) p.Contains("="))
+                        Settings.Users.Last.Values(Pair.Substring(0, Pair.IndexOf("="c)).Trim) = Pair.Substring(Pair.IndexOf("="c) + 1).Trim
+                    Next
+                Case "skill" : Settings.Skills.Add(Parts.Concat({""}).Take(6).ToArray)
                 Case "site"
                     Settings.Sites.Add(New clsServerSite With {.SiteKey = Parts(0), .Name = Parts(1), .Domain = Parts(2)})
+                Case "canned" : Settings.CannedResponses.Add(Value)
                 Case Else
                     Throw New FormatException("Unknown setting: " & Line)
             End Select

@@ -68,8 +68,7 @@ Public Class AdminJobsTests
         Assert.True(Chat.Chat.VisitDetailReceived)
 
         Assert.True(Server.SendTranscriptPreviousChat(Chat, "carol@example.com", "dee@shop.example", ""))
-        Assert.True(SpinWait.SpinUntil(Function() ChatServer.SentTranscripts.Count > 0, 10000))
-        Dim Mail As Net.Mail.MailMessage = ChatServer.SentTranscripts.Single
+        Dim Mail As Net.Mail.MailMessage = WaitForList(Function() ChatServer.SentTranscripts, Function(m) m.Length > 0).Single
         Assert.Equal("carol@example.com", Mail.To.Single.Address)
         Assert.Equal(Chat.TranscriptSubject, Mail.Subject)
         Assert.Contains("Carol: Where is my order?", Mail.Body)
@@ -89,7 +88,8 @@ Public Class AdminJobsTests
             Dim Seen As clsPreviousChat = Bob.Sites("1").PreviousChats(Chat.ChatUID)
             Assert.Equal("Dee Park", Seen.TakenByUser)
             Assert.Equal(1, Bob.Sites("1").PreviousChats.CountForDate(Today))
-            Assert.Contains(Bob.Sites("1"), Lists)
+            ' The list's event follows the chats it brings.
+            Assert.True(SpinWait.SpinUntil(Function() Lists.Contains(Bob.Sites("1")), 10000))
             Assert.True(SpinWait.SpinUntil(Function() Seen.ChatDetailReceived, 10000))
         Finally
             Bob.Disconnect()
@@ -157,9 +157,9 @@ Public Class AdminJobsTests
     <Fact>
     Public Sub A_report_counts_the_chats_of_the_site_and_dates_asked_for()
         LogIn(UserName:="dee", Password:="opensesame")
-        Assert.True(SpinWait.SpinUntil(Function() Server.UserReports.Count = 2, 10000))
+        Dim Reports As clsUserReport() = WaitForList(Function() Server.UserReports.List, Function(r) r.Length = 2)
         EndedChat()
-        Dim PerOperator As clsUserReport = Server.UserReports.List.Single(Function(r) r.Name = "Chats per operator")
+        Dim PerOperator As clsUserReport = Reports.Single(Function(r) r.Name = "Chats per operator")
         PerOperator.ExecuteSiteKey = "1"
         PerOperator.ExecuteFromDate = Today
         PerOperator.ExecuteToDate = Today
@@ -217,7 +217,7 @@ Public Class AdminJobsTests
 
         Assert.True(Server.DeleteUser(Cat))
         Assert.Null(Server.Users.UserForUsername("cat"))
-        Assert.True(SpinWait.SpinUntil(Function() Not ChatServer.Settings.Users.Any(Function(u) u.UserName = "cat"), 10000))
+        WaitForList(Function() ChatServer.Settings.Users, Function(Users) Not Users.Any(Function(u) u.UserName = "cat"))
     End Sub
 
     <Fact>
@@ -226,21 +226,24 @@ Public Class AdminJobsTests
         Dim Period As New clsWorkPeriod With {.IsNew = True, .Description = "Weekdays"}
         Period.FirstPeriodStart(6) = "10:00"
         Assert.True(Server.SendWorkPeriod(Period))
-        Assert.True(SpinWait.SpinUntil(Function() Server.WorkPeriods.Count = 1, 10000))
-        Dim Kept As clsWorkPeriod = Server.WorkPeriods.List.Single
+        ' The list comes again after each change (@PUTWORKPERIOD, @GETWORKPERIODS and the @USERS that
+        ' follows), each time built anew.
+        Dim Kept As clsWorkPeriod = WaitForList(Function() Server.WorkPeriods.List, Function(p) p.Length = 1).Single
         Assert.Equal({"1", "Weekdays", "dee", "10:00:00"}, {Kept.ID, Kept.Description, Kept.CreatedByUser, Kept.FirstPeriodStart(6)})
 
         Dim Group As New clsUserGroup With {.IsNew = True, .GroupName = "Night shift", .WorkPeriodID = Kept.ID}
         Assert.True(Server.SendUserGroup(Group))
-        Assert.True(SpinWait.SpinUntil(Function() Server.UserGroups.Count = 1, 10000))
-        Dim KeptGroup As clsUserGroup = Server.UserGroups.Dictionary.Values.Single
+        Dim KeptGroup As clsUserGroup = WaitForList(Function() Server.UserGroups.Dictionary.Values, Function(g) g.Length = 1).Single
         Assert.Equal({"1", "Night shift", "1"}, {KeptGroup.GroupID, KeptGroup.GroupName, KeptGroup.WorkPeriodID})
 
         Assert.True(Server.DeleteUserGroup(KeptGroup))
         Assert.True(Server.DeleteWorkPeriod(Kept))
         Assert.True(SpinWait.SpinUntil(Function() Server.WorkPeriods.Count = 0 AndAlso Server.UserGroups.Count = 0, 10000))
 
-        ' The server has them no more: a new login of dee gets empty lists.
+        ' The server has them no more: a new login of dee, once the server has read the deletions (a
+        ' status change after them shows it has), gets empty lists.
+        Server.OperatorStatus = clsServer.opStatus.Busy
+        Assert.True(SpinWait.SpinUntil(Function() HasOperator("dee", Function(o) o.Status = clsServer.opStatus.Busy), 10000))
         Dim Again As clsServer = OtherOperator("dee", "opensesame")
         Try
             Assert.True(SpinWait.SpinUntil(Function() Again.Users.Received, 10000))
@@ -280,8 +283,9 @@ Public Class AdminJobsTests
     Public Sub A_new_password_and_client_options_hold_at_the_next_login()
         LogIn(UserName:="dee", Password:="opensesame")
         Assert.False(Server.OperatorChangePassword("wrong", "topsecret"))
-        Assert.True(Server.OperatorChangePassword("opensesame", "topsecret"))
+        ' The options go first: the new password at the server then shows it has read both.
         Assert.True(Server.OperatorSetOptions("sound=off" & vbTab & "lines=20"))
+        Assert.True(Server.OperatorChangePassword("opensesame", "topsecret"))
         Assert.True(SpinWait.SpinUntil(Function() ChatServer.Settings.Users.Single(Function(u) u.UserName = "dee").Password = "topsecret", 10000))
 
         Dim Again As clsServer = OtherOperator("dee", "topsecret")
@@ -302,8 +306,7 @@ Public Class AdminJobsTests
         Try
             Assert.True(Server.UploadFile(Chatter, Path.Replace("/", "\")))
             Assert.Same(Chatter, WaitFor("ChatUploadComplete"))
-            Assert.True(SpinWait.SpinUntil(Function() Server.UserUploadedFiles.Count = 1, 10000))
-            Dim Uploaded As clsUserUploadedFile = Server.UserUploadedFiles.List.Single
+            Dim Uploaded As clsUserUploadedFile = WaitForList(Function() Server.UserUploadedFiles.List, Function(f) f.Length = 1).Single
             Assert.Equal({"price list.txt", "dee"}, {Uploaded.FileName, Uploaded.UploadedByUser})
             Assert.Equal(8, Uploaded.Size)
             Assert.EndsWith("_price list.txt", Uploaded.HashedFileName)
@@ -322,12 +325,14 @@ Public Class AdminJobsOnOlderServerTests
 
     Public Sub New()
         MyBase.New("user=dee|opensesame|Dee Park|Sales|NYNNNNNYNYNN|Admin=True;Supervisor=True;SkillsList=1", "skill=1|0|Orders|||")
+        AddHandler Server.UsersUpdated, Sub() Record("UsersUpdated", Nothing)
     End Sub
 
     <Fact>
     Public Sub An_older_server_gets_no_reports_chat_deletion_or_client_options_and_the_short_user_list()
         LogIn(UserName:="dee", Password:="opensesame")
-        Assert.True(SpinWait.SpinUntil(Function() Server.Users.UserForUsername("dee") IsNot Nothing, 10000))
+        ' A user joins the list before its fields are read: the list's event comes once they are.
+        WaitFor("UsersUpdated")
         Assert.Empty(Server.UserReports.List)
         Assert.False(Server.DeleteChats(Server.Sites("1"), "any"))
         Assert.False(Server.OperatorSetOptions("sound=off"))

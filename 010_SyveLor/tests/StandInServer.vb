@@ -94,6 +94,21 @@ Public MustInherit Class StandInServer
         End Try
     End Function
 
+    ' The items of a list that clsServer or the stand-in changes on its own threads, once Condition
+    ' holds for a copy of them: a copy that meets a change (an item not yet in place) counts as not yet.
+    Protected Shared Function WaitForList(Of T As Class)(Items As Func(Of IEnumerable(Of T)), Condition As Func(Of T(), Boolean)) As T()
+        Dim Copy As T() = Nothing
+        Assert.True(SpinWait.SpinUntil(Function()
+                                           Try
+                                               Copy = Items().ToArray
+                                               Return Array.TrueForAll(Copy, Function(x) x IsNot Nothing) AndAlso Condition(Copy)
+                                           Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
+                                               Return False
+                                           End Try
+                                       End Function, 10000), "The list never came to hold what the test waits for.")
+        Return Copy
+    End Function
+
     Protected Function NewVisitor(Site As String, Name As String) As TestVisitor
         Dim Visitor As New TestVisitor(ChatServer.Settings.Address, ChatServer.VisitorPort, Site, Name)
         Visitors.Add(Visitor)

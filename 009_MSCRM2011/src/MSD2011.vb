@@ -451,6 +451,7 @@ Public Class MSD2011
                 Req.Target = Ent
                 ' HandleUpdate and HandleCreate find their entries by this RequestId string.
                 Req.RequestId = TG
+                VisitorRequests.Add(TID, Visitor)
                 RequestTypes.Add(TID, "UPDATE")
                 TraceLog("UpdateContactAsync", TID & " ID Found so updating.")
                 Requests.Enqueue(Req)
@@ -1092,11 +1093,11 @@ Public Class MSD2011
 
                 If Requests.Count > 0 Then
                     Req = Requests.Dequeue
-                    Resp = CRM.Execute(Req)
                     ' The TID that ties a response back to its pending entries is always the
                     ' request's RequestId as a string. Every enqueueing method must store its
                     ' RequestTypes and VisitorRequests entries under that same string.
                     TID = Req.RequestId.ToString
+                    Resp = CRM.Execute(Req)
                     HandleResponse(Resp, TID)
                 End If
             Catch ex As FaultException(Of OrganizationServiceFault)

@@ -21,6 +21,30 @@ Partial Public Class frmCRM2011
         AddHandler Load, AddressOf frmCRM4_Load
     End Sub
 
+    Private Sub frmCRM4_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Mono raises Load again each time the window is re-created (Save and Cancel change
+        ' ShowInTaskbar); the plug-in attaches once.
+        If MSD IsNot Nothing Then Exit Sub
+        ' Zero opacity keeps the form unseen until Timer1 hides it after it is shown.
+        Me.Opacity = 0
+        MyName = "Dynamics 2011"
+        MSD = New MSD2011
+        MSD.Parent = Me
+        ChatContacts = New Hashtable
+        CallContacts = New Hashtable
+        WOFactory = GetObject(, "WOClientPlugin.clsPluginFactory")
+        If WOFactory Is Nothing Then
+            Me.Close()
+            Exit Sub
+        End If
+        ' Assigning the WithEvents field wires up the handlers, so this must come before
+        ' NotifyPluginReady.
+        WOP = WOFactory.GetWOPlugin()
+        FillForm()
+        Me.Timer1.Enabled = True
+        WOP.NotifyPluginReady(MyName)
+    End Sub
+
 #End Region
 
     Private Sub FillForm()

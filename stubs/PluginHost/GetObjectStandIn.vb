@@ -10,8 +10,8 @@ Module GetObjectStandIn
     Public Function GetObject(Optional ByVal PathName As String = Nothing, Optional ByVal [Class] As String = Nothing) As Object
         ' The host (stubs/PluginHost) registers its running factory in the AppDomain's data under the ProgId.
         Dim Running As Object = Nothing
-        If PathName Is Nothing AndAlso [Class] IsNot Nothing Then Running = System.AppDomain.CurrentDomain.GetData([Class])
+        If PathName Is Nothing AndAlso [Class] IsNot Nothing Then Running = Global.System.AppDomain.CurrentDomain.GetData([Class])
         If Running IsNot Nothing Then Return Running
-        Return Microsoft.VisualBasic.Interaction.GetObject(PathName, [Class])
+        Return Global.Microsoft.VisualBasic.Interaction.GetObject(PathName, [Class])
     End Function
 End Module

@@ -10,7 +10,17 @@ Imports Microsoft.Xrm.Sdk.Query
 Public Class CrmDouble
     Implements IOrganizationService
 
-    Public ReadOnly Records As New List(Of Entity)
+    ' The plug-ins call in on their worker threads while a test reads: the store is used under
+    ' its lock, and Records hands out a copy.
+    Private ReadOnly Store As New List(Of Entity)
+
+    Public ReadOnly Property Records As List(Of Entity)
+        Get
+            SyncLock Store
+                Return Store.ToList
+            End SyncLock
+        End Get
+    End Property
 
     Public Function Add(ByVal Name As String, ByVal ParamArray Pairs() As String) As Entity
         Dim E As New Entity(Name, Guid.NewGuid)
@@ -18,7 +28,9 @@ Public Class CrmDouble
             E(Pairs(i)) = Pairs(i + 1)
         Next
         E(Name & "id") = E.Id
-        Records.Add(E)
+        SyncLock Store
+            Store.Add(E)
+        End SyncLock
         Return E
     End Function
 
@@ -27,13 +39,19 @@ Public Class CrmDouble
     End Function
 
     Public Function Execute(ByVal Request As OrganizationRequest) As OrganizationResponse Implements IOrganizationService.Execute
+        SyncLock Store
+            Return Answer(Request)
+        End SyncLock
+    End Function
+
+    Private Function Answer(ByVal Request As OrganizationRequest) As OrganizationResponse
         Dim Resp As OrganizationResponse
         If TypeOf Request Is CreateRequest Then
             Dim E As Entity = CType(Request, CreateRequest).Target
             ' The record takes the id the client chose, in its Id or its key attribute, else a new one.
             If E.Id = Guid.Empty Then E.Id = If(E.Contains(E.LogicalName & "id"), CType(E(E.LogicalName & "id"), Guid), Guid.NewGuid)
             E(E.LogicalName & "id") = E.Id
-            Records.Add(E)
+            Store.Add(E)
             Resp = New CreateResponse
             Resp("id") = E.Id
         ElseIf TypeOf Request Is UpdateRequest Then
@@ -48,7 +66,7 @@ Public Class CrmDouble
             Resp("Entity") = Stored(Target.LogicalName, Target.Id)
         ElseIf TypeOf Request Is RetrieveMultipleRequest Then
             Dim Query As QueryExpression = CType(Request, RetrieveMultipleRequest).Query
-            Dim Found = Records.Where(Function(E) E.LogicalName = Query.EntityName AndAlso Matches(E, Query.Criteria)).ToList
+            Dim Found = Store.Where(Function(E) E.LogicalName = Query.EntityName AndAlso Matches(E, Query.Criteria)).ToList
             Resp = New RetrieveMultipleResponse
             Resp("EntityCollection") = New EntityCollection(Found) With {.EntityName = Query.EntityName}
         Else

@@ -11,19 +11,21 @@ Public Class PluginRun
 
     Public ReadOnly Host As New PluginHost.clsHostPlugin
     Private ReadOnly Output As New StringWriter
+    ''' <summary>The plug-in's console: its writes hold this writer's lock, and Lines reads under it.</summary>
+    Private ReadOnly Printed As TextWriter = TextWriter.Synchronized(Output)
     Private ReadOnly SavedOut As TextWriter = Console.Out
     Private ReadOnly UI As Thread
     ''' <summary>The plug-in's startup form.</summary>
     Public ReadOnly Plugin As Form
     ''' <summary>Forms of earlier runs, which Mono may still list as open.</summary>
-    Private ReadOnly Earlier As New List(Of Form)(Application.OpenForms.Cast(Of Form))
+    Private ReadOnly Earlier As List(Of Form) = OpenForms()
     ''' <summary>The user's application-data folder of this run (Mono takes it from XDG_DATA_HOME).</summary>
     Public ReadOnly AppData As String = Path.Combine(Path.GetTempPath, "PluginRun-" & Guid.NewGuid.ToString("N"))
 
     Public Sub New(ByVal EntryAssembly As Assembly)
         Directory.CreateDirectory(AppData)
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", AppData)
-        Console.SetOut(TextWriter.Synchronized(Output))
+        Console.SetOut(Printed)
         AppDomain.CurrentDomain.SetData("WOClientPlugin.clsPluginFactory", Host)
         UI = New Thread(Sub() EntryAssembly.EntryPoint.Invoke(Nothing, Nothing))
         UI.SetApartmentState(ApartmentState.STA)
@@ -48,7 +50,9 @@ Public Class PluginRun
     End Sub
 
     Public Function Lines() As String()
-        Return Output.ToString.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        SyncLock Printed
+            Return Output.ToString.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        End SyncLock
     End Function
 
     ''' <summary>The first printed line that starts with Start, waiting for it; Nothing after the wait.</summary>
@@ -63,11 +67,16 @@ Public Class PluginRun
 
     ''' <summary>The open form of this run of the given type.</summary>
     Public Function Form(Of T As Form)() As T
+        Return OpenForms.OfType(Of T).LastOrDefault(Function(F) Not Earlier.Contains(F) AndAlso F.IsHandleCreated)
+    End Function
+
+    ''' <summary>A copy of Application.OpenForms, which the plug-ins' threads change while it is read.</summary>
+    Private Shared Function OpenForms() As List(Of Form)
         Do
             Try
-                Return Application.OpenForms.OfType(Of T).LastOrDefault(Function(F) Not Earlier.Contains(F) AndAlso F.IsHandleCreated)
+                Return Application.OpenForms.Cast(Of Form).ToList
             Catch ex As InvalidOperationException
-                ' The plug-in's thread changed the list while it was read: read it again.
+                ' A plug-in's thread changed the list while it was read: read it again.
             End Try
         Loop
     End Function
@@ -92,7 +101,9 @@ Public Class PluginRun
         ' thread is asked to end itself; a thread that has stopped pumping is left, in the background.
         Try
             If UI.IsAlive Then Plugin.BeginInvoke(New MethodInvoker(AddressOf Application.ExitThread))
-        Catch ex As InvalidOperationException
+        Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is NullReferenceException
+            ' The plug-in closed its form on Disconnected: Mono's BeginInvoke meets a window that was
+            ' destroyed after its check with a NullReferenceException.
         End Try
         UI.Join(5000)
         Console.SetOut(SavedOut)

@@ -123,7 +123,9 @@ Public Class clsSocket
     Public ReadOnly Property IsConnected As Boolean
         Get
             If UseWebSockets Then Return WS IsNot Nothing AndAlso WS.Connected
-            Return TCP IsNot Nothing AndAlso TCP.Client IsNot Nothing AndAlso TCP.Client.Connected
+            ' Once Disconnect has closed it, Mono's socket may still say Connected when the receive
+            ' thread's read returns after the close.
+            Return Not blnClosing AndAlso TCP IsNot Nothing AndAlso TCP.Client IsNot Nothing AndAlso TCP.Client.Connected
         End Get
     End Property
 

@@ -95,20 +95,7 @@ Public Class clsConnectedMyUser
 
     Public ReadOnly Property MyStatusText As String
         Get
-            Select Case MyStatus
-                Case 0
-                    Return TextStrings.StatusOnline
-                Case 1
-                    Return TextStrings.StatusBusy
-                Case 2
-                    Return TextStrings.StatusBRB
-                Case 3
-                    Return TextStrings.StatusAway
-                Case 4
-                    Return TextStrings.StatusOffline
-                Case Else
-                    Return ""
-            End Select
+            Return clsConnectedUser.StatusTextOf(MyStatus)
         End Get
     End Property
 

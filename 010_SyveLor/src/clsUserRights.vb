@@ -418,24 +418,28 @@ Public Class clsConnectedUser
 
     Public ReadOnly Property StatusText As String
         Get
-            ' Status codes 0 to 4 map to Online, Busy, BRB, Away and Offline. Any other code gives
-            ' an empty string.
-            Select Case Status
-                Case 0
-                    Return TextStrings.StatusOnline
-                Case 1
-                    Return TextStrings.StatusBusy
-                Case 2
-                    Return TextStrings.StatusBRB
-                Case 3
-                    Return TextStrings.StatusAway
-                Case 4
-                    Return TextStrings.StatusOffline
-                Case Else
-                    Return ""
-            End Select
+            Return StatusTextOf(Status)
         End Get
     End Property
+
+    Public Shared Function StatusTextOf(Status As Integer) As String
+        ' Status codes 0 to 4 map to Online, Busy, BRB, Away and Offline. Any other code gives
+        ' an empty string.
+        Select Case Status
+            Case 0
+                Return TextStrings.StatusOnline
+            Case 1
+                Return TextStrings.StatusBusy
+            Case 2
+                Return TextStrings.StatusBRB
+            Case 3
+                Return TextStrings.StatusAway
+            Case 4
+                Return TextStrings.StatusOffline
+            Case Else
+                Return ""
+        End Select
+    End Function
 
     ''' <summary>
     ''' Takes the first letter of each space-separated word, skips words that start with a

@@ -60,7 +60,7 @@ Partial Public Class clsChatServer
             Case "@REQUESTMONITOR"
                 ' Every other operator who may monitor is asked: operator, connection, site, department.
                 If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then
-                    For Each Other As clsOperatorConnection In Operators.Where(Function(o) o IsNot Op AndAlso HasRight(o.User, 9))
+                    For Each Other As clsOperatorConnection In Operators.Where(Function(o) o IsNot Op AndAlso o.User.HasRight(9))
                         Other.Send("@REQUESTMONITOR:" & String.Join(vbTab, {Op.User.DisplayName, Visitor.Connection.ToString, Visitor.Site.Name, Visitor.Department}))
                     Next
                 End If
@@ -105,7 +105,7 @@ Partial Public Class clsChatServer
                     Other.Close()
                 End If
             Case "@STARTLISTENING"
-                If HasRight(Op.User, 9) OrElse IsSupervisor(Op.User) Then ListeningOperators.Add(Op) Else WriteLog("Listening refused to " & Op.User.DisplayName)
+                If Op.User.HasRight(9) OrElse IsSupervisor(Op.User) Then ListeningOperators.Add(Op) Else WriteLog("Listening refused to " & Op.User.DisplayName)
             Case "@STOPLISTENING"
                 ListeningOperators.Remove(Op)
             Case "@SERVERSTATUS", "@GETLOG", "@CLEARLOG", "@ADDTOLOG", "@DEBUGON", "@DEBUGOFF", "@GETPUBLICIP", "@SETPUBLICDNS", "@GETGLOBAL", "@LOADSETTINGS",
@@ -168,7 +168,7 @@ Partial Public Class clsChatServer
     ' that nobody monitors yet: @MONITORING, then the chat so far as @MONITOREDCHAT.
     Private Sub StartMonitor(Op As clsOperatorConnection, Visitor As clsVisitorConnection)
         Dim Refusal As String = ""
-        If Not HasRight(Op.User, 9) Then
+        If Not Op.User.HasRight(9) Then
             Refusal = "You may not monitor chats."
         ElseIf Visitor Is Nothing OrElse Visitor.ChatOperator Is Nothing OrElse Visitor.ChatOperator Is Op Then
             Refusal = "That chat has no other operator to monitor."
@@ -231,7 +231,7 @@ Partial Public Class clsChatServer
             Exit Sub
         End If
         Other.Send("@FROMCLIENT:" & Op.Connection.ToString & vbLf & Line)
-        If HasRight(Op.User, 3) Or HasRight(Other.User, 3) Then
+        If Op.User.HasRight(3) Or Other.User.HasRight(3) Then
             OperatorLines.Add(New clsOperatorLine With {.ID = OperatorLines.Count + 1, .FromUser = Op.User.UserName, .ToUser = Other.User.UserName, .Text = Line})
         End If
     End Sub
@@ -299,7 +299,7 @@ Partial Public Class clsChatServer
 
     ' The commands only a super-admin (rights flag 1) may give.
     Private Sub SuperAdminCommand(Op As clsOperatorConnection, CMD As String, Args As String)
-        If Not HasRight(Op.User, 1) Then
+        If Not Op.User.HasRight(1) Then
             WriteLog("Refused to " & Op.User.DisplayName & " (not a super-admin): " & CMD)
             Op.Send("@MESSAGEBOX:Only a super-admin may do that.")
             Exit Sub

@@ -58,7 +58,7 @@ Partial Public Class clsChatServer
             Case "@GETCANNEDRESPONSES"
                 Op.Send("@CANNEDRESPONSES:" & String.Join(Chr(27), Canned.Select(AddressOf CannedRecord)))
             Case "@CANNEDRESPONSEUPDATE", "@CANNEDRESPONSEDELETE"
-                If Not HasRight(Op, RightSuperAdmin) Then
+                If Not Op.User.HasRight(RightSuperAdmin) Then
                     Op.Send("@MESSAGEBOX:Only a super-admin may change the canned responses.")
                 ElseIf CMD = "@CANNEDRESPONSEUPDATE" Then
                     UpdateCanned(Op, Args)
@@ -90,7 +90,7 @@ Partial Public Class clsChatServer
                 Dim Missed As clsServerMissedChat = MissedChats.FirstOrDefault(Function(m) m.ChatUID = ChatUID)
                 If Missed Is Nothing Then
                     Op.Send("@MESSAGEBOX:There is no such missed chat.")
-                ElseIf Not HasRight(Op, RightRespondToMissedChats) Then
+                ElseIf Not Op.User.HasRight(RightRespondToMissedChats) Then
                     Op.Send("@MESSAGEBOX:You may not respond to missed chats.")
                 ElseIf Missed.ResponseStartedBy.Length > 0 AndAlso Missed.ResponseStartedBy <> Op.User.UserName Then
                     Op.Send("@MESSAGEBOX:" & Missed.ResponseStartedBy & " is already responding to the missed chat of " & Missed.Visitor.Name & ".")
@@ -119,10 +119,6 @@ Partial Public Class clsChatServer
                 Return False
         End Select
         Return True
-    End Function
-
-    Private Shared Function HasRight(Op As clsOperatorConnection, Flag As Integer) As Boolean
-        Return Mid(Op.User.Rights, Flag, 1).ToUpperInvariant = "Y"
     End Function
 
 #Region "Canned responses"
@@ -245,7 +241,7 @@ Partial Public Class clsChatServer
     ' visitor name or e-mail address. Flag 2 (closed ones too) adds none: nothing closes a ticket.
     Private Function TicketView(Op As clsOperatorConnection, QueryType As Integer, Filter As String) As List(Of clsServerTicket)
         Dim OwnOnly As Boolean = (QueryType And 1) = 0
-        Dim OwnDept As Boolean = (QueryType And &H10) <> 0 OrElse Not HasRight(Op, RightSeeOtherDepts)
+        Dim OwnDept As Boolean = (QueryType And &H10) <> 0 OrElse Not Op.User.HasRight(RightSeeOtherDepts)
         Return Tickets.Where(Function(t) (Not OwnOnly OrElse {Header(t, "X-WhosOn-createdby"), Header(t, "X-WhosOn-takenbyuser")}.Any(Function(n) n.Length > 0 AndAlso (n = Op.User.UserName OrElse n = Op.User.DisplayName))) AndAlso
             (Not OwnDept OrElse Header(t, "X-WhosOn-requesteddept").Length = 0 OrElse Header(t, "X-WhosOn-requesteddept").Equals(Op.User.Department, StringComparison.OrdinalIgnoreCase)) AndAlso
             (Filter.Length = 0 OrElse {Header(t, "Subject"), Header(t, "X-WhosOn-name"), Header(t, "X-WhosOn-email")}.Any(Function(f) f.IndexOf(Filter, StringComparison.OrdinalIgnoreCase) >= 0))).ToList

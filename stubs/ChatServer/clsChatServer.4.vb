@@ -491,27 +491,23 @@ Partial Public Class clsChatServer
             Case "department" : Return U.Department
             Case "rights" : Return U.Rights
             Case "photoassigned" : Return YN(Value(U.Values, "Photo").Length > 0)
-            Case "canoperatorchatstore" : Return YN(HasRight(U, 3))
+            Case "canoperatorchatstore" : Return YN(U.HasRight(3))
             Case Else : Return Value(U.Values, Name)
         End Select
     End Function
 
     ' The rights of clsUserRights.Flags by position (1 SuperAdmin, 3 CanOperatorChatStore, 8
     ' CanSaveSettings, 10 CanViewReports), and the Admin and Supervisor values of the record.
-    Private Shared Function HasRight(U As clsServerUser, Position As Integer) As Boolean
-        Return Mid(U.Rights, Position, 1).ToUpperInvariant = "Y"
-    End Function
-
     Private Shared Function MaySaveSettings(U As clsServerUser) As Boolean
-        Return HasRight(U, 1) OrElse HasRight(U, 8)
+        Return U.HasRight(1) OrElse U.HasRight(8)
     End Function
 
     Private Shared Function CanViewReports(U As clsServerUser) As Boolean
-        Return HasRight(U, 1) OrElse HasRight(U, 10)
+        Return U.HasRight(1) OrElse U.HasRight(10)
     End Function
 
     Private Shared Function IsAdmin(U As clsServerUser) As Boolean
-        Return HasRight(U, 1) OrElse Value(U.Values, "Admin").Equals("True", StringComparison.OrdinalIgnoreCase)
+        Return U.HasRight(1) OrElse Value(U.Values, "Admin").Equals("True", StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Shared Function IsSupervisor(U As clsServerUser) As Boolean

@@ -11,10 +11,15 @@ Public Class clsServerUser
     ''' <summary>The other values of the user's record, by the names of clsUser.INIData (e.g. Admin=True).</summary>
     Public ReadOnly Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
+    ''' <summary>Whether the rights flag at Position (from 1, in clsUserRights.Flags order) is on.</summary>
+    Public Function HasRight(Position As Integer) As Boolean
+        Return Mid(Rights, Position, 1).ToUpperInvariant = "Y"
+    End Function
+
     ''' <summary>The second rights flag (clsUserRights.CanChat).</summary>
     Public ReadOnly Property CanChat As Boolean
         Get
-            Return Mid(Rights, 2, 1).ToUpperInvariant = "Y"
+            Return HasRight(2)
         End Get
     End Property
 End Class

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports Microsoft.Xrm.Sdk
 
@@ -11,14 +9,6 @@ Imports Microsoft.Xrm.Sdk
 Public Class frmCRM4Tests
     Const Name As String = "Dynamics 4"
     Const Visitor As String = "CRMID=;CRMType=;Company=;Email=ann@example.com;FriendlyName=Ann Lee;Domain=example.com"
-
-    ''' <summary>A port on this machine where nothing listens.</summary>
-    Private Shared Function ClosedPort() As Integer
-        Dim L As New TcpListener(IPAddress.Loopback, 0)
-        L.Start()
-        ClosedPort = CType(L.LocalEndpoint, IPEndPoint).Port
-        L.Stop()
-    End Function
 
     Private Shared Function Start() As PluginRun
         Return New PluginRun(GetType(frmCRM4).Assembly)
@@ -32,7 +22,7 @@ Public Class frmCRM4Tests
         Dim MSD As MSDynamicsCRM = PluginRun.Field(Run.Plugin, "_MSD").GetValue(Run.Plugin)
         PluginRun.Field(MSD, "CRM").SetValue(MSD, Crm)
         MSD.Ready = True
-        Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP")
+        Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP")
     End Sub
 
     <Fact>
@@ -46,7 +36,7 @@ Public Class frmCRM4Tests
 
     <Fact>
     Public Sub UnreachableServerIsANetworkError()
-        Dim Port As Integer = ClosedPort()
+        Dim Port As Integer = PluginRun.ClosedPort()
         Using Run = Start()
             Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & Port, "Org|CORP")
             Dim Err As String = Run.WaitFor("NotifyPluginError" & vbTab & Name & vbTab & "NetworkError" & vbTab)
@@ -58,7 +48,7 @@ Public Class frmCRM4Tests
     Public Sub SettingsForAnotherPluginAreLeftAlone()
         Using Run = Start()
             Dim Before As Integer = Run.Lines.Length
-            Run.Send("UpdatePluginSettings", "Other", "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP")
+            Run.Send("UpdatePluginSettings", "Other", "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP")
             Threading.Thread.Sleep(1000)
             Assert.Equal(Before, Run.Lines.Length)
         End Using
@@ -153,7 +143,7 @@ Public Class frmCRM4Tests
     <Fact>
     Public Sub OpenRecordStartsTheBrowserOnTheRecordsPage()
         Using Run = Start()
-            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP")
+            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP")
             Run.Send("RequestOpenRecord", "CRMID=" & Guid.NewGuid.ToString & ";CRMType=contact")
             ' Mono here has no browser to hand the address to.
             Assert.StartsWith("! RequestOpenRecord" & vbTab & "System.ComponentModel.Win32Exception", Run.WaitFor("! "))

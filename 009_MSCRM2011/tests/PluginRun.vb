@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Threading
 
@@ -88,6 +90,14 @@ Public Class PluginRun
         Catch ex As InvalidOperationException
             Return True
         End Try
+    End Function
+
+    ''' <summary>A port on this machine where nothing listens.</summary>
+    Public Shared Function ClosedPort() As Integer
+        Dim L As New TcpListener(IPAddress.Loopback, 0)
+        L.Start()
+        ClosedPort = CType(L.LocalEndpoint, IPEndPoint).Port
+        L.Stop()
     End Function
 
     ''' <summary>A private field of the plug-in, for wiring the CRM double in behind the log-in.</summary>

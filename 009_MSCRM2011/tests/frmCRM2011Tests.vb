@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports Microsoft.Xrm.Sdk
 
 ''' <summary>
@@ -11,14 +9,6 @@ Public Class frmCRM2011Tests
     Const Name As String = "Dynamics 2011"
     Const Visitor As String = "CRMID=;CRMType=;Company=;Email=ann@example.com;FriendlyName=Ann Lee;Domain=example.com;UserName="
     Const Chat As String = "ChatUID=c1;ChatStarted=2026-12-15 10:30;ChatFinished=2026-12-15 10:40;OperatorName=Op;VisitorName=Ann;Text=hello;UserName=;Domain=example.com;IP=127.0.0.1"
-
-    ''' <summary>A port on this machine where nothing listens.</summary>
-    Private Shared Function ClosedPort() As Integer
-        Dim L As New TcpListener(IPAddress.Loopback, 0)
-        L.Start()
-        ClosedPort = CType(L.LocalEndpoint, IPEndPoint).Port
-        L.Stop()
-    End Function
 
     Private Shared Function Start() As PluginRun
         Return New PluginRun(GetType(frmCRM2011).Assembly)
@@ -32,7 +22,7 @@ Public Class frmCRM2011Tests
         Dim MSD As MSD2011 = PluginRun.Field(Run.Form(Of frmCRM2011), "_MSD").GetValue(Run.Form(Of frmCRM2011))
         PluginRun.Field(MSD, "CRM").SetValue(MSD, Crm)
         MSD.Ready = True
-        Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP|" & Xml)
+        Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP|" & Xml)
     End Sub
 
     ''' <summary>A control of the form by its name.</summary>
@@ -55,7 +45,7 @@ Public Class frmCRM2011Tests
 
     <Fact>
     Public Sub SettingsAreSentOnAndAnUnreachableServerIsANetworkError()
-        Dim Port As Integer = ClosedPort()
+        Dim Port As Integer = PluginRun.ClosedPort()
         Dim Xml As String = "<AppSettings><SearchTypeList><string>lead</string><string>contact</string></SearchTypeList>" &
             "<ContactAreaOff>true</ContactAreaOff><ChatCreatesIncident>true</ChatCreatesIncident></AppSettings>"
         Using Run = Start()
@@ -71,7 +61,7 @@ Public Class frmCRM2011Tests
     <Fact>
     Public Sub SettingsForAnotherPluginAreLeftAlone()
         Using Run = Start()
-            Run.Send("UpdatePluginSettings", "Other", "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP|")
+            Run.Send("UpdatePluginSettings", "Other", "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP|")
             Threading.Thread.Sleep(1000)
             Assert.Equal({"NotifyPluginReady" & vbTab & Name}, Run.Lines)
         End Using
@@ -184,7 +174,7 @@ Public Class frmCRM2011Tests
     <Fact>
     Public Sub OpenRecordStartsTheBrowserOnTheRecordsPage()
         Using Run = Start()
-            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP|")
+            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP|")
             Run.Send("RequestOpenRecord", "CRMID=" & Guid.NewGuid.ToString & ";CRMType=contact")
             ' Mono here has no browser to hand the address to.
             Assert.StartsWith("! RequestOpenRecord" & vbTab & "System.ComponentModel.Win32Exception", Run.WaitFor("! "))
@@ -243,7 +233,7 @@ Public Class frmCRM2011Tests
     Public Sub DisconnectedLeavesTheClientsEventsUnanswered()
         Using Run = Start()
             Run.Send("Disconnected")
-            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & ClosedPort(), "Org|CORP|")
+            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & PluginRun.ClosedPort(), "Org|CORP|")
             Threading.Thread.Sleep(2000)
             Assert.Equal({"NotifyPluginReady" & vbTab & Name}, Run.Lines)
         End Using

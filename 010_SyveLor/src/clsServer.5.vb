@@ -592,7 +592,7 @@ Partial Public Class clsServer
             If ThisChattingVisitor Is Nothing Then Return False
             ' Y asks the server to assign the recovered chat to this operator. N leaves assignment
             ' to the server.
-            SendMessage(String.Format("@UNCLOSECHAT:{0}{1}{2}{3}{4}", _
+            Return SendMessage(String.Format("@UNCLOSECHAT:{0}{1}{2}{3}{4}", _
                 ThisChattingVisitor.ChatUID, vbTab, _
                 ThisChattingVisitor.Site.SiteKey, vbTab, _
                 If(AssignToMe, "Y", "N")))

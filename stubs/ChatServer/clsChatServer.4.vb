@@ -223,7 +223,7 @@ Partial Public Class clsChatServer
             String.Join(",", Chat.Operators.Select(Function(u) u.DisplayName)), String.Join(",", Chat.Operators.Select(Function(u) u.Department).Distinct),
             Chat.Requested.ToString("yyyy-MM-dd HH:mm:ss"), Chat.Ended.ToString("yyyy-MM-dd HH:mm:ss"), Chat.VisitorName,
             CInt(If(Missed, Chat.Ended, Chat.Accepted).Subtract(Chat.Requested).TotalSeconds).ToString, If(Missed, 0, CInt(Chat.Ended.Subtract(Chat.Accepted).TotalSeconds)).ToString,
-            "N", "0", "", "", "", YN(Missed), "N", "", Chat.Department, "0", "", "en", "N", "", "", "", "", "", "0"})
+            "N", "0", "", "", "", YN(Missed), "N", "", Chat.Department, "0", Chat.WrapUpValue, "en", "N", "", "", "", String.Join(",", Chat.Tags), "", "0"})
     End Function
 
     ' @PREVCHAT: site:chat LF the chat in the form of clsChat.ChatData: the header (site:ip:user
@@ -233,7 +233,7 @@ Partial Public Class clsChatServer
         Return "@PREVCHAT:" & Chat.Site.SiteKey & ":" & Chat.ChatUID & vbLf &
             String.Join(vbTab, {Chat.Site.SiteKey & ":" & Chat.IP & ":" & Chat.UserName, Chat.VisitorName, String.Join(",", Chat.Operators.Select(Function(u) u.DisplayName)),
                 Chat.Requested.ToString("yyyy-MM-dd HH:mm:ss"), "", "", Chat.Ended.ToString("yyyy-MM-dd HH:mm:ss"), ""}) &
-            Chr(27) & String.Join(vbCr, Chat.Lines) & Chr(27) & Chr(27) & Chr(27)
+            Chr(27) & String.Join(vbCr, Chat.Lines) & Chr(27) & Chr(27) & Chr(27) & WrapUpAndTags(Chat)
     End Function
 
     Private Sub SendToAll(Message As String)
@@ -278,6 +278,8 @@ Partial Public Class clsChatServer
                     Answer = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
                         "<ChatSearchCompressedResponse xmlns=""http://www.livechat-vendor.example/webservices/kb/""><ChatSearchCompressedResult>" &
                         System.Security.SecurityElement.Escape(ChatSearch(Request)) & "</ChatSearchCompressedResult></ChatSearchCompressedResponse></soap:Body></soap:Envelope>"
+                ElseIf Head.ToString.StartsWith("POST /psltranslationservices.asmx", StringComparison.OrdinalIgnoreCase) AndAlso Request.Contains("<Translate ") Then
+                    Status = "200 OK" : Answer = TranslateAnswer(Request)
                 End If
                 Dim Data() As Byte = Text.Encoding.UTF8.GetBytes(Answer)
                 Dim Reply() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & Status & vbCrLf & "Content-Type: text/xml; charset=utf-8" & vbCrLf & "Content-Length: " & Data.Length.ToString & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
@@ -536,4 +538,6 @@ Public Class clsServerChat
     Public Ended As Date                                     'MinValue while it goes on
     Public ReadOnly Lines As New List(Of String)             'Time, speaker (0 the visitor, else the place in Operators from 1) and text, tab separated
     Public VisitDetail As String = ""                        'The visit as it was when the chat ended (@VISITDETAILCHAT)
+    Public WrapUpValue As String = ""                        'The wrap-up its operator chose (clsChatServer.6.vb)
+    Public ReadOnly Tags As New List(Of String)
 End Class

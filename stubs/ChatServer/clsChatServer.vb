@@ -106,7 +106,7 @@ Partial Public Class clsChatServer
                 Case "@GETSDXML"
                     ' Servers with Version19 send the site detail as XML (dctSites.UpdateFromXML reads the tags in this order).
                     Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
-                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain></Site>")
+                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & SiteXML6(Site) & "</Site>")
                 Case "@GET"
                     Op.Send("@CV:" & String.Join(Chr(27), Visitors.Select(AddressOf VisitorRecord)))
                     Op.Send("@CHATTING:" & ChatList())
@@ -131,13 +131,14 @@ Partial Public Class clsChatServer
                     ' connection, then a tab (servers from 1.8) or a colon, then the line
                     If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then
                         Dim Line As String = Args.Substring(Visitor.Connection.ToString.Length + 1)
-                        Visitor.Tell(Op.User.DisplayName & ": " & Line)
+                        Visitor.Tell(Op.User.DisplayName & ": " & ForVisitor(Op, Visitor, Line))
                         ChatLine(Visitor, Op, Line)
                         WriteLog(Op.User.DisplayName & " to " & Visitor.Name & ": " & Line)
                         ChatLineSaid(Visitor, Op, Line)
                     End If
                 Case "@1", "@0"
                     If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then Visitor.Tell("(" & Op.User.DisplayName & If(CMD = "@1", " is typing...)", " stopped typing.)"))
+                    If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then TypingToMonitor(Visitor, "@MC" & CMD.Substring(1) & ":")
                 Case "@CLOSECHAT"
                     If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then EndChat(Visitor, Op.User.DisplayName & " has closed the chat.")
                 Case "@LEAVE"
@@ -150,7 +151,7 @@ Partial Public Class clsChatServer
                     SendClientEvent(Op)
                 Case Else
                     ' The other pieces of this class serve the remaining operator jobs.
-                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
+                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor) OrElse OperatorMessage6(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -214,6 +215,7 @@ Partial Public Class clsChatServer
         Visitor.ChatOperator = Op
         ChatJoined(Visitor, Op)
         Op.Send("@CHATACCEPTED:" & Visitor.ChatUID & "::")
+        SendWrapUpSettings(Op, Visitor)
         SendChatList()
         SendVisitorEvent(Visitor)
         Visitor.Tell(Op.User.DisplayName & " has joined the chat.")
@@ -239,6 +241,7 @@ Partial Public Class clsChatServer
             Visitor.Connection = LastConnection
             Visitor.UserName = "v" & Visitor.Connection.ToString
             Visitors.Add(Visitor)
+            AllVisits.Add(Visitor)
             WriteLog(Visitor.Name & " arrived on " & Visitor.Site.Domain & " (connection " & Visitor.Connection.ToString & ")")
             VisitorPage(Visitor, "/")
         End SyncLock
@@ -275,15 +278,16 @@ Partial Public Class clsChatServer
     ''' <summary>A line the visitor says in a chat goes to its operator as @MESSAGE.</summary>
     Public Sub VisitorLine(Visitor As clsVisitorConnection, Line As String)
         SyncLock Lock
-            If Visitor.ChatUID.Length = 0 Then
+            If Visitor.ChatUID.Length = 0 AndAlso Not ReopenedByVisitor(Visitor) Then
                 Visitor.Tell("(Type /chat to ask for a chat.)")
             ElseIf Visitor.ChatOperator Is Nothing Then
                 Visitor.Tell("(No operator has joined yet. Please wait.)")
             Else
                 Visitor.LastVisitorLine = Now
                 If Visitor.IsTyping Then Visitor.ChatOperator.Send("@0:" & Visitor.Connection.ToString)
+                If Visitor.IsTyping Then TypingToMonitor(Visitor, "@M0:")
                 Visitor.IsTyping = False
-                Visitor.ChatOperator.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & Line)
+                Visitor.ChatOperator.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & Line & VisitorLineTranslation(Visitor, Line))
                 ChatLine(Visitor, Nothing, Line)
                 WriteLog(Visitor.Name & " to " & Visitor.ChatOperator.User.DisplayName & ": " & Line)
                 ChatLineSaid(Visitor, Nothing, Line)
@@ -296,6 +300,7 @@ Partial Public Class clsChatServer
             If Visitor.ChatOperator Is Nothing Then Exit Sub
             Visitor.IsTyping = True
             Visitor.ChatOperator.Send("@1:" & Visitor.Connection.ToString)
+            TypingToMonitor(Visitor, "@M1:")
         End SyncLock
     End Sub
 
@@ -364,7 +369,7 @@ Partial Public Class clsChatServer
                 CInt(Now.Subtract(Visitor.LastVisitorLine).TotalSeconds).ToString,
                 If(Visitor.ChatOperator Is Nothing, Waiting, 0).ToString,
                 If(Visitor.ChatOperator Is Nothing, 0, Visitor.ChatOperator.Connection).ToString,
-                Visitor.Department, "en", "N", Visitor.ChatUID, MonitorName(Visitor), "", Visitor.UserName, "0", "", ""}))
+                Visitor.Department, ChatLanguage(Visitor), TranslatingYN(Visitor), Visitor.ChatUID, MonitorName(Visitor), "", Visitor.UserName, "0", "", ""}))
         Next
         Return String.Join(Chr(27), Lines)
     End Function
@@ -385,17 +390,18 @@ Partial Public Class clsChatServer
         ' Ticketing is on, mail from the site's own domain (clsServer.SendTicket needs the address).
         Fields(21) = "Y"
         Fields(23) = "tickets@" & Site.Domain
+        SiteRecord6(Site, Fields)
         Return String.Join(vbTab, Fields)
     End Function
 
     ' A visitor in the tab-separated form of @EV and @CV (dctSites.UpdateCurrentVisitor).
     Private Shared Function VisitorRecord(Visitor As clsVisitorConnection) As String
         Dim LastPage As KeyValuePair(Of Date, String) = Visitor.Pages.Last
-        ' Flags by position: 4 chatting; the others are off.
-        Dim Flags As String = "NNN" & If(Visitor.ChatUID.Length > 0, "Y", "N") & "NNNNNNNNNNN"
+        ' Flags by position: 4 chatting, 5 prospect; the others are off.
+        Dim Flags As String = "NNN" & If(Visitor.ChatUID.Length > 0, "Y", "N") & If(Visitor.ProspectTypes <> 0, "Y", "N") & "NNNNNNNNNN"
         Return String.Join(vbTab, {Visitor.GridKey, Visitor.Connection.ToString, "1", "0", Visitor.Pages.Count.ToString, "200",
             Visitor.IP, "", Visitor.UserName, LastPage.Value, "", LastPage.Key.ToString("HH:mm:ss"), "nc", "", Flags,
-            Visitor.Name, "", "", "", "", "", Visitor.SessionStarted.ToString("HH:mm:ss"), "0"})
+            Visitor.Name, "", "", "", "", "", Visitor.SessionStarted.ToString("HH:mm:ss"), Visitor.ProspectTypes.ToString})
     End Function
 
     ' A visit in the form of @VISITDETAIL (clsVisitDetail.Update): tab-separated fields, Esc, the
@@ -413,6 +419,7 @@ Partial Public Class clsChatServer
         Fields(13) = Visitor.SessionStarted.ToString("yyyy-MM-dd HH:mm:ss")
         Fields(19) = If(Visitor.ChatUID.Length > 0, "Y", "N")
         Fields(23) = "1"
+        Fields(22) = Visitor.ProspectTypes.ToString
         Fields(29) = Visitor.Name
         Dim Pages As IEnumerable(Of String) = Visitor.Pages.Select(Function(p) p.Key.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & p.Value & vbTab & vbTab & "200")
         Return String.Join(vbTab, Fields) & Chr(27) & String.Join(vbCr, Pages) & Chr(27)

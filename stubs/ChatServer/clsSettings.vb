@@ -29,6 +29,13 @@ Public Class clsServerSite
     Public SiteKey As String = ""
     Public Name As String = ""
     Public Domain As String = ""
+    ' Set by the settings translation, prospects and wrapup (clsChatServer.6.vb).
+    Public TranslationLanguage As String = ""       'The language of the site's visitors; "": no translation
+    Public TranslationUser As String = ""           'The site's account with the translation service
+    Public TranslationPassword As String = ""
+    Public ProspectTypes As String() = {}           'The names of the prospect types, in bit order
+    Public WrapUpMessage As String = ""             'Asked after each chat; "": no wrap-up
+    Public WrapUpOptions As String = ""
 End Class
 
 Public Class clsSettings
@@ -39,6 +46,7 @@ Public Class clsSettings
     Public WebPort As Integer = -1                  'The web services (chat search); -1: none
     Public Authentication As String = ""
     Public Capabilities As String = "Version18"     'The ServerCapabilities flags the login reply names (comma list)
+    Public GeoIPFolder As String = ""               'The folder of the MetaGeoIP.db3 visitors are looked up in; "": none
     Public ReadOnly Users As New List(Of clsServerUser)
     Public ReadOnly Sites As New List(Of clsServerSite)
     Public ReadOnly Skills As New List(Of String())     'ID, parent ID, name, description, keywords, site keys
@@ -74,6 +82,16 @@ Public Class clsSettings
                 Case "site"
                     Settings.Sites.Add(New clsServerSite With {.SiteKey = Parts(0), .Name = Parts(1), .Domain = Parts(2)})
                 Case "canned" : Settings.CannedResponses.Add(Value)
+                Case "geoipdatabase" : Settings.GeoIPFolder = Value
+                Case "translation"
+                    With Settings.Sites.First(Function(s) s.SiteKey = Parts(0))
+                        .TranslationLanguage = Parts(1) : .TranslationUser = Parts(2) : .TranslationPassword = Parts(3)
+                    End With
+                Case "prospects" : Settings.Sites.First(Function(s) s.SiteKey = Parts(0)).ProspectTypes = Parts(1).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+                Case "wrapup"
+                    With Settings.Sites.First(Function(s) s.SiteKey = Parts(0))
+                        .WrapUpMessage = Parts(1) : .WrapUpOptions = Parts(2)
+                    End With
                 Case Else
                     Throw New FormatException("Unknown setting: " & Line)
             End Select

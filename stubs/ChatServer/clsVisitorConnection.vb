@@ -15,6 +15,8 @@ Public Class clsVisitorConnection
     Public IP As String = ""
     Public SessionStarted As Date = Now
     Public ReadOnly Pages As New List(Of KeyValuePair(Of Date, String))   'Time and page of each view, in order
+    Public LookupAddress As String = ""             'The address GeoIP looks up for the visitor (/address), "": the IP
+    Public ProspectTypes As Integer                 'Bit mask of the site's prospect types the visitor is marked as
 
     ' The visitor's chat: ChatUID is empty when there is none.
     Public ChatUID As String = ""
@@ -62,6 +64,7 @@ Public Class clsVisitorConnection
         Dim Joined As Boolean
         Try
             Dim Reader As New IO.StreamReader(Client.GetStream, Encoding.UTF8)
+            If Server.IsBlocked(Me) Then Tell("You are blocked from this server.") : Exit Sub
             Tell("Welcome. Which site are you visiting? (" & String.Join(", ", Server.Settings.Sites.Select(Function(s) s.Domain)) & ")")
             Do While Site Is Nothing
                 Dim Line As String = Reader.ReadLine
@@ -77,7 +80,7 @@ Public Class clsVisitorConnection
             Loop
             Server.VisitorArrived(Me)
             Joined = True
-            Tell("You are on " & Site.Domain & ", page /. Type /page <path> to view a page, /chat [department] to ask for a chat, /typing to show the operator you are typing, /quit to leave. In a chat, every other line goes to the operator.")
+            Tell("You are on " & Site.Domain & ", page /. Type /page <path> to view a page, /chat [department] to ask for a chat, /typing to show the operator you are typing, /address <ip> to be looked up (GeoIP) as coming from that address, /quit to leave. In a chat, every other line goes to the operator.")
             Do
                 Dim Line As String = Reader.ReadLine
                 If Line Is Nothing Then Exit Do
@@ -88,6 +91,7 @@ Public Class clsVisitorConnection
                     Case "/page" : Server.VisitorPage(Me, If(Argument.Length > 0, Argument, "/"))
                     Case "/chat" : Server.VisitorAsksChat(Me, Argument)
                     Case "/typing" : Server.VisitorTyping(Me)
+                    Case "/address" : LookupAddress = Argument
                     Case "/quit" : Exit Do
                     Case Else
                         If Line.Trim.Length > 0 Then Server.VisitorLine(Me, Line)

@@ -217,6 +217,7 @@ Public Class VisitDataTests
             Other.Disconnect()
         Next
         MyBase.Dispose()
+        If IO.Directory.Exists(GeoIPFolder) Then IO.Directory.Delete(GeoIPFolder, True)
     End Sub
 
 End Class

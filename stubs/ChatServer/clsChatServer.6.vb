@@ -98,9 +98,10 @@ Partial Public Class clsChatServer
 
 #Region "Block, prospects, wrap-up, tags, soft close"
 
-    ''' <summary>Whether the visitor comes from a blocked address; visitors are refused before they name their site.</summary>
+    ''' <summary>Whether the visitor comes from a blocked address (then refused once named).</summary>
     Public Function IsBlocked(Visitor As clsVisitorConnection) As Boolean
         SyncLock Lock
+            If BlockedAddresses.Contains(Visitor.IP) Then WriteLog("Refused " & Visitor.Name & " from the blocked address " & Visitor.IP)
             Return BlockedAddresses.Contains(Visitor.IP)
         End SyncLock
     End Function
@@ -145,9 +146,9 @@ Partial Public Class clsChatServer
             AcceptChat(Op, Visitor)
         Else
             SendToChatOperators(ChatRequestMessage(Visitor), True)
+            SendVisitorEvent(Visitor)
             Visitor.Tell("The chat is open again. Please wait for an operator.")
         End If
-        SendVisitorEvent(Visitor)
         WriteLog("The chat of " & Visitor.Name & " is open again")
     End Sub
 

@@ -418,8 +418,8 @@ Partial Public Class clsChatServer
         Fields(7) = "nc"
         Fields(13) = Visitor.SessionStarted.ToString("yyyy-MM-dd HH:mm:ss")
         Fields(19) = If(Visitor.ChatUID.Length > 0, "Y", "N")
-        Fields(23) = "1"
         Fields(22) = Visitor.ProspectTypes.ToString
+        Fields(23) = "1"
         Fields(29) = Visitor.Name
         Dim Pages As IEnumerable(Of String) = Visitor.Pages.Select(Function(p) p.Key.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & p.Value & vbTab & vbTab & "200")
         Return String.Join(vbTab, Fields) & Chr(27) & String.Join(vbCr, Pages) & Chr(27)

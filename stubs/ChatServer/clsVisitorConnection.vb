@@ -64,7 +64,6 @@ Public Class clsVisitorConnection
         Dim Joined As Boolean
         Try
             Dim Reader As New IO.StreamReader(Client.GetStream, Encoding.UTF8)
-            If Server.IsBlocked(Me) Then Tell("You are blocked from this server.") : Exit Sub
             Tell("Welcome. Which site are you visiting? (" & String.Join(", ", Server.Settings.Sites.Select(Function(s) s.Domain)) & ")")
             Do While Site Is Nothing
                 Dim Line As String = Reader.ReadLine
@@ -78,6 +77,7 @@ Public Class clsVisitorConnection
                 If Line Is Nothing Then Exit Sub
                 Name = Line.Replace(":", " ").Replace(vbTab, " ").Trim
             Loop
+            If Server.IsBlocked(Me) Then Tell("You are blocked from this server.") : Exit Sub
             Server.VisitorArrived(Me)
             Joined = True
             Tell("You are on " & Site.Domain & ", page /. Type /page <path> to view a page, /chat [department] to ask for a chat, /typing to show the operator you are typing, /address <ip> to be looked up (GeoIP) as coming from that address, /quit to leave. In a chat, every other line goes to the operator.")

@@ -88,6 +88,10 @@ Public Class Form1Tests
         frm.txtTest.Text = "192.0.2.33"
         frm.btnTest.PerformClick()
         Assert.Equal("United Kingdom - London (England) - Example Broadband (ISP)", frm.lblResult.Text)
+        ' An address above a block but in none is not found, and adds no row
+        frm.txtTest.Text = "198.51.101.1"
+        frm.btnTest.PerformClick()
+        Assert.Equal(3, frm.ListResults.Items.Count)
 
         Assert.StartsWith("Database Registered To Example Ltd (Full) Created On 20", frm.ListResults.Items(0).ToString)
         Assert.Equal("198.51.100.7 United States - New York - Acme Widgets, Inc.", frm.ListResults.Items(1))

@@ -451,8 +451,8 @@ Public Class clsGeoIPDatabase
                 LookupResult = New clsLookupResult
                 LookupResult.StartIPNumber = LookupReader("StartIP")
                 LookupResult.EndIPNumber = LookupReader("EndIP")
-                ' Both bounds are inclusive. Only a covering block gets its location fields and
-                ' organization filled.
+                ' Both bounds are inclusive. Only a covering block is a result: an address above
+                ' the nearest block but outside it is not found.
                 If IPNumber >= LookupResult.StartIPNumber And IPNumber <= LookupResult.EndIPNumber Then
                     LookupResult.IPAddress = IPAddress
                     LookupIPGetFields()
@@ -479,6 +479,8 @@ Public Class clsGeoIPDatabase
                         LookupOrganizationReader.Close()
                         Exit Do
                     End Try
+                Else
+                    LookupResult = Nothing
                 End If
             Loop
             LookupReader.Close()

@@ -56,6 +56,8 @@ Public Class GeoIPTests
         ' An address below every block finds nothing
         Assert.False(GeoIP.LookupIP("1.1.1.1"))
         Assert.Equal("", GeoIP.LastResultCountryName)
+        ' So does an address above a block but outside it
+        Assert.False(GeoIP.LookupIP("198.51.101.1"))
         GeoIP.CloseDatabase()
     End Sub
 

@@ -9,6 +9,7 @@ Module Program
 
     Private ReadOnly Server As New clsServer
     Private ReadOnly LoggedIn As New ManualResetEvent(False)
+    Private ReadOnly VisitorsListed As New ManualResetEvent(False)
     Private ReadOnly Requested As New AutoResetEvent(False)
     Private ReadOnly Accepted As New ManualResetEvent(False)
     Private ReadOnly Replied As New ManualResetEvent(False)
@@ -30,6 +31,8 @@ Module Program
                                                Next
                                                LoggedIn.Set()
                                            End Sub
+        ' The client asks for visitor events once the visitor list is in (@CV, then @STARTEVENTS).
+        AddHandler Server.VisitorInitialListUpdated, Sub() VisitorsListed.Set()
         AddHandler Server.VisitorUpdated, Sub(s, Visitor) Console.WriteLine("Visitor " & Visitor.FriendlyName & " on " & Visitor.Site.Domain & Visitor.LastPage & " (" & Visitor.Pages.ToString & " pages)")
         AddHandler Server.VisitorRemoved, Sub(s, Info) Console.WriteLine("Visitor left: " & Info.VisitorKey)
         AddHandler Server.ChatRequest, Sub(s, NewRequest)
@@ -60,13 +63,13 @@ Module Program
             Console.WriteLine("Connect failed: " & Server.LastErrorText)
             Return 1
         End If
-        If WaitHandle.WaitAny({LoggedIn, Gone}, 15000) <> 0 Then
+        If WaitHandle.WaitAny({LoggedIn, Gone}, 15000) <> 0 OrElse WaitHandle.WaitAny({VisitorsListed, Gone}, 15000) <> 0 Then
             Console.WriteLine("Not logged in: " & Server.ConnectionFailedReason)
             Server.Disconnect()
             Return 1
         End If
 
-        Console.WriteLine("Waiting for a chat request (a visitor joins with: nc 127.0.0.1 8012, then types /chat)")
+        Console.WriteLine("Waiting for a chat request (a visitor joins on the stand-in's visitor port with nc, then types /chat)")
         Dim Chatter As clsChattingVisitor = Nothing
         Do While Chatter Is Nothing
             If WaitHandle.WaitAny({Requested, Gone}) <> 0 Then Return 1

@@ -175,6 +175,8 @@ Partial Public Class clsChatServer
         If Refusal.Length > 0 Then
             WriteLog("Login refused: " & Refusal)
             Op.Send("@LOGINFAILED:" & Refusal)
+            ' A refused login is not kept: the server closes the connection.
+            Op.Close()
             Exit Sub
         End If
 

@@ -19,9 +19,8 @@ Public Class Crypt2
     Public Property Charset As String = "ansi"
     Public Property PaddingScheme As Integer = 0
 
-    ' The stand-in sells nothing, so any code unlocks it
     Public Function UnlockComponent(UnlockCode As String) As Boolean
-        Return True
+        Return False
     End Function
 
     Public Function HashString(Text As String) As Byte()

@@ -150,7 +150,7 @@ Partial Public Class clsChatServer
                     SendClientEvent(Op)
                 Case Else
                     ' The other pieces of this class serve the remaining operator jobs.
-                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
+                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor) OrElse OperatorMessage5(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -266,6 +266,7 @@ Partial Public Class clsChatServer
             ChatOpened(Visitor)
             SendChatList()
             SendToChatOperators(ChatRequestMessage(Visitor), True)
+            SendPreChatSurvey(Visitor)
             SendVisitorEvent(Visitor)
             Visitor.Tell("Please wait for an operator.")
             WriteLog(Visitor.Name & " asks to chat")
@@ -393,6 +394,8 @@ Partial Public Class clsChatServer
         Dim LastPage As KeyValuePair(Of Date, String) = Visitor.Pages.Last
         ' Flags by position: 4 chatting; the others are off.
         Dim Flags As String = "NNN" & If(Visitor.ChatUID.Length > 0, "Y", "N") & "NNNNNNNNNNN"
+        ' 10 invited (clsChatServer.5.vb)
+        If Visitor.Invited Then Mid(Flags, 10, 1) = "Y"
         Return String.Join(vbTab, {Visitor.GridKey, Visitor.Connection.ToString, "1", "0", Visitor.Pages.Count.ToString, "200",
             Visitor.IP, "", Visitor.UserName, LastPage.Value, "", LastPage.Key.ToString("HH:mm:ss"), "nc", "", Flags,
             Visitor.Name, "", "", "", "", "", Visitor.SessionStarted.ToString("HH:mm:ss"), "0"})

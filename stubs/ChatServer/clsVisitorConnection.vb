@@ -1,6 +1,6 @@
 ' Part of stubs/ChatServer, the stand-in for the chat server that 010_SyveLor connects to: one web
 ' site visitor, joined with a plain TCP client such as nc. The visitor types text lines: first the
-' site and their name, then /page, /chat, /typing and /quit, and in a chat what they say.
+' site and their name, then /page, /chat, /typing, /file, /field, /survey and /quit, and in a chat what they say.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -22,6 +22,9 @@ Public Class clsVisitorConnection
     Public ChatOperator As clsOperatorConnection    'Nothing while the chat waits in the queue
     Public LastVisitorLine As Date
     Public IsTyping As Boolean
+    Public Invited As Boolean                       'An operator invited the visitor to chat
+    Public AskedField As String = ""                'The field an operator asked for, answered with /field
+    Public SurveyAnswers As String = ""             'Pre-chat survey answers (/survey) for the next chat request, as XML
 
     Private ReadOnly Client As TcpClient
     Private ReadOnly Writer As IO.StreamWriter
@@ -77,7 +80,7 @@ Public Class clsVisitorConnection
             Loop
             Server.VisitorArrived(Me)
             Joined = True
-            Tell("You are on " & Site.Domain & ", page /. Type /page <path> to view a page, /chat [department] to ask for a chat, /typing to show the operator you are typing, /quit to leave. In a chat, every other line goes to the operator.")
+            Tell("You are on " & Site.Domain & ", page /. Type /page <path> to view a page, /chat [department] to ask for a chat, /typing [text so far] to show the operator you are typing, /file <name> <text> to send a file, /field <answer> to answer an operator's question, /survey name=value; ... to answer a survey, /quit to leave. In a chat, every other line goes to the operator.")
             Do
                 Dim Line As String = Reader.ReadLine
                 If Line Is Nothing Then Exit Do
@@ -87,7 +90,8 @@ Public Class clsVisitorConnection
                 Select Case Command
                     Case "/page" : Server.VisitorPage(Me, If(Argument.Length > 0, Argument, "/"))
                     Case "/chat" : Server.VisitorAsksChat(Me, Argument)
-                    Case "/typing" : Server.VisitorTyping(Me)
+                    Case "/typing" : Server.VisitorTyping(Me) : Server.VisitorCommand5(Me, Command, Argument)
+                    Case "/file", "/field", "/survey" : Server.VisitorCommand5(Me, Command, Argument)
                     Case "/quit" : Exit Do
                     Case Else
                         If Line.Trim.Length > 0 Then Server.VisitorLine(Me, Line)

@@ -1,0 +1,142 @@
+' Stand-in chat server (see clsChatServer.vb): the operator's actions on a visitor of invitations,
+' links and files, field requests, surveys and the preview of what the visitor types. The visitor
+' sees each on their plain-text connection and answers with /file, /field, /survey and
+' /typing <text>. No web server keeps the visitors' files here: a file is named by its path
+' "/<domain>/uploads/<hash>_<name>", as clsServer reads an upload without an address.
+Imports System.Security
+Imports System.Text.RegularExpressions
+
+Partial Public Class clsChatServer
+
+    ' The ended chats whose post-chat survey is answered (one answer each).
+    Private ReadOnly PostChatSurveyed As New HashSet(Of String)
+
+    ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
+    Private Function OperatorMessage5(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+        Dim Fields() As String = (Args & vbTab & vbTab & vbTab).Split(CChar(vbTab))
+        Dim Mine As Boolean = Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op
+        Select Case CMD
+            Case "@INVITE", "@DYNAMIC"
+                ' IP TAB user name TAB domain, then TAB the invitation's number for @DYNAMIC
+                Dim Invited As clsVisitorConnection = Visitors.FirstOrDefault(Function(v) v.IP = Fields(0) AndAlso v.UserName = Fields(1) AndAlso v.Site.Domain.Equals(Fields(2), StringComparison.OrdinalIgnoreCase))
+                If Invited Is Nothing OrElse Invited.ChatUID.Length > 0 Then
+                    WriteLog("No invitation: no such visitor, or one in a chat")
+                    Return True
+                End If
+                Invited.Invited = True
+                SendVisitorEvent(Invited)
+                Invited.Tell(Op.User.DisplayName & " invites you to chat" & If(CMD = "@DYNAMIC", " (invitation " & Fields(3) & ")", "") & ". Type /chat to accept.")
+                WriteLog(Op.User.DisplayName & " invited " & Invited.Name)
+            Case "@LINKTO", "@DOWNLOAD", "@DOWNLOAD2"
+                ' connection, a tab (servers from 1.8) or a colon, the link; connection:file name;
+                ' connection TAB file name TAB address
+                If Not Mine Then Return True
+                Dim Rest() As String = Args.Substring(Visitor.Connection.ToString.Length + 1).Split(CChar(vbTab))
+                Visitor.Tell(Op.User.DisplayName & If(CMD = "@LINKTO", " sent a link: ", " sent you the file ") & String.Join(" at ", Rest))
+                ChatLine(Visitor, Op, Rest(0))
+                ChatLineSaid(Visitor, Op, Rest(0))
+            Case "@LINKTOCLIENT2"
+                ' operator connection TAB file name TAB address: the other operator gets @LINKFROMCLIENT
+                Dim Other As clsOperatorConnection = Operators.FirstOrDefault(Function(o) o.Connection = LeadingNumber(Args))
+                If Other Is Nothing Then
+                    Op.Send("@MESSAGEBOX:That operator is no longer connected.")
+                Else
+                    Other.Send("@LINKFROMCLIENT:" & Op.Connection.ToString & vbLf & Fields(1) & vbTab & Fields(2))
+                End If
+            Case "@FILEREQUEST"
+                If Mine Then Visitor.Tell(Op.User.DisplayName & " asks you for a file. Type /file <file name> <its text> to send one.")
+            Case "@FIELDREQUEST", "@FIELDREQUESTCUSTOM"
+                ' connection TAB field name (or the field's XML, clsChatSurveyField.XML) TAB prompt
+                If Not Mine Then Return True
+                Dim Name As String = Fields(1), Choices As String = ""
+                If CMD = "@FIELDREQUESTCUSTOM" Then
+                    Dim Tag = Function(T As String) Net.WebUtility.HtmlDecode(Regex.Match(Fields(1), "<" & T & ">(.*?)</" & T & ">", RegexOptions.Singleline).Groups(1).Value)
+                    Name = Tag("Name")
+                    Choices = Tag("List")
+                    If Fields(2).Length = 0 Then Fields(2) = Tag("Prompt")
+                End If
+                If Name.Trim.Length = 0 Then
+                    Op.Send("@MESSAGEBOX:A field request needs the field's name.")
+                    Return True
+                End If
+                Visitor.AskedField = Name
+                Visitor.Tell(Op.User.DisplayName & " asks: " & If(Fields(2).Length > 0, Fields(2), Name) & If(Choices.Length > 0, " (" & Choices.Replace("|", ", ") & ")", "") & " Type /field <your answer>.")
+            Case Else
+                Return False
+        End Select
+        Return True
+    End Function
+
+    ''' <summary>The visitor's commands of these jobs: /file, /field, /survey, and the text of /typing.</summary>
+    Public Sub VisitorCommand5(Visitor As clsVisitorConnection, Command As String, Argument As String)
+        SyncLock Lock
+            Dim Op As clsOperatorConnection = Visitor.ChatOperator
+            Select Case Command
+                Case "/typing"
+                    ' The text typed so far: @PREVIEW:connection LF text (ChattingVisitors.UpdatePreview)
+                    If Op IsNot Nothing AndAlso Argument.Length > 0 Then Op.Send("@PREVIEW:" & Visitor.Connection.ToString & vbLf & Argument)
+                Case "/file"
+                    ' @FILEUPLOAD:connection LF the file's path (ChattingVisitors.UpdateFileUpload and
+                    ' Globals.DocumentGetInfoAfterVisitorUpload read the name after the hash and "_")
+                    Dim Name As String = Clean(Argument.Split(" "c)(0))
+                    If Op Is Nothing OrElse Name.Length = 0 Then
+                        Visitor.Tell("(Type /file <file name> <its text> in a chat with an operator.)")
+                        Exit Sub
+                    End If
+                    Dim Hash As String
+                    Using Sha As Cryptography.SHA1 = Cryptography.SHA1.Create
+                        Hash = BitConverter.ToString(Sha.ComputeHash(Text.Encoding.UTF8.GetBytes(Argument.Substring(Name.Length).Trim))).Replace("-", "").ToLowerInvariant
+                    End Using
+                    Op.Send("@FILEUPLOAD:" & Visitor.Connection.ToString & vbLf & "/" & Visitor.Site.Domain & "/uploads/" & Hash & "_" & Name)
+                    ChatLine(Visitor, Nothing, Name)
+                    Visitor.Tell("You sent the file " & Name & ".")
+                    WriteLog(Visitor.Name & " sent the file " & Name)
+                Case "/field"
+                    ' The answer is a line of the chat that names the field it answers (ChattingVisitors.UpdateMessage).
+                    If Op Is Nothing OrElse Visitor.AskedField.Length = 0 Then
+                        Visitor.Tell("(No operator has asked you for anything.)")
+                        Exit Sub
+                    End If
+                    Op.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & "<OnDemandField>" & SecurityElement.Escape(Visitor.AskedField) & "</OnDemandField>" & Argument)
+                    ChatLine(Visitor, Nothing, Argument)
+                    WriteLog(Visitor.Name & " answered " & Visitor.AskedField & ": " & Argument)
+                    Visitor.AskedField = ""
+                Case "/survey"
+                    ' name=value; name=value: after a chat, the answers to its post-chat survey, once;
+                    ' otherwise they go with the next chat request as its pre-chat survey.
+                    Dim Ended As clsServerChat = Chats.LastOrDefault(Function(c) c.IP = Visitor.IP AndAlso c.UserName = Visitor.UserName AndAlso c.Site Is Visitor.Site AndAlso c.Ended <> Date.MinValue)
+                    Dim Answers As String = ""
+                    For Each Answer As String In Argument.Split(";"c).Where(Function(a) a.Contains("="))
+                        Answers &= "<field><name>" & SecurityElement.Escape(Answer.Substring(0, Answer.IndexOf("="c)).Trim) & "</name><value>" & SecurityElement.Escape(Answer.Substring(Answer.IndexOf("="c) + 1).Trim) & "</value></field>"
+                    Next
+                    If Answers.Length = 0 OrElse Visitor.ChatUID.Length > 0 Then
+                        Visitor.Tell("(Type /survey name=value; name=value before or after a chat.)")
+                    ElseIf Ended IsNot Nothing AndAlso PostChatSurveyed.Add(Ended.ChatUID) Then
+                        ' Every operator who took part in the chat gets it.
+                        For Each Taker As clsOperatorConnection In Operators.Where(Function(o) Ended.Operators.Contains(o.User))
+                            Taker.Send("@POSTCHATSURVEY:" & SurveyHeader(Visitor, Ended.ChatUID) & vbLf & Answers)
+                        Next
+                        Visitor.Tell("Thank you for your answers.")
+                        WriteLog(Visitor.Name & " answered the post-chat survey")
+                    Else
+                        Visitor.SurveyAnswers = Answers
+                        Visitor.Tell("Your answers go with your next /chat.")
+                    End If
+            End Select
+        End SyncLock
+    End Sub
+
+    ''' <summary>A new chat request carries the visitor's pre-chat survey answers to the chat operators.</summary>
+    Private Sub SendPreChatSurvey(Visitor As clsVisitorConnection)
+        If Visitor.SurveyAnswers.Length = 0 Then Exit Sub
+        SendToChatOperators("@PRECHATSURVEY:" & SurveyHeader(Visitor, Visitor.ChatUID) & vbLf & Visitor.SurveyAnswers, False)
+        Visitor.SurveyAnswers = ""
+        WriteLog(Visitor.Name & "'s chat request carries pre-chat survey answers")
+    End Sub
+
+    ' connection:IP:site:user name:chat (ChattingVisitors.UpdateSurvey reads the chat from the fifth)
+    Private Shared Function SurveyHeader(Visitor As clsVisitorConnection, ChatUID As String) As String
+        Return Visitor.Connection.ToString & ":" & Visitor.IP & ":" & Visitor.Site.SiteKey & ":" & Visitor.UserName & ":" & ChatUID
+    End Function
+
+End Class

@@ -278,6 +278,9 @@ Partial Public Class clsChatServer
                     Answer = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
                         "<ChatSearchCompressedResponse xmlns=""http://www.livechat-vendor.example/webservices/kb/""><ChatSearchCompressedResult>" &
                         System.Security.SecurityElement.Escape(ChatSearch(Request)) & "</ChatSearchCompressedResult></ChatSearchCompressedResponse></soap:Body></soap:Envelope>"
+                ElseIf Head.ToString.StartsWith("GET ") AndAlso WebPage(Head.ToString.Split(" "c)(1), Answer) Then
+                    ' A page of clsChatServer.8.vb
+                    Status = "200 OK"
                 End If
                 Dim Data() As Byte = Text.Encoding.UTF8.GetBytes(Answer)
                 Dim Reply() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & Status & vbCrLf & "Content-Type: text/xml; charset=utf-8" & vbCrLf & "Content-Length: " & Data.Length.ToString & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)

@@ -106,7 +106,7 @@ Partial Public Class clsChatServer
                 Case "@GETSDXML"
                     ' Servers with Version19 send the site detail as XML (dctSites.UpdateFromXML reads the tags in this order).
                     Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
-                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain></Site>")
+                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & Site.MoreXML & "</Site>")
                 Case "@GET"
                     Op.Send("@CV:" & String.Join(Chr(27), Visitors.Select(AddressOf VisitorRecord)))
                     Op.Send("@CHATTING:" & ChatList())
@@ -150,7 +150,7 @@ Partial Public Class clsChatServer
                     SendClientEvent(Op)
                 Case Else
                     ' The other pieces of this class serve the remaining operator jobs.
-                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
+                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor) OrElse OperatorMessage8(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -189,7 +189,7 @@ Partial Public Class clsChatServer
         Op.Send("@RIGHTS:" & User.Rights)
         Op.Send("@STATUS:" & Op.Status.ToString)
         Op.Send("@SITES:" & String.Join(";", Settings.Sites.Select(Function(s) s.SiteKey)) & ";")
-        LoginData2(Op) : LoginData3(Op) : LoginData4(Op)
+        LoginData2(Op) : LoginData3(Op) : LoginData4(Op) : LoginData8(Op)
     End Sub
 
     ''' <summary>An operator's connection has closed: their chats go back to the queue.</summary>

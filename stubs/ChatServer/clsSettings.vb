@@ -10,6 +10,7 @@ Public Class clsServerUser
     Public Rights As String = ""
     ''' <summary>The other values of the user's record, by the names of clsUser.INIData (e.g. Admin=True).</summary>
     Public ReadOnly Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Public PhotoFile As String = ""                 'The image file of the user's photo (setting photo=); "" for none
 
     ''' <summary>Whether the rights flag at Position (from 1, in clsUserRights.Flags order) is on.</summary>
     Public Function HasRight(Position As Integer) As Boolean
@@ -29,6 +30,7 @@ Public Class clsServerSite
     Public SiteKey As String = ""
     Public Name As String = ""
     Public Domain As String = ""
+    Public MoreXML As String = ""                   'More tags of its @SDXML (setting sitexml=)
 End Class
 
 Public Class clsSettings
@@ -74,6 +76,12 @@ Public Class clsSettings
                 Case "site"
                     Settings.Sites.Add(New clsServerSite With {.SiteKey = Parts(0), .Name = Parts(1), .Domain = Parts(2)})
                 Case "canned" : Settings.CannedResponses.Add(Value)
+                Case "photo"
+                    ' user name|image file: the photo is marked assigned ("Y") in the user lists (clsChatServer.8.vb)
+                    Dim PhotoUser As clsServerUser = Settings.Users.First(Function(u) u.UserName.Equals(Parts(0), StringComparison.OrdinalIgnoreCase))
+                    PhotoUser.PhotoFile = Parts(1)
+                    PhotoUser.Values("Photo") = "Y"
+                Case "sitexml" : Settings.Sites.First(Function(s) s.SiteKey = Parts(0)).MoreXML = Value.Substring(Value.IndexOf("|"c) + 1)
                 Case Else
                     Throw New FormatException("Unknown setting: " & Line)
             End Select

@@ -31,6 +31,8 @@ Public Class OutsideServicesTests
             Assert.Equal("bob", Bob.UserName)
             Assert.Equal(Photo, File.ReadAllBytes(Bob.PhotoFilePath))
         Finally
+            ' The photo may come once more (a later user list): it is deleted once no more can come.
+            Server.Disconnect()
             File.Delete(PhotoFile)
         End Try
     End Sub

@@ -26,7 +26,9 @@ Partial Public Class clsChatServer
                 ' user names, tab separated: @USERPHOTO:user name LF the image in Base64 for each with a photo
                 For Each Name As String In Args.Split(ChrW(9))
                     Dim Photo As String = PhotoBase64(Name)
-                    If Photo IsNot Nothing Then Op.Send("@USERPHOTO:" & Name & vbLf & Photo)
+                    If Photo Is Nothing Then Continue For
+                    Op.Send("@USERPHOTO:" & Name & vbLf & Photo)
+                    WriteLog("Photo of " & Name & " sent to " & Op.User.DisplayName)
                 Next
             Case "@BOTFEEDBACK"
                 ' site, chat, source, status, the bot's message, a better one (tab separated): kept with

@@ -272,6 +272,8 @@ Partial Public Class clsChatServer
                     Count += n
                 Loop
                 Dim Request As String = Text.Encoding.UTF8.GetString(Body)
+                ' The OpenId sign-in page (clsChatServer.7.vb) answers its own addresses.
+                If OpenIdPage(Head.ToString, Request, Stream) Then Exit Sub
                 Dim Status As String = "404 Not Found", Answer As String = ""
                 If Head.ToString.StartsWith("POST /CannedResponseService.asmx") AndAlso Request.Contains("<ChatSearchCompressed ") Then
                     Status = "200 OK"

@@ -64,7 +64,7 @@ Partial Public Class clsChatServer
             For Each Listener As TcpListener In Listeners
                 Listener.Stop()
             Next
-            For Each Op As clsOperatorConnection In Operators.ToList
+            For Each Op As clsOperatorConnection In Operators.Concat(Services).ToList
                 Op.Send("@SERVERCLOSING")
                 Op.Close()
             Next
@@ -92,6 +92,10 @@ Partial Public Class clsChatServer
             Dim Args As String = If(Colon < 0, "", Message.Substring(Colon + 1))
             If CMD = "@LOGIN" Then
                 Login(Op, Args)
+                Exit Sub
+            End If
+            If CMD = "@OPENIDCOMPLETE" AndAlso Op.User Is Nothing Then
+                OpenIdComplete(Op, Args)
                 Exit Sub
             End If
             If Op.User Is Nothing Then
@@ -150,7 +154,7 @@ Partial Public Class clsChatServer
                     SendClientEvent(Op)
                 Case Else
                     ' The other pieces of this class serve the remaining operator jobs.
-                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
+                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor) OrElse OperatorMessage7(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -165,10 +169,18 @@ Partial Public Class clsChatServer
         Next
         Dim User As clsServerUser = Settings.Users.FirstOrDefault(Function(u) Values.ContainsKey("user") AndAlso u.UserName.Equals(Values("user"), StringComparison.OrdinalIgnoreCase))
         Dim Refusal As String = ""
-        If Not Values.ContainsKey("kind") OrElse Values("kind") <> "operator" Then
-            Refusal = "This server takes operator logins only."
+        Dim Kind As String = If(Values.ContainsKey("kind"), Values("kind"), "")
+        If Not {"operator", "servicemanager", "service", "localservice"}.Contains(Kind) Then
+            Refusal = "This server does not take logins of the kind """ & Kind & """."
         ElseIf Lines(0).TrimEnd(ChrW(13)) <> Settings.Authentication Then
             Refusal = "The authentication string is not valid."
+        ElseIf Kind.EndsWith("service") Then
+            ' A service or local service logs in with no user name or password (clsChatServer.7.vb).
+            ServiceLogin(Op, Values)
+            Exit Sub
+        ElseIf OpenIdSignIn(Op, User, Values) Then
+            ' The user signs in on the OpenId page instead of with a password (clsChatServer.7.vb).
+            Exit Sub
         ElseIf User Is Nothing OrElse Not Values.ContainsKey("password") OrElse Values("password") <> User.Password Then
             Refusal = "The user name or password is not valid."
         End If
@@ -177,24 +189,32 @@ Partial Public Class clsChatServer
             Op.Send("@LOGINFAILED:" & Refusal)
             Exit Sub
         End If
+        LoginAccepted(Op, User, Values)
+    End Sub
 
+    ' Gives an accepted login its connection number, the login reply and the start-up data. A
+    ' service's connection (clsChatServer.7.vb) is kept apart from the operators and gets no
+    ' operator's start-up data.
+    Private Sub LoginAccepted(Op As clsOperatorConnection, User As clsServerUser, Values As Dictionary(Of String, String))
         LastConnection += 1
         Op.Connection = LastConnection
         Op.User = User
         Op.Status = If(Values.ContainsKey("status"), LeadingNumber(Values("status")), 0)
-        Operators.Add(Op)
+        If Not Services.Contains(Op) Then Operators.Add(Op)
         WriteLog(User.DisplayName & " logged in on connection " & Op.Connection.ToString)
         Op.Send("@LOGINOK" & vbLf & "connection=" & Op.Connection.ToString & vbLf & "build=1" & vbLf & "capabilities=" & Settings.Capabilities &
             If(WebPort > 0, vbLf & "webchartsurl=http://" & Settings.Address & ":" & WebPort.ToString & "/", ""))
         Op.Send("@RIGHTS:" & User.Rights)
         Op.Send("@STATUS:" & Op.Status.ToString)
         Op.Send("@SITES:" & String.Join(";", Settings.Sites.Select(Function(s) s.SiteKey)) & ";")
+        If Services.Contains(Op) Then Exit Sub
         LoginData2(Op) : LoginData3(Op) : LoginData4(Op)
     End Sub
 
     ''' <summary>An operator's connection has closed: their chats go back to the queue.</summary>
     Public Sub OperatorLeft(Op As clsOperatorConnection)
         SyncLock Lock
+            If ServiceLeft(Op) Then Exit Sub
             If Not Operators.Remove(Op) Then Exit Sub
             WriteLog(Op.User.DisplayName & " left (connection " & Op.Connection.ToString & ")")
             OperatorLeft2(Op)

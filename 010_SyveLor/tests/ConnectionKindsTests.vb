@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports Microsoft.Win32
 Imports SyveLor
 Imports WhosOnFirstCore
@@ -41,10 +42,9 @@ Public Class ConnectionKindsTests
         Assert.True(Server.CanSendSuperAdminCommands)
         Visitor.Say("/chat")
         Visitor.ReadUntil("Please wait for an operator.")
-        ' Two status replies (one asked for at login): the second comes after anything the visitor caused.
+        ' Each login asked for the server status too: the third reply comes after anything the visitor caused.
         Assert.True(Server.SuperAdminRequestServerStatus())
-        WaitFor("ServerStatusReceived")
-        WaitFor("ServerStatusReceived")
+        Assert.True(SpinWait.SpinUntil(Function() SeenSoFar("ServerStatusReceived").Count = 3, 10000))
         Assert.Empty(SeenSoFar("VisitorUpdated"))
         Assert.Empty(SeenSoFar("ChatRequest"))
     End Sub

@@ -59,6 +59,8 @@ Public Class ConnectionKindsTests
             Key.SetValue("ChatBind", "127.0.0.1")
             Key.SetValue("RootPath", LocalFolder)
             Key.SetValue("DDFPath", LocalFolder & IO.Path.DirectorySeparatorChar)
+            ' Mono would write the values out seconds later, maybe once Dispose has removed the folder.
+            Key.Flush()
         End Using
         IO.File.WriteAllText(IO.Path.Combine(LocalFolder, "WOServer.exe"), "")
         ' The settings file, as the local server saves it, gives the port and authentication string.

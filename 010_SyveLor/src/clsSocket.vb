@@ -46,8 +46,9 @@ Namespace SyveLor
 '''       IsLoggedIn is set and OnLoginSuccess raised. The server then sends the start-up data
 '''       (@NAMEDUSER, @RIGHTS, @SITES ...) as ordinary messages.
 '''   @LOGINFAILED:{reason}: ConnectionFailed and ConnectionFailedReason are set and
-'''       OnError(reason) is raised. The connection stays open: SendLogin may try again (e.g.
-'''       after a new password), or Disconnect ends it.
+'''       OnError(reason) is raised. The server may then close the connection (stubs/ChatServer
+'''       does after a refused @LOGIN, not after a refused @OPENIDCOMPLETE); while it is open,
+'''       SendLogin may try again (e.g. after a new password), or Disconnect ends it.
 '''   @OPENIDON: the server asks for an OpenId sign-in instead of the password (state Started).
 '''       It then sends @OPENIDAUTH:{sign-in page URL}; once the user has signed in there, the
 '''       program calls OpenIdComplete({the URL the page ended on}), which sends

@@ -228,7 +228,7 @@ Partial Public Class clsChatServer
 
     ' @PREVCHAT: site:chat LF the chat in the form of clsChat.ChatData: the header (site:ip:user
     ' name, visitor, operators, start, left message email and text, end), then after Esc the lines
-    ' (time, speaker, text; CR between), and empty surveys and wrap-up.
+    ' (time, speaker, text; CR between), empty surveys, and the wrap-up and tags (clsChatServer.6.vb).
     Private Shared Function PreviousChatLines(Chat As clsServerChat) As String
         Return "@PREVCHAT:" & Chat.Site.SiteKey & ":" & Chat.ChatUID & vbLf &
             String.Join(vbTab, {Chat.Site.SiteKey & ":" & Chat.IP & ":" & Chat.UserName, Chat.VisitorName, String.Join(",", Chat.Operators.Select(Function(u) u.DisplayName)),
@@ -272,12 +272,17 @@ Partial Public Class clsChatServer
                     Count += n
                 Loop
                 Dim Request As String = Text.Encoding.UTF8.GetString(Body)
+                ' The OpenId sign-in page (clsChatServer.7.vb) answers its own addresses.
+                If OpenIdPage(Head.ToString, Request, Stream) Then Exit Sub
                 Dim Status As String = "404 Not Found", Answer As String = ""
                 If Head.ToString.StartsWith("POST /CannedResponseService.asmx") AndAlso Request.Contains("<ChatSearchCompressed ") Then
                     Status = "200 OK"
                     Answer = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
                         "<ChatSearchCompressedResponse xmlns=""http://www.livechat-vendor.example/webservices/kb/""><ChatSearchCompressedResult>" &
                         System.Security.SecurityElement.Escape(ChatSearch(Request)) & "</ChatSearchCompressedResult></ChatSearchCompressedResponse></soap:Body></soap:Envelope>"
+                ElseIf Head.ToString.StartsWith("GET ") AndAlso WebPage(Head.ToString.Split(" "c)(1), Answer) Then
+                    ' A page of clsChatServer.8.vb
+                    Status = "200 OK"
                 ElseIf Head.ToString.StartsWith("POST /psltranslationservices.asmx", StringComparison.OrdinalIgnoreCase) AndAlso Request.Contains("<Translate ") Then
                     Status = "200 OK" : Answer = TranslateAnswer(Request)
                 End If

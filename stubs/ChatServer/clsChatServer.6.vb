@@ -223,11 +223,20 @@ Partial Public Class clsChatServer
         Fields(25) = String.Concat(Site.ProspectTypes.Select(Function(p) p & Chr(27)))
     End Sub
 
-    ' The same in @SDXML, after the domain (dctSites.UpdateFromXML reads on in this order).
+    ' The tags of @SDXML from Translation on, in the order dctSites.UpdateFromXML reads them.
+    Private Shared ReadOnly SiteXMLOrder() As String = {"Translation", "OnDemandFields", "RemoteControl", "RemoteUser", "RemotePassword", "VideoChat", "VideoChatUser",
+        "VideoChatPassword", "VDCustom", "VDCustomURL", "VDCustomTitle", "Invites", "ProspectTypes", "Alerts", "WrapUpSettings", "TranscriptTemplate", "CRM", "Braintree",
+        "Upscope", "MitelCollab", "Tags", "MaxReached"}
+
+    ' The same in @SDXML after the domain, each in its place among the site's sitexml tags (the
+    ' client reads them in order and skips a tag that comes too early).
     Private Shared Function SiteXML6(Site As clsServerSite) As String
         Dim E = Function(Text As String) Security.SecurityElement.Escape(Text)
-        Return If(Site.TranslationLanguage.Length > 0, "<Translation>Y</Translation><TranslationUser>" & E(Site.TranslationUser) & "</TranslationUser><TranslationPassword>" & E(Site.TranslationPassword) & "</TranslationPassword>", "") &
-            If(Site.ProspectTypes.Length > 0, "<ProspectTypes>" & String.Concat(Site.ProspectTypes.Select(Function(p) "<Name>" & E(p) & "</Name>")) & "</ProspectTypes>", "")
+        Dim Before = Function(Tag As String, XML As String) SiteXMLOrder.Skip(Array.IndexOf(SiteXMLOrder, Tag) + 1).Select(Function(t) XML.IndexOf("<" & t & ">")).Where(Function(i) i >= 0).DefaultIfEmpty(XML.Length).Min
+        Dim Result As String = Site.MoreXML
+        If Site.ProspectTypes.Length > 0 Then Result = Result.Insert(Before("ProspectTypes", Result), "<ProspectTypes>" & String.Concat(Site.ProspectTypes.Select(Function(p) "<Name>" & E(p) & "</Name>")) & "</ProspectTypes>")
+        If Site.TranslationLanguage.Length > 0 Then Result = Result.Insert(Before("Translation", Result), "<Translation>Y</Translation><TranslationUser>" & E(Site.TranslationUser) & "</TranslationUser><TranslationPassword>" & E(Site.TranslationPassword) & "</TranslationPassword>")
+        Return Result
     End Function
 
 #End Region

@@ -110,7 +110,7 @@ Partial Public Class clsChatServer
                 Case "@GETSDXML"
                     ' Servers with Version19 send the site detail as XML (dctSites.UpdateFromXML reads the tags in this order).
                     Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
-                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & SiteXML6(Site) & Site.MoreXML & "</Site>")
+                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & SiteXML6(Site) & "</Site>")
                 Case "@GET"
                     Op.Send("@CV:" & String.Join(Chr(27), Visitors.Select(AddressOf VisitorRecord)))
                     Op.Send("@CHATTING:" & ChatList())

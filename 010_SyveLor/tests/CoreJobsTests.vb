@@ -27,6 +27,8 @@ Public Class CoreJobsTests
         Assert.Equal("The user name or password is not valid.", WaitFor("UserErrorMessageReceived"))
         Assert.True(Server.ConnectionFailed)
         Assert.Equal("The user name or password is not valid.", Server.ConnectionFailedReason)
+        ' The server closes a refused login's connection.
+        WaitFor("Disconnected")
         Assert.Empty(SeenSoFar("Connected"))
     End Sub
 

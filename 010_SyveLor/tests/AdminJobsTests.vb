@@ -37,7 +37,7 @@ Public Class AdminJobsTests
     End Function
 
     ' Another operator's clsServer, logged in and past its start-up.
-    Private Function OtherOperator(UserName As String, Password As String, Optional Messages As Concurrent.ConcurrentQueue(Of String) = Nothing) As clsServer
+    Private Shadows Function OtherOperator(UserName As String, Password As String, Optional Messages As Concurrent.ConcurrentQueue(Of String) = Nothing) As clsServer
         Dim Other As New clsServer With {.UseSynchronizationContext = False}
         Dim Started As New ManualResetEvent(False)
         AddHandler Other.AllSitesUpdated, Sub() Started.Set()

@@ -18,6 +18,7 @@ Public MustInherit Class StandInServer
     Private ReadOnly Events As New BlockingCollection(Of KeyValuePair(Of String, Object))
     Private ReadOnly Seen As New List(Of KeyValuePair(Of String, Object))
     Private ReadOnly Visitors As New List(Of TestVisitor)
+    Private ReadOnly Others As New List(Of clsServer)
     Private LoggedInAs As StandIn.clsServerUser
 
     Protected Sub New(ParamArray MoreSettings As String())
@@ -126,9 +127,27 @@ Public MustInherit Class StandInServer
         Return Chatter
     End Function
 
+    ' Another operator's clsServer, logged in once the stand-in sends it visitor and chat events;
+    ' disconnected with the test.
+    Protected Function OtherOperator(UserName As String, Password As String) As clsServer
+        Dim Other As New clsServer With {.UseSynchronizationContext = False}
+        Others.Add(Other)
+        WatchOther(Other, UserName)
+        Assert.True(Other.Connect("localhost:" & ChatServer.TcpPort.ToString, "demo", UserName, Password, UserName))
+        Assert.True(SpinWait.SpinUntil(Function() HasOperator(UserName, Function(o) o.ChatEvents AndAlso o.VisitorEvents), 10000))
+        Return Other
+    End Function
+
+    ' A test class that records another operator's events adds its handlers here, before it connects.
+    Protected Overridable Sub WatchOther(Other As clsServer, UserName As String)
+    End Sub
+
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         For Each Visitor As TestVisitor In Visitors
             Visitor.Dispose()
+        Next
+        For Each Other As clsServer In Others
+            Other.Disconnect()
         Next
         Server.Disconnect()
         ChatServer.Stop()

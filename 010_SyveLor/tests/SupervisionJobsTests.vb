@@ -9,8 +9,6 @@ Imports SyveLor
 Public Class SupervisionJobsTests
     Inherits StandInServer
 
-    Private ReadOnly Others As New List(Of clsServer)
-
     Public Sub New()
         MyBase.New("capabilities=Version18,Version19", "user=sue|watch|Sue King|Sales|NYYNNNNNYNNN|Supervisor=True;SkillsList=7", "skill=7|0|Refunds||refund|", "user=root|admin|Root Admin|IT|YYNNNNNNNNNN")
         Watch(Server, "")
@@ -46,15 +44,10 @@ Public Class SupervisionJobsTests
         Return Found(0)
     End Function
 
-    ' Another operator, logged in and sent the chat events, whose events are recorded after "user name.".
-    Private Function OtherOperator(UserName As String, Password As String) As clsServer
-        Dim Other As New clsServer With {.UseSynchronizationContext = False}
-        Others.Add(Other)
+    ' Another operator's events are recorded after "user name.".
+    Protected Overrides Sub WatchOther(Other As clsServer, UserName As String)
         Watch(Other, UserName & ".")
-        Assert.True(Other.Connect("localhost:" & ChatServer.TcpPort.ToString, "demo", UserName, Password, UserName))
-        Assert.True(SpinWait.SpinUntil(Function() HasOperator(UserName, Function(o) o.ChatEvents), 10000))
-        Return Other
-    End Function
+    End Sub
 
     ' The chat as Other's list has it, once it shows an operator holding it (or none, when Held is False).
     Private Shared Function ChatOf(Other As clsServer, Chatter As clsChattingVisitor, Optional Held As Boolean = True) As clsChattingVisitor
@@ -254,13 +247,6 @@ Public Class SupervisionJobsTests
         Assert.False(Server.SuperAdminRequestLog())
         Assert.Equal("", Server.SuperAdminSendCustomCommandAndWait("@GETGLOBAL"))
         Assert.Empty(SeenSoFar("ServerStatusReceived"))
-    End Sub
-
-    Public Overrides Sub Dispose()
-        For Each Other As clsServer In Others
-            Other.Disconnect()
-        Next
-        MyBase.Dispose()
     End Sub
 
 End Class

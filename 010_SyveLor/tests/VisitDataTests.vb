@@ -11,7 +11,6 @@ Public Class VisitDataTests
     Inherits StandInServer
 
     Private Shared ReadOnly GeoIPFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "VisitDataTests_" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly Others As New List(Of clsServer)
 
     Public Sub New()
         MyBase.New("capabilities=Version18,Version19,Translate", "webport=0", "user=sue|watch|Sue King|Sales|NYNNNNNNYNNN", "geoipdatabase=" & GeoIPFolder,
@@ -23,14 +22,6 @@ Public Class VisitDataTests
     Private Shared Sub Eventually(Condition As Func(Of Boolean))
         Assert.True(SpinWait.SpinUntil(Condition, 10000))
     End Sub
-
-    Private Function OtherOperator(UserName As String, Password As String) As clsServer
-        Dim Other As New clsServer With {.UseSynchronizationContext = False}
-        Others.Add(Other)
-        Assert.True(Other.Connect("localhost:" & ChatServer.TcpPort.ToString, "demo", UserName, Password, UserName))
-        Assert.True(SpinWait.SpinUntil(Function() HasOperator(UserName, Function(o) o.ChatEvents AndAlso o.VisitorEvents), 10000))
-        Return Other
-    End Function
 
     <Fact>
     Public Sub A_prospect_shows_in_every_operators_copy_and_a_blocked_visitor_is_sent_away_and_refused()
@@ -213,9 +204,6 @@ Public Class VisitDataTests
     End Sub
 
     Public Overrides Sub Dispose()
-        For Each Other As clsServer In Others
-            Other.Disconnect()
-        Next
         MyBase.Dispose()
         If IO.Directory.Exists(GeoIPFolder) Then IO.Directory.Delete(GeoIPFolder, True)
     End Sub

@@ -68,7 +68,7 @@ Partial Public Class clsChatServer
             Case "@GETCHATVISIT"
                 ' site:ip:user name:chat: the visit of a chat going on or over
                 Dim ChatUID As String = Args.Substring(Args.LastIndexOf(":"c) + 1)
-                Dim Chat As clsServerChat = Chats.FirstOrDefault(Function(c) c.ChatUID = ChatUID)
+                Dim Chat As clsServerChat = KeptChat(ChatUID)
                 Dim Live As clsVisitorConnection = Visitors.FirstOrDefault(Function(v) v.ChatUID = ChatUID)
                 If Chat IsNot Nothing Then Op.Send("@VISITDETAILCHAT:" & Args & vbLf & If(Live IsNot Nothing, VisitDetail(Live), Chat.VisitDetail))
             Case "@DELETECHATS"
@@ -88,7 +88,7 @@ Partial Public Class clsChatServer
             Case "@SENDTRANSCRIPT"
                 ' site, chat, to, from, subject, SMS (Y/N), message; tab separated
                 Dim Fields() As String = (Args & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab).Split(ChrW(9))
-                Dim Chat As clsServerChat = Chats.FirstOrDefault(Function(c) c.ChatUID = Fields(1))
+                Dim Chat As clsServerChat = KeptChat(Fields(1))
                 If Chat Is Nothing OrElse Fields(2).Length = 0 Then Return True
                 Dim Body As New Text.StringBuilder(If(Fields(6).Length > 0, Fields(6) & vbCrLf & vbCrLf, ""))
                 For Each Line As String In Chat.Lines

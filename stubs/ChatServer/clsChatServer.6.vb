@@ -138,7 +138,7 @@ Partial Public Class clsChatServer
     Private Sub Reopen(Visitor As clsVisitorConnection, Op As clsOperatorConnection)
         Visitor.ChatUID = SoftClosed(Visitor)
         SoftClosed.Remove(Visitor)
-        Dim Chat As clsServerChat = Chats.LastOrDefault(Function(c) c.ChatUID = Visitor.ChatUID)
+        Dim Chat As clsServerChat = KeptChat(Visitor.ChatUID)
         If Chat IsNot Nothing Then Chat.Ended = Date.MinValue
         Visitor.LastVisitorLine = Now
         SendChatList()

@@ -440,9 +440,9 @@ Public Class clsSite
     End Function
 
     ''' <summary>
-    ''' Bit n-1 of the mask selects ProspectTypes(n-1), and only entries below the last index of the
-    ''' list are printed. With four types, a mask of 5 (bits 0 and 2) gives "[first] [third]". Zero
-    ''' gives an empty string.
+    ''' Bit n-1 of the mask selects ProspectTypes(n-1); bits past the end of the list are ignored.
+    ''' With four types, a mask of 5 (bits 0 and 2) gives "[first] [third]". Zero gives an empty
+    ''' string.
     ''' </summary>
     Public Function ProspectTypeHeadings(ByVal ProspectTypesNumber As Integer) As String
         Try
@@ -452,7 +452,7 @@ Public Class clsSite
                 For intCount = 1 To 32
                     Dim intValue As Long = CLng(2 ^ (intCount - 1))
                     If intValue = (intValue And ProspectTypesNumber) Then
-                        If intCount <= ProspectTypes.Count - 1 Then strText += "[" & ProspectTypes(intCount - 1) & "] "
+                        If intCount <= ProspectTypes.Count Then strText += "[" & ProspectTypes(intCount - 1) & "] "
                     End If
                 Next
             End If

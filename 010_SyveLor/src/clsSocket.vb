@@ -31,7 +31,7 @@ Namespace SyveLor
 ''' - Client:  @LOGIN:{authentication string} LF then one "name=value" line each (LF between):
 '''     kind=operator | service | servicemanager | localservice
 '''     user={user name}  password={password}  name={display name}  department={department}
-'''     service={service name}  platform={client platform}  status={status at login, a number}
+'''     service={a service's name, else empty}  platform={client platform}  status={status at login, a number}
 '''   kind is localservice when LocalServiceConnection is set, else service when
 '''   ServiceConnection is, else servicemanager when ServiceManagerConnection is, else operator.
 '''   Every line is always sent; a value is sent as it is and holds no LF.
@@ -257,11 +257,11 @@ Public Class clsSocket
 
     ''' <summary>Sends the @LOGIN message from the current settings.</summary>
     Public Function SendLogin() As Boolean
-        Dim Kind As String = "operator"
+        Dim Kind As String = "operator", ServiceName As String = ""
         If LocalServiceConnection Then
-            Kind = "localservice"
+            Kind = "localservice" : ServiceName = LocalServiceName
         ElseIf ServiceConnection Then
-            Kind = "service"
+            Kind = "service" : ServiceName = MyServer.MyConnectedUser.MyName
         ElseIf ServiceManagerConnection Then
             Kind = "servicemanager"
         End If
@@ -271,7 +271,7 @@ Public Class clsSocket
                     "password=" & UserPassword & vbLf &
                     "name=" & UserDisplayName & vbLf &
                     "department=" & UserDepartment & vbLf &
-                    "service=" & LocalServiceName & vbLf &
+                    "service=" & ServiceName & vbLf &
                     "platform=" & ClientPlatform & vbLf &
                     "status=" & ClientSetStatusAtLogin.ToString)
     End Function

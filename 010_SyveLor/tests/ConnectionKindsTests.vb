@@ -39,6 +39,7 @@ Public Class ConnectionKindsTests
         WaitFor("Disconnected")
 
         Assert.True(Server.ConnectAsService("Reports", True))
+        Assert.Equal("Reports", ChatServer.Services.Single.User.DisplayName)
         Assert.True(Server.CanSendSuperAdminCommands)
         Visitor.Say("/chat")
         Visitor.ReadUntil("Please wait for an operator.")

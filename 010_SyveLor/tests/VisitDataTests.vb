@@ -32,6 +32,9 @@ Public Class VisitDataTests
         Server.MarkAsProspect(Mine, 0)
         Eventually(Function() Mine.Prospect AndAlso Mine.ProspectHeadings = "[Buyer]")
         Eventually(Function() Bob.Sites("1").Visitors.Item(Mine.GridKey)?.ProspectHeadings = "[Buyer]")
+        ' The site's last prospect type is named too.
+        Server.MarkAsProspect(Mine, 1)
+        Eventually(Function() Mine.ProspectHeadings = "[Buyer] [Returning]")
 
         Dim Chatter As clsChattingVisitor = AcceptedChat(Dee)
         Assert.True(Server.BlockVisitor(Chatter))

@@ -16,7 +16,7 @@ Imports System.Text.RegularExpressions
 
 Partial Public Class clsChatServer
 
-    Private ReadOnly Services As New List(Of clsOperatorConnection)     'Logged-in service and local-service connections
+    Public ReadOnly Services As New List(Of clsOperatorConnection)     'Logged-in service and local-service connections
     ' The OpenId sign-ins under way, by the state their page's address names.
     Private ReadOnly OpenIdSignIns As New Dictionary(Of String, clsOpenIdSignIn)
     Private ReadOnly OpenIdConnections As New HashSet(Of clsOperatorConnection)   'Told @OPENIDON and not logged in since
@@ -31,7 +31,7 @@ Partial Public Class clsChatServer
 #Region "Services"
 
     ' @LOGIN of kind service or localservice: clsSocket sends no user, only the service's name
-    ' (service=, empty for a service).
+    ' (service=).
     Private Sub ServiceLogin(Op As clsOperatorConnection, Values As Dictionary(Of String, String))
         Dim Name As String = Value(Values, "service")
         Services.Add(Op)

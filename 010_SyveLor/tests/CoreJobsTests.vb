@@ -90,6 +90,19 @@ Public Class CoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub A_chat_asked_for_while_the_client_starts_up_is_in_its_chat_list_when_offered()
+        ' Carol asks once the visitor list is in, which the handler holds the client at, and so
+        ' before the client turns chat events on.
+        AddHandler Server.VisitorInitialListUpdated, Sub()
+                                                         NewVisitor("shop.example", "Carol").Say("/chat")
+                                                         WaitForList(Function() ChatServer.Visitors, Function(v) v.Length = 1 AndAlso v(0).ChatUID.Length > 0)
+                                                     End Sub
+        AddHandler Server.ChatRequest, Sub(x, Request) Record("Offered", Server.ChattingVisitors.ChattingVisitorFromConnection(Request.Connection))
+        LogIn()
+        Assert.Equal("Carol", CType(WaitFor("Offered"), clsChattingVisitor).VisitorName)
+    End Sub
+
+    <Fact>
     Public Sub An_accepted_chat_carries_lines_and_typing_both_ways()
         LogIn()
         Dim Carol As TestVisitor = NewVisitor("shop.example", "Carol")

@@ -17,6 +17,7 @@ Public Class OutsideServicesTests
                    "sitexml=1|<RemoteControl>Y</RemoteControl><RemoteUser>shop</RemoteUser><RemotePassword>pw</RemotePassword><CRM><Enabled>Y</Enabled><Chat><ShowClientButton>Y</ShowClientButton></Chat></CRM>")
         AddHandler Server.UserUpdated, Sub(x, User) Record("UserUpdated", User)
         AddHandler Server.BotFeedback, Sub(x, Feedback) Record("BotFeedback", Feedback)
+        AddHandler Server.DocumentUploaded, Sub(x, Document) Record("DocumentUploaded", Document)
     End Sub
 
     Private Shared ReadOnly Photo As Byte() = File.ReadAllBytes(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "photo.jpg"))
@@ -78,6 +79,37 @@ Public Class OutsideServicesTests
 
         Assert.Equal("", Server.GetHTTP(Page.Replace("bob", "ann")))
         Assert.False(Server.DownloadFile(Page.Replace("operatorimage", "nosuch"), New MemoryStream))
+    End Sub
+
+    <Fact>
+    Public Sub A_file_the_operator_uploads_is_at_the_address_the_visitor_is_given_and_a_visitors_file_can_be_fetched()
+        LogIn()
+        Dim Carol As TestVisitor = NewVisitor("shop.example", "Carol")
+        Dim Chatter As clsChattingVisitor = AcceptedChat(Carol)
+        Dim Upload As String = Path.Combine(Path.GetTempPath, "menu " & Guid.NewGuid.ToString("N") & ".txt")
+        File.WriteAllText(Upload, "Tea 2.50")
+        Try
+            Assert.True(Server.UploadFile(Chatter, Upload.Replace("/", "\")))
+            Assert.True(Server.SendFile(Chatter, Path.GetFileName(Upload)))
+        Finally
+            File.Delete(Upload)
+        End Try
+        Dim Address As String = Chatter.Chat.ChatLines.ToArray.Last(Function(l) l.IsLink).FileURL
+        Assert.StartsWith("http://127.0.0.1:" & ChatServer.WebPort.ToString & "/shop.example/menu ", Address)
+        Carol.ReadUntil(" at " & Address)
+        Assert.Equal("Tea 2.50", Server.GetHTTP(Address))
+        Assert.Equal("", Server.GetHTTP(Address.Replace("menu", "none")))
+
+        Carol.Say("/file receipt.txt Paid 12.50")
+        ' The upload's new list of files was told as DocumentUploaded with no file.
+        Dim Sent As clsUserUploadedFile
+        Do
+            Sent = CType(WaitFor("DocumentUploaded"), clsUserUploadedFile)
+        Loop While Sent Is Nothing
+        Carol.ReadUntil("It is at " & Sent.URL)
+        Dim Downloaded As New MemoryStream
+        Assert.True(Server.DownloadFile(Sent.URL, Downloaded))
+        Assert.Equal("Paid 12.50", Text.Encoding.UTF8.GetString(Downloaded.ToArray))
     End Sub
 
     <Fact>

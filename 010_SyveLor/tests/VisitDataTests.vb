@@ -65,6 +65,13 @@ Public Class VisitDataTests
         Again = CType(WaitFor("ChatAccepted"), clsChattingVisitor)
         Assert.True(Server.RecoverChat(Again, True))
         Assert.Equal("That chat can't be recovered: its visitor has gone or is in another chat.", WaitFor("UserMessageReceived"))
+        ' A line of the visitor opens it again, and the operator who takes it gets that line.
+        Assert.True(Server.SoftCloseChat(Again))
+        WaitFor("ChattingVisitorRemoved")
+        Dee.Say("One more thing")
+        Again = Server.ChattingVisitors.ChattingVisitorFromConnection(CType(WaitFor("ChatRequest"), clsEventChatRequest).Connection)
+        Assert.True(Server.StartChat(Again))
+        Assert.Equal("One more thing", WaitFor("ChatLineReceived"))
 
         Assert.False(Server.SendChatWrapUp(Again))
         Again.Chat.WrapUp.Done = True
@@ -158,11 +165,15 @@ Public Class VisitDataTests
         Carol.ReadUntil("Please wait")
         Carol.Dispose()
         NewVisitor("shop.example", "Dan").Say("/page /pricing")
-        WaitForList(Function() ChatServer.Visitors, Function(v) v.Length = 1 AndAlso v(0).Pages.Count = 2)
+        Dim Dan = WaitForList(Function() ChatServer.Visitors, Function(v) v.Length = 1 AndAlso v(0).Pages.Count = 2).Single
+        ' Bob invites Dan.
+        Dim Bob As clsServer = OtherOperator("bob", "letmein")
+        Assert.True(Bob.SendInvite(Bob.Sites("1").Visitors.Item(Dan.GridKey)))
+        Eventually(Function() Dan.Invited)
         LogIn()
         Dim Site As clsSite = Server.Sites("1")
         Eventually(Function() Site.TotalsToday.NoPageViews = 3)
-        Assert.Equal({2, 1, 1, 3}, {Site.TotalsToday.NoVisitorsToday, Site.TotalsToday.NoChatRequests, Site.TotalsToday.NoChatsMissed, Site.TotalsToday.NoPageViews})
+        Assert.Equal({2, 1, 1, 1, 3}, {Site.TotalsToday.NoVisitorsToday, Site.TotalsToday.NoChatInvites, Site.TotalsToday.NoChatRequests, Site.TotalsToday.NoChatsMissed, Site.TotalsToday.NoPageViews})
 
         Dim Visit As New clsVisitList With {.IP = "127.0.0.1", .UserName = "v1", .VisitNumber = 1}
         Site.VisitLists.Add(New clsVisitListForDate With {.ForSite = Site})

@@ -71,7 +71,7 @@ Partial Public Class clsChatServer
                     Monitors.Remove(Visitor.ChatUID)
                     Visitor.ChatOperator = Op
                     ChatJoined(Visitor, Op)
-                    Op.Send("@CHATACCEPTED:" & Visitor.ChatUID & "::")
+                    Op.Send(ChatAcceptedMessage(Visitor))
                     SendChatList()
                     Visitor.Tell(Op.User.DisplayName & " has joined the chat.")
                     WriteLog(Op.User.DisplayName & " took over the chat of " & Visitor.Name)

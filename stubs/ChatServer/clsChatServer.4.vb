@@ -19,8 +19,9 @@ Partial Public Class clsChatServer
     Private ReadOnly UserGroups As New List(Of Dictionary(Of String, String))
     Private ReadOnly WorkPeriods As New List(Of Dictionary(Of String, String))
     ' The files operators uploaded (@UPLOAD), as @UPLOADEDFILES lists them: name, hashed name, URL
-    ' (empty: no web server serves them here), dated, last accessed, size, user, visitor name, by a
-    ' visitor, pinned. The hashed name is the SHA-1 of the contents, "_" and the name.
+    ' (empty: the chats' addresses on the web port give it, clsChatServer.5.vb), dated, last
+    ' accessed, size, user, visitor name, by a visitor, pinned. The hashed name is the SHA-1 of the
+    ' contents, "_" and the name.
     Private ReadOnly UploadedFiles As New List(Of String())
 
     ' The fields of the records, by the names that clsUser/clsUserGroup/clsWorkPeriod.INIData write:
@@ -163,6 +164,7 @@ Partial Public Class clsChatServer
                     Hashed = BitConverter.ToString(Sha.ComputeHash(Contents)).Replace("-", "").ToLowerInvariant & "_" & Name
                 End Using
                 UploadedFiles.RemoveAll(Function(f) f(1) = Hashed)
+                KeepUpload(Header.Substring(0, Math.Max(0, Header.IndexOf(":"c))), Name, Contents)
                 UploadedFiles.Add({Name, Hashed, "", Now.ToString("yyyy-MM-dd HH:mm:ss"), Now.ToString("yyyy-MM-dd HH:mm:ss"), Contents.Length.ToString, U.UserName, "", "N", "N"})
                 Op.Send("@UPLOADED:" & Header.Substring(0, Header.IndexOf(":"c) + 1) & Name)
                 SendUploadedFiles(Op)
@@ -274,7 +276,7 @@ Partial Public Class clsChatServer
                 Dim Request As String = Text.Encoding.UTF8.GetString(Body)
                 ' The OpenId sign-in page (clsChatServer.7.vb) answers its own addresses.
                 If OpenIdPage(Head.ToString, Request, Stream) Then Exit Sub
-                Dim Status As String = "404 Not Found", Answer As String = ""
+                Dim Status As String = "404 Not Found", Answer As String = "", Data() As Byte = Nothing
                 If Head.ToString.StartsWith("POST /CannedResponseService.asmx") AndAlso Request.Contains("<ChatSearchCompressed ") Then
                     Status = "200 OK"
                     Answer = "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" &
@@ -285,9 +287,13 @@ Partial Public Class clsChatServer
                     Status = "200 OK"
                 ElseIf Head.ToString.StartsWith("POST /psltranslationservices.asmx", StringComparison.OrdinalIgnoreCase) AndAlso Request.Contains("<Translate ") Then
                     Status = "200 OK" : Answer = TranslateAnswer(Request)
+                ElseIf Head.ToString.StartsWith("GET ") AndAlso KeptFile(Head.ToString.Split(" "c)(1), Data) Then
+                    ' A file sent in a chat (clsChatServer.5.vb)
+                    Status = "200 OK"
                 End If
-                Dim Data() As Byte = Text.Encoding.UTF8.GetBytes(Answer)
-                Dim Reply() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & Status & vbCrLf & "Content-Type: text/xml; charset=utf-8" & vbCrLf & "Content-Length: " & Data.Length.ToString & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                Dim ContentType As String = If(Data Is Nothing, "text/xml; charset=utf-8", "application/octet-stream")
+                If Data Is Nothing Then Data = Text.Encoding.UTF8.GetBytes(Answer)
+                Dim Reply() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & Status & vbCrLf & "Content-Type: " & ContentType & vbCrLf & "Content-Length: " & Data.Length.ToString & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 Stream.Write(Reply, 0, Reply.Length)
                 Stream.Write(Data, 0, Data.Length)
             End Using

@@ -1,8 +1,9 @@
 ' Stand-in chat server (see clsChatServer.vb): the operator's actions on a visitor of invitations,
 ' links and files, field requests, surveys and the preview of what the visitor types. The visitor
 ' sees each on their plain-text connection and answers with /file, /field, /survey and
-' /typing <text>. No web server keeps the visitors' files here: a file is named by its path
-' "/<domain>/uploads/<hash>_<name>", as clsServer reads an upload without an address.
+' /typing <text>. The files sent in chats are kept in memory and served on the web port, where the
+' client looks for them: an operator's upload at "/<domain>/<name>", a visitor's file at
+' "/<domain>/uploads/<hash>_<name>".
 Imports System.Security
 Imports System.Text.RegularExpressions
 
@@ -10,6 +11,8 @@ Partial Public Class clsChatServer
 
     ' The ended chats whose post-chat survey is answered (one answer each).
     Private ReadOnly PostChatSurveyed As New HashSet(Of String)
+    ' The files sent in chats, by their path on the web port.
+    Private ReadOnly KeptFiles As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
     Private Function OperatorMessage5(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
@@ -32,6 +35,8 @@ Partial Public Class clsChatServer
                 ' connection TAB file name TAB address
                 If Not Mine Then Return True
                 Dim Rest() As String = Args.Substring(Visitor.Connection.ToString.Length + 1).Split(CChar(vbTab))
+                ' A file without an address is one the operator uploaded: the visitor is told where it is.
+                If CMD = "@DOWNLOAD" AndAlso WebPort > 0 Then Rest = {Rest(0), FileAddress(Visitor.Site, Rest(0))}
                 Visitor.Tell(Op.User.DisplayName & If(CMD = "@LINKTO", " sent a link: ", " sent you the file ") & String.Join(" at ", Rest))
                 ChatLine(Visitor, Op, Rest(0))
                 ChatLineSaid(Visitor, Op, Rest(0))
@@ -76,20 +81,24 @@ Partial Public Class clsChatServer
                     ' The text typed so far: @PREVIEW:connection LF text (ChattingVisitors.UpdatePreview)
                     If Op IsNot Nothing AndAlso Argument.Length > 0 Then Op.Send("@PREVIEW:" & Visitor.Connection.ToString & vbLf & Argument)
                 Case "/file"
-                    ' @FILEUPLOAD:connection LF the file's path (ChattingVisitors.UpdateFileUpload and
-                    ' Globals.DocumentGetInfoAfterVisitorUpload read the name after the hash and "_")
+                    ' @FILEUPLOAD:connection LF the file's path, or with a web port its name TAB its
+                    ' address (ChattingVisitors.UpdateFileUpload and Globals.DocumentGetInfoAfterVisitorUpload
+                    ' read the name after the hash and "_" from a path)
                     Dim Name As String = Clean(Argument.Split(" "c)(0))
                     If Op Is Nothing OrElse Name.Length = 0 Then
                         Visitor.Tell("(Type /file <file name> <its text> in a chat with an operator.)")
                         Exit Sub
                     End If
                     Dim Hash As String
+                    Dim Contents() As Byte = Text.Encoding.UTF8.GetBytes(Argument.Substring(Name.Length).Trim)
                     Using Sha As Cryptography.SHA1 = Cryptography.SHA1.Create
-                        Hash = BitConverter.ToString(Sha.ComputeHash(Text.Encoding.UTF8.GetBytes(Argument.Substring(Name.Length).Trim))).Replace("-", "").ToLowerInvariant
+                        Hash = BitConverter.ToString(Sha.ComputeHash(Contents)).Replace("-", "").ToLowerInvariant
                     End Using
-                    Op.Send("@FILEUPLOAD:" & Visitor.Connection.ToString & vbLf & "/" & Visitor.Site.Domain & "/uploads/" & Hash & "_" & Name)
+                    Dim Path As String = "uploads/" & Hash & "_" & Name
+                    KeptFiles("/" & Visitor.Site.Domain & "/" & Path) = Contents
+                    Op.Send("@FILEUPLOAD:" & Visitor.Connection.ToString & vbLf & If(WebPort > 0, Name & vbTab & FileAddress(Visitor.Site, Path), "/" & Visitor.Site.Domain & "/" & Path))
                     ChatLine(Visitor, Nothing, Name)
-                    Visitor.Tell("You sent the file " & Name & ".")
+                    Visitor.Tell("You sent the file " & Name & "." & If(WebPort > 0, " It is at " & FileAddress(Visitor.Site, Path), ""))
                     WriteLog(Visitor.Name & " sent the file " & Name)
                 Case "/field"
                     ' The answer is a line of the chat that names the field it answers (ChattingVisitors.UpdateMessage).
@@ -133,6 +142,31 @@ Partial Public Class clsChatServer
         Visitor.SurveyAnswers = ""
         WriteLog(Visitor.Name & "'s chat request carries pre-chat survey answers")
     End Sub
+
+    ' @CHATACCEPTED:ChatUID:skills:the address of the chat's page (ChattingVisitors.ChatAccepted):
+    ' the client looks for the chat's files in the site's folder beside the page
+    ' (clsChattingVisitor.ChatDownloadURL), so with a web port that page is named on it.
+    Private Function ChatAcceptedMessage(Visitor As clsVisitorConnection) As String
+        Return "@CHATACCEPTED:" & Visitor.ChatUID & "::" & If(WebPort > 0, "http://" & Settings.Address & ":" & WebPort.ToString & "/chat.aspx", "")
+    End Function
+
+    ' The address on the web port of a file of the site's chats.
+    Private Function FileAddress(Site As clsServerSite, Path As String) As String
+        Return "http://" & Settings.Address & ":" & WebPort.ToString & "/" & Site.Domain & "/" & Path
+    End Function
+
+    ''' <summary>Keeps a file an operator uploaded for the site, where FileAddress finds it.</summary>
+    Private Sub KeepUpload(SiteKey As String, Name As String, Contents() As Byte)
+        Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = SiteKey)
+        If Site IsNot Nothing Then KeptFiles("/" & Site.Domain & "/" & Name) = Contents
+    End Sub
+
+    ' A GET of the web port for a file sent in a chat: its contents (False: no such file).
+    Private Function KeptFile(Path As String, ByRef Contents() As Byte) As Boolean
+        SyncLock Lock
+            Return KeptFiles.TryGetValue(Uri.UnescapeDataString(Path.Split("?"c)(0)), Contents)
+        End SyncLock
+    End Function
 
     ' connection:IP:site:user name:chat (ChattingVisitors.UpdateSurvey reads the chat from the fifth)
     Private Shared Function SurveyHeader(Visitor As clsVisitorConnection, ChatUID As String) As String

@@ -205,7 +205,7 @@ Partial Public Class clsChatServer
         Dim Visits As List(Of clsVisitorConnection) = AllVisits.Where(Function(v) v.Site Is Site AndAlso v.SessionStarted.Date = Now.Date).ToList
         Dim SiteChats As List(Of clsServerChat) = Chats.Where(Function(c) c.Site Is Site AndAlso c.Requested.Date = Now.Date).ToList
         Return String.Join(vbTab, {Site.SiteKey, "", Visitors.LongCount(Function(v) v.Site Is Site).ToString, Visits.Count.ToString, "0", "0", Visits.Count.ToString,
-            Visits.LongCount(Function(v) v.ProspectTypes <> 0).ToString, "0", "0", SiteChats.Count.ToString,
+            Visits.LongCount(Function(v) v.ProspectTypes <> 0).ToString, "0", Visits.LongCount(Function(v) v.Invited).ToString, SiteChats.Count.ToString,
             SiteChats.LongCount(Function(c) c.Ended <> Date.MinValue AndAlso c.Operators.Count = 0).ToString, Visits.Sum(Function(v) v.Pages.Count).ToString,
             "", "", "0", "0", "0", "0"})
     End Function

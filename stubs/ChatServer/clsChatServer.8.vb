@@ -47,7 +47,7 @@ Partial Public Class clsChatServer
             Case "@BOTMARKCHATSUCCESS", "@BOTMARKCHATFAILURE"
                 Dim Chat As clsServerChat = KeptChat(Args)
                 If Chat IsNot Nothing Then Chat.BotOutcome = If(CMD = "@BOTMARKCHATSUCCESS", "success", "failure")
-                WriteLog(Op.User.DisplayName & " marked chat " & Args & " a " & If(CMD = "@BOTMARKCHATSUCCESS", "success", "failure"))
+                WriteLog(Op.User.DisplayName & " marked chat " & Args & " a " & If(CMD = "@BOTMARKCHATSUCCESS", "success", "failure") & If(Chat Is Nothing, " (no chat of this run)", " (kept)"))
             Case "@VIDEOREQUEST", "@VIDEOEND"
                 ' The client reads no answer; the visitor is told (no video service here).
                 If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then
@@ -59,7 +59,7 @@ Partial Public Class clsChatServer
                 Dim Fields() As String = (Args & "::").Split(":"c)
                 Dim Chat As clsServerChat = KeptChat(Fields(1))
                 If Chat IsNot Nothing Then Chat.CRMPost = If(Fields(2) = "disable", "disable", "post")
-                WriteLog(Op.User.DisplayName & ": CRM " & If(Fields(2) = "disable", "posting off", "post") & " for chat " & Fields(1) & " (kept, not posted)")
+                WriteLog(Op.User.DisplayName & ": CRM " & If(Fields(2) = "disable", "posting off", "post") & " for chat " & Fields(1) & If(Chat Is Nothing, " (no chat of this run, not posted)", " (kept, not posted)"))
             Case Else
                 Return False
         End Select

@@ -118,7 +118,9 @@ Partial Public Class clsChatServer
                 Case "@STOPEVENTS" : Op.VisitorEvents = False
                 Case "@STARTCHATEVENTS"
                     Op.ChatEvents = True
-                    ' The chats already waiting are offered at once.
+                    ' The chat list first, as a chat asked for since @GET is in no list the
+                    ' client holds; then the chats already waiting are offered at once.
+                    Op.Send("@CHATTING:" & ChatList())
                     If Op.User.CanChat Then
                         For Each Waiting As clsVisitorConnection In Visitors.Where(Function(v) v.ChatUID.Length > 0 AndAlso v.ChatOperator Is Nothing)
                             Op.Send(ChatRequestMessage(Waiting))
@@ -237,8 +239,11 @@ Partial Public Class clsChatServer
         End If
         Visitor.ChatOperator = Op
         ChatJoined(Visitor, Op)
-        Op.Send("@CHATACCEPTED:" & Visitor.ChatUID & "::")
+        Op.Send(ChatAcceptedMessage(Visitor))
         SendWrapUpSettings(Op, Visitor)
+        ' The line that opened a softly closed chat again (VisitorLine) goes to the operator who takes it.
+        If Visitor.ReopeningLine.Length > 0 Then Op.Send("@MESSAGE:" & Visitor.Connection.ToString & vbLf & Visitor.ReopeningLine & VisitorLineTranslation(Visitor, Visitor.ReopeningLine))
+        Visitor.ReopeningLine = ""
         SendChatList()
         SendVisitorEvent(Visitor)
         Visitor.Tell(Op.User.DisplayName & " has joined the chat.")
@@ -302,7 +307,11 @@ Partial Public Class clsChatServer
     ''' <summary>A line the visitor says in a chat goes to its operator as @MESSAGE.</summary>
     Public Sub VisitorLine(Visitor As clsVisitorConnection, Line As String)
         SyncLock Lock
-            If Visitor.ChatUID.Length = 0 AndAlso Not ReopenedByVisitor(Visitor) Then
+            If Visitor.ChatUID.Length = 0 AndAlso ReopenedByVisitor(Visitor) Then
+                ' The line that opened the chat again is kept with it for the operator who takes it.
+                Visitor.ReopeningLine = Line
+                ChatLine(Visitor, Nothing, Line)
+            ElseIf Visitor.ChatUID.Length = 0 Then
                 Visitor.Tell("(Type /chat to ask for a chat.)")
             ElseIf Visitor.ChatOperator Is Nothing Then
                 Visitor.Tell("(No operator has joined yet. Please wait.)")

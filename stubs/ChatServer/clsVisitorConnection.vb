@@ -25,6 +25,7 @@ Public Class clsVisitorConnection
     Public LastVisitorLine As Date
     Public IsTyping As Boolean
     Public Invited As Boolean                       'An operator invited the visitor to chat
+    Public ReopeningLine As String = ""             'The line that opened a softly closed chat again, until an operator takes it
     Public AskedField As String = ""                'The field an operator asked for, answered with /field
     Public SurveyAnswers As String = ""             'Pre-chat survey answers (/survey) for the next chat request, as XML
 

@@ -12,6 +12,11 @@ Partial Public Class clsChatServer
 
     Public WebPort As Integer                       'The web services' port once started (0: none)
 
+    ' The address of the web port's root, "http://address:port/".
+    Private Function WebAddress() As String
+        Return "http://" & Settings.Address & ":" & WebPort.ToString & "/"
+    End Function
+
     ' Every chat of this run, in the order asked for; Ended is set once it is over.
     Private ReadOnly Chats As New List(Of clsServerChat)
     ''' <summary>The transcripts operators had sent (@SENDTRANSCRIPT), in place of the mail server.</summary>
@@ -159,12 +164,9 @@ Partial Public Class clsChatServer
                     Return True
                 End Try
                 Dim Name As String = Clean(Header.Substring(Header.IndexOf(":"c) + 1))
-                Dim Hashed As String
-                Using Sha As Security.Cryptography.SHA1 = Security.Cryptography.SHA1.Create
-                    Hashed = BitConverter.ToString(Sha.ComputeHash(Contents)).Replace("-", "").ToLowerInvariant & "_" & Name
-                End Using
+                Dim Hashed As String = HashedName(Contents, Name)
                 UploadedFiles.RemoveAll(Function(f) f(1) = Hashed)
-                KeepUpload(Header.Substring(0, Math.Max(0, Header.IndexOf(":"c))), Name, Contents)
+                KeepFile(Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Header.Substring(0, Math.Max(0, Header.IndexOf(":"c)))), Name, Contents)
                 UploadedFiles.Add({Name, Hashed, "", Now.ToString("yyyy-MM-dd HH:mm:ss"), Now.ToString("yyyy-MM-dd HH:mm:ss"), Contents.Length.ToString, U.UserName, "", "N", "N"})
                 Op.Send("@UPLOADED:" & Header.Substring(0, Header.IndexOf(":"c) + 1) & Name)
                 SendUploadedFiles(Op)

@@ -89,16 +89,13 @@ Partial Public Class clsChatServer
                         Visitor.Tell("(Type /file <file name> <its text> in a chat with an operator.)")
                         Exit Sub
                     End If
-                    Dim Hash As String
                     Dim Contents() As Byte = Text.Encoding.UTF8.GetBytes(Argument.Substring(Name.Length).Trim)
-                    Using Sha As Cryptography.SHA1 = Cryptography.SHA1.Create
-                        Hash = BitConverter.ToString(Sha.ComputeHash(Contents)).Replace("-", "").ToLowerInvariant
-                    End Using
-                    Dim Path As String = "uploads/" & Hash & "_" & Name
-                    KeptFiles("/" & Visitor.Site.Domain & "/" & Path) = Contents
-                    Op.Send("@FILEUPLOAD:" & Visitor.Connection.ToString & vbLf & If(WebPort > 0, Name & vbTab & FileAddress(Visitor.Site, Path), "/" & Visitor.Site.Domain & "/" & Path))
+                    Dim Path As String = "uploads/" & HashedName(Contents, Name)
+                    KeepFile(Visitor.Site, Path, Contents)
+                    Dim Address As String = If(WebPort > 0, FileAddress(Visitor.Site, Path), "")
+                    Op.Send("@FILEUPLOAD:" & Visitor.Connection.ToString & vbLf & If(WebPort > 0, Name & vbTab & Address, "/" & Visitor.Site.Domain & "/" & Path))
                     ChatLine(Visitor, Nothing, Name)
-                    Visitor.Tell("You sent the file " & Name & "." & If(WebPort > 0, " It is at " & FileAddress(Visitor.Site, Path), ""))
+                    Visitor.Tell("You sent the file " & Name & "." & If(WebPort > 0, " It is at " & Address, ""))
                     WriteLog(Visitor.Name & " sent the file " & Name)
                 Case "/field"
                     ' The answer is a line of the chat that names the field it answers (ChattingVisitors.UpdateMessage).
@@ -147,19 +144,25 @@ Partial Public Class clsChatServer
     ' the client looks for the chat's files in the site's folder beside the page
     ' (clsChattingVisitor.ChatDownloadURL), so with a web port that page is named on it.
     Private Function ChatAcceptedMessage(Visitor As clsVisitorConnection) As String
-        Return "@CHATACCEPTED:" & Visitor.ChatUID & "::" & If(WebPort > 0, "http://" & Settings.Address & ":" & WebPort.ToString & "/chat.aspx", "")
+        Return "@CHATACCEPTED:" & Visitor.ChatUID & "::" & If(WebPort > 0, WebAddress() & "chat.aspx", "")
     End Function
 
     ' The address on the web port of a file of the site's chats.
     Private Function FileAddress(Site As clsServerSite, Path As String) As String
-        Return "http://" & Settings.Address & ":" & WebPort.ToString & "/" & Site.Domain & "/" & Path
+        Return WebAddress() & Site.Domain & "/" & Path
     End Function
 
-    ''' <summary>Keeps a file an operator uploaded for the site, where FileAddress finds it.</summary>
-    Private Sub KeepUpload(SiteKey As String, Name As String, Contents() As Byte)
-        Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = SiteKey)
-        If Site IsNot Nothing Then KeptFiles("/" & Site.Domain & "/" & Name) = Contents
+    ''' <summary>Keeps a file of the site's chats (none for no site) where FileAddress finds it.</summary>
+    Private Sub KeepFile(Site As clsServerSite, Path As String, Contents() As Byte)
+        If Site IsNot Nothing Then KeptFiles("/" & Site.Domain & "/" & Path) = Contents
     End Sub
+
+    ' A file's name as the server keeps it: the SHA-1 of its contents (hex), "_" and its name.
+    Private Shared Function HashedName(Contents() As Byte, Name As String) As String
+        Using Sha As Cryptography.SHA1 = Cryptography.SHA1.Create
+            Return BitConverter.ToString(Sha.ComputeHash(Contents)).Replace("-", "").ToLowerInvariant & "_" & Name
+        End Using
+    End Function
 
     ' A GET of the web port for a file sent in a chat: its contents (False: no such file).
     Private Function KeptFile(Path As String, ByRef Contents() As Byte) As Boolean

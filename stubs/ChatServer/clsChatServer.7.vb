@@ -64,7 +64,7 @@ Partial Public Class clsChatServer
         OpenIdSignIns(State) = New clsOpenIdSignIn With {.Op = Op, .User = User, .Values = Values}
         OpenIdConnections.Add(Op)
         Op.Send("@OPENIDON")
-        Op.Send("@OPENIDAUTH:http://" & Settings.Address & ":" & WebPort.ToString & "/openid?state=" & State)
+        Op.Send("@OPENIDAUTH:" & WebAddress() & "openid?state=" & State)
         WriteLog(User.DisplayName & " is asked to sign in with OpenId")
         Return True
     End Function
@@ -109,7 +109,7 @@ Partial Public Class clsChatServer
             ElseIf Posted AndAlso Field("password") = SignIn.User.Password Then
                 SignIn.Token = Guid.NewGuid.ToString("N")
                 Status = "303 See Other"
-                Location = "Location: http://" & Settings.Address & ":" & WebPort.ToString & "/openid/done?token=" & SignIn.Token & vbCrLf
+                Location = "Location: " & WebAddress() & "openid/done?token=" & SignIn.Token & vbCrLf
                 Page = ""
             Else
                 Page = If(Posted, "The password is not valid.<br>", "") & "<form method=""post"" action=""/openid"">Sign in as " & System.Security.SecurityElement.Escape(SignIn.User.DisplayName) &

@@ -209,7 +209,7 @@ Partial Public Class clsChatServer
         If Not Services.Contains(Op) Then Operators.Add(Op)
         WriteLog(User.DisplayName & " logged in on connection " & Op.Connection.ToString)
         Op.Send("@LOGINOK" & vbLf & "connection=" & Op.Connection.ToString & vbLf & "build=1" & vbLf & "capabilities=" & Settings.Capabilities &
-            If(WebPort > 0, vbLf & "webchartsurl=http://" & Settings.Address & ":" & WebPort.ToString & "/", ""))
+            If(WebPort > 0, vbLf & "webchartsurl=" & WebAddress(), ""))
         Op.Send("@RIGHTS:" & User.Rights)
         Op.Send("@STATUS:" & Op.Status.ToString)
         Op.Send("@SITES:" & String.Join(";", Settings.Sites.Select(Function(s) s.SiteKey)) & ";")

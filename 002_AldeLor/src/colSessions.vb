@@ -59,7 +59,7 @@ Public Class colSessions
             ' Only one random session is tried per call, so Nothing does not mean none qualify.
             Dim A As Integer = RandomNumber.Next(0, Count)
             Dim S As clsSession = Me(A)
-            If S IsNot Nothing AndAlso (S.Views > SessionViews Or DateDiff(DateInterval.Second, S.LastTime, Now()) > Sec And S.Inactive = False) Then
+            If S IsNot Nothing AndAlso ((S.Views > SessionViews Or DateDiff(DateInterval.Second, S.LastTime, Now()) > Sec) And S.Inactive = False) Then
                 S.Inactive = True
                 Return S
             End If

@@ -27,6 +27,11 @@ Public Class SessionListTests
         Dim Active = OneSession(10, 5)
         Assert.Null(Active.MarkInactive(60, 10))
         Assert.False(Active(0).Inactive)
+
+        ' A session marked before is not picked again.
+        Dim Marked = OneSession(11, 0)
+        Marked(0).Inactive = True
+        Assert.Null(Marked.MarkInactive(60, 10))
     End Sub
 
     <Fact>

@@ -59,6 +59,7 @@ Public Class clsXML
             Me.XMLLower = Nothing
             Me.XMLLevel = 0
             Me.XMLPointer = 1
+            Me.XMLExtractUntilPOS = 0
         End Set
     End Property
     '
@@ -188,6 +189,7 @@ Public Class clsXML
         ' ----- Error Trap
         '
 ErrorTrap:
+        Extract = False
         SystemError("XML.Extract")
     End Function
     '
@@ -195,7 +197,7 @@ ErrorTrap:
     '
     Private Function XPVar(ByRef Var As Object, ByVal Data As String) As Object
         ' The conversion follows the type Var already holds, so the caller presets it, e.g. "" or
-        ' 0. A failed conversion returns Nothing.
+        ' 0. A failed conversion is raised to Extract, which returns False and leaves Var as it was.
         On Error GoTo Panic
         '
         '
@@ -206,11 +208,11 @@ ErrorTrap:
                 ' hex-encodes.
                 XPVar = UDecode(Data)
                 If InStr(1, XPVar, "&") > 0 Then
-                    XPVar = Replace(XPVar, "&amp;", "&")
                     XPVar = Replace(XPVar, "&apos;", "'")
                     XPVar = Replace(XPVar, "&quot;", """")
                     XPVar = Replace(XPVar, "&lt;", "<")
                     XPVar = Replace(XPVar, "&gt;", ">")
+                    XPVar = Replace(XPVar, "&amp;", "&")
                 End If
                 If InStr(1, XPVar, "#") > 0 Then
                     XPVar = Replace(XPVar, "#xD;", vbCr)
@@ -239,11 +241,11 @@ ErrorTrap:
                 XPVar = CBool(Data)
             Case Else
                 XPVar = Data
-                XPVar = Replace(XPVar, "&amp;", "&")
                 XPVar = Replace(XPVar, "&apos;", "'")
                 XPVar = Replace(XPVar, "&quot;", """")
                 XPVar = Replace(XPVar, "&lt;", "<")
                 XPVar = Replace(XPVar, "&gt;", ">")
+                XPVar = Replace(XPVar, "&amp;", "&")
                 XPVar = Replace(XPVar, "#xD;", vbCr)
                 XPVar = Replace(XPVar, "#xA;", vbLf)
                 XPVar = Replace(XPVar, "#x9;", vbTab)
@@ -251,6 +253,7 @@ ErrorTrap:
         '
         Exit Function
 Panic:
+        Err.Raise(Err.Number)
     End Function
     '
     '=====================================================================================================

@@ -46,6 +46,15 @@ Public Class clsXMLTests
     End Sub
 
     <Fact>
+    Public Sub TextHoldingAnEntityReadsBackAsWritten()
+        Dim lWriter As New clsXML
+        lWriter.Append("Type &lt;b&gt; for bold", "Text")
+        Dim lValue As Object = ""
+        Assert.True(Reader(lWriter).Extract(lValue, "Text"))
+        Assert.Equal("Type &lt;b&gt; for bold", lValue)
+    End Sub
+
+    <Fact>
     Public Sub ValueAfterExtractUntilIsNotRead()
         Dim lReader As New clsXML
         lReader.XML = "<head><a>1</a></head><body><b>2</b></body>"

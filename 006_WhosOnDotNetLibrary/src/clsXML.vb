@@ -110,6 +110,7 @@ Public Class clsXML
             XMLLower = Nothing
             XMLLevel = 0
             XMLPointer = 1
+            XMLExtractUntilPOS = 0
 
         End Set
     End Property
@@ -467,7 +468,6 @@ Public Class clsXML
                 Case Else
                     XPString = Data
                     If XPString.Length > 0 Then
-                        XPString = Replace(XPString, "&amp;", "&")
                         XPString = Replace(XPString, "&apos;", "'")
                         XPString = Replace(XPString, "&quot;", """")
                         XPString = Replace(XPString, "&lt;", "<")
@@ -475,12 +475,13 @@ Public Class clsXML
                         XPString = Replace(XPString, "&#xD;", vbCr)
                         XPString = Replace(XPString, "&#xA;", vbLf)
                         XPString = Replace(XPString, "&#x9;", vbTab)
+                        XPString = Replace(XPString, "&amp;", "&")
                     End If
                     Return XPString
             End Select
         Catch
             SystemError("clsXML.XPVar", "")
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -542,7 +543,7 @@ Public Class clsXML
                     Str = Format(Data, "yyyy-MM-dd HH:mm:ss")
                 Case VariantType.Short, VariantType.Integer, vbCurrency, VariantType.Long
                     If IsNumeric(Data) = False Then Exit Sub
-                    Str = Data.ToString()
+                    Str = Convert.ToString(Data, Globalization.CultureInfo.InvariantCulture)
                 Case vbBoolean
                     If CBool(Data) Then
                         Str = "true"

@@ -101,6 +101,7 @@ Public Class clsXML
             XMLLower = Nothing
             XMLLevel = 0
             XMLPointer = 1
+            XMLExtractUntilPOS = 0
         End Set
     End Property
 
@@ -310,6 +311,11 @@ Public Class clsXML
             Dim strSUB As String
             Element = Element.ToLower
             L = InStr(XMLPointer, XMLLower, "<" & Element & ">")
+            Dim B As Integer = InStr(XMLPointer, XMLLower, "<" & Element & "/>")
+            If B > 0 And (L = 0 Or B < L) Then
+                XMLPointer = B + Element.Length + 3
+                Return ""
+            End If
             If L = 0 Then
                 L = InStr(XMLPointer, XMLLower, "<" & Element & " />")
                 If L > 0 Then
@@ -369,6 +375,7 @@ Public Class clsXML
                             XPString = Replace(XPString, "&#x9;", vbTab)
                             XPString = Replace(XPString, "&#1A;", Chr(26))
                         End If
+                        XPString = Replace(XPString, "&amp;", "&")
                     End If
                     Return XPString
                 Case VariantType.Short
@@ -397,7 +404,6 @@ Public Class clsXML
                 Case Else
                     XPString = Data
                     If XPString.Length > 0 Then
-                        XPString = Replace(XPString, "&amp;", "&")
                         XPString = Replace(XPString, "&apos;", "'")
                         XPString = Replace(XPString, "&quot;", Chr(34))
                         XPString = Replace(XPString, "&lt;", "<")
@@ -405,6 +411,7 @@ Public Class clsXML
                         XPString = Replace(XPString, "&#xD;", vbCr)
                         XPString = Replace(XPString, "&#xA;", vbLf)
                         XPString = Replace(XPString, "&#x9;", vbTab)
+                        XPString = Replace(XPString, "&amp;", "&")
                     End If
                     Return XPString
             End Select
@@ -484,7 +491,7 @@ Public Class clsXML
                     If Not IsNumeric(Data) Then
                         Exit Sub
                     Else
-                        strData = Data.ToString
+                        strData = Convert.ToString(Data, CultureInfo.InvariantCulture)
                     End If
                 Case VariantType.Boolean
                     If CBool(Data) Then

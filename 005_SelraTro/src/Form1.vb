@@ -168,14 +168,15 @@ Public Class Form1
             Else
                 lblProgress.Text = "Import Failed: " & GEOIP.LastError
             End If
+        Catch
+            MsgBox("Could not import: " & Err.Description, MsgBoxStyle.Exclamation)
+        Finally
             ' Dropping the instance makes DoTest open a fresh one against the saved database
             ' instead of reusing the import object.
-            GEOIP.CloseDatabase()
+            If GEOIP IsNot Nothing Then GEOIP.CloseDatabase()
             GEOIP = Nothing
             ProgressBar1.Visible = False
             btnGo.Enabled = True
-        Catch
-            MsgBox("Could not import: " & Err.Description, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 

@@ -89,9 +89,9 @@ Module ExtensionMethods
     Function DblFromString(Data As String) As Double
 	Try
 	    Dim i As Double
-	    ' AllowDecimalPoint alone permits no sign, spaces, thousands separators or exponent, so
-	    ' "-1.5" gives 0.
-	    If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, i) Then Return i
+	    ' Float permits a leading sign, spaces, a decimal point and an exponent, so "-1.5" gives
+	    ' -1.5.
+	    If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.Float, CultureInfo.InvariantCulture, i) Then Return i
 	    Return 0
 	Catch
 	    Return 0
@@ -136,6 +136,11 @@ Module ExtensionMethods
 	Data = Data.Replace("(", "_")
 	Data = Data.Replace("+", "_")
 	Data = Data.Replace("?", "_")
+	Data = Data.Replace("/", "_")
+	Data = Data.Replace("|", "_")
+	Data = Data.Replace("""", "_")
+	Data = Data.Replace("<", "_")
+	Data = Data.Replace(">", "_")
 	Return Data
     End Function
 
@@ -202,6 +207,8 @@ Module ExtensionMethods
 			If Chars > 32768 Then Chars -= 65536
 			Response.Append(ChrW(Chars))
 			Pos1 = Pos2
+		    Else
+			Response.Append(Left(Pos2Check, 1))
 		    End If
 		Else
 		    ' Only the first character of the two-character window is appended.
@@ -251,8 +258,7 @@ Module ExtensionMethods
 	Try
 	    If MessageData Is Nothing Then Return ""
 	    If MessageData.Length = 0 Then Return ""
-	    Dim MessageUpdate As String = Replace(MessageData, "&amp;", "&")
-	    MessageUpdate = Replace(MessageUpdate, "&lt;", "<")
+	    Dim MessageUpdate As String = Replace(MessageData, "&lt;", "<")
 	    MessageUpdate = Replace(MessageUpdate, "&gt;", ">")
 	    MessageUpdate = Replace(MessageUpdate, "&quot;", """")
 	    MessageUpdate = Replace(MessageUpdate, "&#39;", "'")
@@ -260,6 +266,7 @@ Module ExtensionMethods
 	    If MessageUpdate.IndexOf("&#") <> -1 Then
 		MessageUpdate = EntityDecode(MessageUpdate)
 	    End If
+	    MessageUpdate = Replace(MessageUpdate, "&amp;", "&")
 
 	    Return MessageUpdate
 	Catch

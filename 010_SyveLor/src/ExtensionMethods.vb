@@ -136,8 +136,9 @@ Public Module ExtensionMethods
     Public Function DblFromString(ByVal Data As String) As Double
         Try
             Dim Value As Double
-            ' Only digits and a "." are accepted: "-1.5", "1,000" and "1e3" all give 0.
-            If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, Value) Then Return Value
+            ' Float takes a leading sign, a "." and an exponent: "-1.5" gives -1.5 and "1e3"
+            ' 1000; "1,000" gives 0.
+            If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.Float, CultureInfo.InvariantCulture, Value) Then Return Value
             Return 0
         Catch
             Return 0

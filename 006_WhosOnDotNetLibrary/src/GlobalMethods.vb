@@ -31,7 +31,7 @@ Module GlobalMethods
     ''' </summary>
     Public Sub SystemErrorLocalLog(ByRef MSG As String)
         Try
-            Dim LogMsg As String = Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & MSG
+            Dim LogMsg As String = Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & MSG & vbCrLf
             My.Computer.FileSystem.WriteAllText(SystemErrorLogFolder & "\SystemError_" & My.Application.Info.AssemblyName & ".log", LogMsg, True)
         Catch q As Exception
         End Try

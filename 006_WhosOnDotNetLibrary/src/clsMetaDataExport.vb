@@ -152,7 +152,10 @@ Public Class clsMetaDataExport
             If OpenWhosOnDatabase() = False Then Return False
             ' Open deletes any earlier file at ExportFilePath before building the new one, so a
             ' failed Open also loses the previous export.
-            If Open() = False Then Return False
+            If Open() = False Then
+                CloseWhosOnDatabase()
+                Return False
+            End If
             ' Tables are written in the same order Import restores them. Each step logs its own
             ' error text, and this line adds a summary entry.
             If ExportSites() = False Then AddExportError("Could not export Sites")
@@ -174,6 +177,8 @@ Public Class clsMetaDataExport
             If strErrors.Length = 0 Then Return True
             Return False
         Catch
+            CloseWhosOnDatabase()
+            If MetaData IsNot Nothing Then MetaData.Close()
             Return False
         End Try
     End Function
@@ -191,7 +196,10 @@ Public Class clsMetaDataExport
             If OpenWhosOnDatabase() = False Then Return False
             ' Opens the existing file without recreating it. A missing file is reported in
             ' ImportErrors.
-            If Open(True) = False Then Return False
+            If Open(True) = False Then
+                CloseWhosOnDatabase()
+                Return False
+            End If
             ' Runs in the same table order as Export. SQL Server lets only one table per session
             ' have IDENTITY_INSERT ON at a time, so each step turns it off before the next step
             ' turns it on.
@@ -212,6 +220,8 @@ Public Class clsMetaDataExport
             If strImportErrors.Length = 0 Then Return True
             Return False
         Catch
+            CloseWhosOnDatabase()
+            If MetaData IsNot Nothing Then MetaData.Close()
             Return False
         End Try
     End Function
@@ -788,6 +798,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportSites")
+            IdentityInsertOff("Sites")
             Return False
         End Try
     End Function
@@ -881,6 +892,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportSiteImages")
+            IdentityInsertOff("SiteImages")
             Return False
         End Try
     End Function
@@ -935,6 +947,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportUserGroups")
+            IdentityInsertOff("UserGroups")
             Return False
         End Try
     End Function
@@ -1084,6 +1097,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportUserCannedResponses")
+            IdentityInsertOff("UserCannedResponses")
             Return False
         End Try
     End Function
@@ -1153,6 +1167,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportUserSkills")
+            IdentityInsertOff("UserSkills")
             Return False
         End Try
     End Function
@@ -1230,6 +1245,7 @@ Public Class clsMetaDataExport
             Return True
         Catch
             AddImportError(Err.Description & " FROM ImportUserWorkPeriods")
+            IdentityInsertOff("UserWorkPeriods")
             Return False
         End Try
     End Function

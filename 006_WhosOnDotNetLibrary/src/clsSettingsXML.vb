@@ -411,6 +411,7 @@ Public Class clsSettingsXML
       dm.Append(UTranslation, "UTranslation")
       dm.Append(UTAccount, "UTAccount")
       dm.AppendPassword(UTPassword, "UTPassword")
+      dm.Append(UTDefaultLang, "UTDefaultLang")
 
       dm.Append(Ticketing, "Ticketing")
       dm.Append(TicketingEmail2DB, "TicketingEmail2DB")
@@ -524,6 +525,7 @@ Public Class clsSettingsXML
       x.Extract(ChatBindTo, "ChatBindTo")
       x.Extract(ChatClientBindTo, "ChatClientBindTo")
       x.Extract(ChatClientCompress, "ChatClientCompress")
+      x.Extract(ChatClientSendLocalSettings, "ChatClientSendLocalSettings")
       x.Extract(ChatClientPort, "ChatClientPort")
       x.Extract(ChatFirstMessage, "ChatFirstMessage")
       x.Extract(ChatBusyMessage, "ChatBusyMessage")

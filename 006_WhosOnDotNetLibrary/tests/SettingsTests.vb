@@ -57,6 +57,8 @@ Public Class SettingsTests
         Source.NoSpiders = True
         Source.WebPassword = "s3cret-pass"
         Source.WebChartsURL = "http://charts.example/"
+        Source.ChatClientSendLocalSettings = False
+        Source.UTDefaultLang = "de"
         Dim strXML As String = Source.XML
         Assert.DoesNotContain("s3cret-pass", strXML)
 
@@ -66,6 +68,8 @@ Public Class SettingsTests
         Assert.True(Target.NoSpiders)
         Assert.Equal("s3cret-pass", Target.WebPassword)
         Assert.Equal("http://charts.example/", Target.WebChartsURL)
+        Assert.False(Target.ChatClientSendLocalSettings)
+        Assert.Equal("de", Target.UTDefaultLang)
 
         Target.SetDefaults()
         Assert.Equal(10, Target.InactivityMins)

@@ -151,22 +151,25 @@ Public Class clsUpdateVisit
 
     Private Sub DoUpdates()
         Try
+            Dim Visit As clsVisitToUpdate = Nothing
             While True
                 Try
-                    ' Take blocks until a visit is available.
-                    Dim Visit As clsVisitToUpdate = PendingQueue.Take()
+                    ' TryTake waits up to 500 ms for a visit. A visit that could not be written
+                    ' while a reopen is pending is kept and tried again.
+                    If Visit Is Nothing Then PendingQueue.TryTake(Visit, 500)
                     If Visit IsNot Nothing Then
-                        DoUpdate(Visit)
-                        ' A reopen is attempted only after a visit has been taken. Each
-                        ' attempt waits 500 ms first. After 5 failed attempts, every further
-                        ' visit only logs the restart message.
-                        If blnReopenRequired = True Then
-                            If intReopenAttempts < 5 Then
-                                System.Threading.Thread.Sleep(500)
-                                ReOpen()
-                            Else
-                                AddToErrorLog("Database could not be reopened for visit queue. Service should be restarted.")
-                            End If
+                        If DoUpdate(Visit) = True Or blnReopenRequired = False Then Visit = Nothing
+                    End If
+                    ' A reopen is attempted whether or not a visit was taken. Each
+                    ' attempt waits 500 ms first. After 5 failed attempts, every further
+                    ' visit only logs the restart message.
+                    If blnReopenRequired = True Then
+                        If intReopenAttempts < 5 Then
+                            System.Threading.Thread.Sleep(500)
+                            ReOpen()
+                        ElseIf Visit IsNot Nothing Then
+                            AddToErrorLog("Database could not be reopened for visit queue. Service should be restarted.")
+                            Visit = Nothing
                         End If
                     End If
                 Catch ex As Exception
@@ -280,6 +283,8 @@ Public Class clsUpdateVisit
                 blnOK = False
             End If
             If blnOK = False Then
+                If UpdateCMD IsNot Nothing Then UpdateCMD.Dispose()
+                If Connection IsNot Nothing Then Connection.Dispose()
                 UpdateCMD = Nothing
                 Connection = Nothing
                 blnOK = OpenDatabase()
@@ -519,7 +524,8 @@ Public Class clsUpdateVisit
     End Sub
 
     Private Function NowString() As String
-        Return Now.Date.ToString("yyyy-MM-dd") & ":" & Now.ToString("HH:mm:ss")
+        Dim dtNow As DateTime = Now
+        Return dtNow.ToString("yyyy-MM-dd") & ":" & dtNow.ToString("HH:mm:ss")
     End Function
 
 End Class

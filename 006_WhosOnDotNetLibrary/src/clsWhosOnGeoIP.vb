@@ -197,14 +197,14 @@ Public Class clsWhosOnGeoIP
 
     Public ReadOnly Property LastResultPostCode As String
         Get
-            If LookupResult Is Nothing Then Return 0
+            If LookupResult Is Nothing Then Return ""
             Return LookupResult.PostCode
         End Get
     End Property
 
     Public ReadOnly Property LastResultMetro As String
         Get
-            If LookupResult Is Nothing Then Return 0
+            If LookupResult Is Nothing Then Return ""
             Return LookupResult.MetroCode
         End Get
     End Property
@@ -299,7 +299,9 @@ Public Class clsWhosOnGeoIP
             If IPAddress Like "127.0.*" Then Return True
             If IPAddress Like "192.168.*" Then Return True
             If IPAddress Like "10.*" Then Return True
-            If IPAddress Like "172.16.*" Then Return True
+            If IPAddress Like "172.1[6-9].*" Then Return True
+            If IPAddress Like "172.2#.*" Then Return True
+            If IPAddress Like "172.3[01].*" Then Return True
 
             Return False
         End Get
@@ -618,6 +620,7 @@ Public Class clsWhosOnGeoIP
         'Imports the blocks file
         'Returns -1 if the file doesn't exist, -2 if the db wasn't open otherwise the number of records
         'imported, or -3 if there is an error.
+        Dim MyReader As IO.StreamReader = Nothing
         Try
             Dim NumImported As Integer
             Dim Imported As Boolean
@@ -626,7 +629,7 @@ Public Class clsWhosOnGeoIP
             If ImportBlocksFileName.Length = 0 Then Return -1
             If My.Computer.FileSystem.FileExists(ImportBlocksFileName) = False Then Return -1
             If DataBase.Opened = False Then Return -2
-            Dim MyReader As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(ImportBlocksFileName)
+            MyReader = My.Computer.FileSystem.OpenTextFileReader(ImportBlocksFileName)
             DataBase.BeginTransaction()
             MyReader.ReadLine() ' Skip Title Record  
             Dim strLine As String
@@ -657,6 +660,7 @@ Public Class clsWhosOnGeoIP
             Return NumImported
         Catch
             Globals.SystemError("ImportBlocks")
+            If MyReader IsNot Nothing Then MyReader.Close()
             Return -3
         End Try
     End Function

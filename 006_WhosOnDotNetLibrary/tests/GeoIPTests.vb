@@ -72,6 +72,9 @@ Public Class GeoIPTests
         Assert.True(Library.GeoIPLookup("192.168.1.20"))
         Assert.Equal("Local", Library.GeoIPLastResultCountryName)
         Assert.Equal("Home", Library.GeoIPLastResultCity)
+        ' The private range 172.16.0.0/12 runs to 172.31
+        Assert.True(Library.GeoIPLookup("172.20.1.5"))
+        Assert.Equal("Local", Library.GeoIPLastResultCountryName)
         Library.GeoIPClose()
     End Sub
 

@@ -42,6 +42,7 @@ Public Class clsWhosOnNetLibrary
     Private blnLogAdding As Boolean
     Private blnDbgAdding As Boolean
     Private strLogPending As System.Text.StringBuilder
+    Private LogLock As New Object
     Private UpdateVisit As clsUpdateVisit
 
     Public Sub New()
@@ -299,13 +300,15 @@ Public Class clsWhosOnNetLibrary
         Try
             If blnLogInited = False Then Call InitLogging()
             blnLogAdding = True
-            intLogPending = intLogPending + 1
             Message = Message.Replace(vbLf, " ")
             Message = Message.Replace(vbCr, " ")
-            'If the number pending is larger than 1000 write the messages to the stream regardless of the thread
-            If intLogPending > 1000 Then Call SavePendingLog()
-            'Add to message (later when timer ends will be written to the stream
-            strLogPending.AppendLine(NowString() & " " & Message)
+            SyncLock LogLock
+                intLogPending = intLogPending + 1
+                'If the number pending is larger than 1000 write the messages to the stream regardless of the thread
+                If intLogPending > 1000 Then Call SavePendingLog()
+                'Add to message (later when timer ends will be written to the stream
+                strLogPending.AppendLine(NowString() & " " & Message)
+            End SyncLock
             If LogFlushTimer.Enabled = False Then LogFlushTimer.Start()
             blnLogAdding = False
             Return True
@@ -337,7 +340,7 @@ Public Class clsWhosOnNetLibrary
         Try
             If srDBG IsNot Nothing Then
                 srDBG.Close()
-                srDBG = IO.File.AppendText(DDFPath & DBGLogFileName)
+                srDBG = Nothing
             End If
         Catch
         End Try
@@ -358,19 +361,21 @@ Public Class clsWhosOnNetLibrary
     End Sub
 
     Private Function SavePendingLog() As Boolean
-        Try
-            If strLogPending.Length > 0 Then My.Computer.FileSystem.WriteAllText(QUAROVIOLog, strLogPending.ToString, True)
-            strLogPending.Clear()
-            intLogPending = 0
-            Return True
-        Catch ex As System.IO.IOException
-            'Cannot write to log file
-            Return False
-        Catch
-            strLogPending.Clear()
-            intLogPending = 0
-            Return True
-        End Try
+        SyncLock LogLock
+            Try
+                If strLogPending.Length > 0 Then My.Computer.FileSystem.WriteAllText(QUAROVIOLog, strLogPending.ToString, True)
+                strLogPending.Clear()
+                intLogPending = 0
+                Return True
+            Catch ex As System.IO.IOException
+                'Cannot write to log file
+                Return False
+            Catch
+                strLogPending.Clear()
+                intLogPending = 0
+                Return True
+            End Try
+        End SyncLock
     End Function
 
 
@@ -385,7 +390,8 @@ Public Class clsWhosOnNetLibrary
     End Sub
 
     Private Function NowString() As String
-        Return Now.Date.ToString("yyyy-MM-dd") & ":" & Now.ToString("HH:mm:ss")
+        Dim dtNow As DateTime = Now
+        Return dtNow.ToString("yyyy-MM-dd") & ":" & dtNow.ToString("HH:mm:ss")
     End Function
 
 
@@ -623,7 +629,7 @@ Public Class clsWhosOnNetLibrary
             If GeoIP.LastResult IsNot Nothing Then
                 Return GeoIP.LastResult.PostCode
             Else
-                Return 0
+                Return ""
             End If
         End Get
     End Property
@@ -634,7 +640,7 @@ Public Class clsWhosOnNetLibrary
             If GeoIP.LastResult IsNot Nothing Then
                 Return GeoIP.LastResult.MetroCode
             Else
-                Return 0
+                Return ""
             End If
         End Get
     End Property
@@ -839,21 +845,21 @@ Public Class clsWhosOnNetLibrary
             'First try Accurate full name
             For Each tz In tzCol
                 If RemoveTZBrackets(tz.StandardName) = Name Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 ElseIf RemoveTZBrackets(tz.DisplayName) = Name Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 ElseIf RemoveTZBrackets(tz.Id) = Name Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 End If
             Next
             'Try wildcard
             For Each tz In tzCol
                 If tz.StandardName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 ElseIf tz.DisplayName.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 ElseIf tz.Id.IndexOf(Name, StringComparison.OrdinalIgnoreCase) <> -1 Then
-                    Return CInt(tz.GetUtcOffset(DateTime.UtcNow).TotalMinutes)
+                    Return CInt(tz.BaseUtcOffset.TotalMinutes)
                 End If
             Next
             'No timezone exists with ID, test for it in our list of ID
@@ -1048,8 +1054,11 @@ Public Class clsWhosOnNetLibrary
                     For Each strKey In rgInstalled.GetValueNames
                         strRes = strRes & strKey & vbTab
                     Next
+                    rgInstalled.Close()
+                    rgConfg.Close()
                     Return strRes
                 Else
+                    rgConfg.Close()
                     Return ""
                 End If
             Else

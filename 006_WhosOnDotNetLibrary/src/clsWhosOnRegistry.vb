@@ -31,7 +31,7 @@ Public Class clsWhosOnRegistry
 
             Try
                 rootRegKeyWrite = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(Hive, True)
-                blnWriteable = True
+                blnWriteable = Not rootRegKeyWrite Is Nothing
             Catch
                 blnWriteable = False
             End Try
@@ -61,6 +61,12 @@ Public Class clsWhosOnRegistry
     ReadOnly Property IsWriteable() As Boolean
         Get
             Return blnWriteable
+        End Get
+    End Property
+
+    ReadOnly Property LastError() As String
+        Get
+            Return strLastError
         End Get
     End Property
 

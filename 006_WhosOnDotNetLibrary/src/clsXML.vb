@@ -161,7 +161,6 @@ Public Class clsXML
                 If IsXML = False Then
                     TagVal = UDecode(TagVal)
                     If InStr(1, TagVal, "&") > 0 Then
-                        TagVal = Replace(TagVal, "&amp;", "&")
                         TagVal = Replace(TagVal, "&apos;", "'")
                         TagVal = Replace(TagVal, "&quot;", """")
                         TagVal = Replace(TagVal, "&lt;", "<")
@@ -173,6 +172,7 @@ Public Class clsXML
                         TagVal = Replace(TagVal, "&#x9;", vbTab)
                         TagVal = Replace(TagVal, "&#1A;", Chr(26))
                     End If
+                    TagVal = Replace(TagVal, "&amp;", "&")
                 End If
                 Var = TagVal
                 Extract = True
@@ -378,6 +378,11 @@ Public Class clsXML
             End If
             Element = Element.ToLower
             TagSt = InStr(XMLPointer, XMLLower, "<" & Element & ">")
+            Dim TagBl As Integer = InStr(XMLPointer, XMLLower, "<" & Element & "/>")
+            If TagBl > 0 And (TagSt = 0 Or TagBl < TagSt) Then
+                XMLPointer = TagBl + Element.Length + 3
+                Return ""
+            End If
             If TagSt = 0 Then
                 TagSt = InStr(XMLPointer, XMLLower, "<" & Element & " />")
                 If TagSt > 0 Then
@@ -428,7 +433,6 @@ Public Class clsXML
                     If XPString.Length > 0 Then
                         XPString = UDecode(XPString)
                         If InStr(1, XPString, "&") > 0 Then
-                            XPString = Replace(XPString, "&amp;", "&")
                             XPString = Replace(XPString, "&apos;", "'")
                             XPString = Replace(XPString, "&quot;", """")
                             XPString = Replace(XPString, "&lt;", "<")
@@ -440,6 +444,7 @@ Public Class clsXML
                             XPString = Replace(XPString, "&#x9;", vbTab)
                             XPString = Replace(XPString, "&#1A;", Chr(26))
                         End If
+                        XPString = Replace(XPString, "&amp;", "&")
                     End If
                     Return XPString
                 Case VariantType.Short
@@ -541,7 +546,7 @@ Public Class clsXML
                     End If
                 Case vbDate
                     Str = Format(Data, "yyyy-MM-dd HH:mm:ss")
-                Case VariantType.Short, VariantType.Integer, vbCurrency, VariantType.Long
+                Case VariantType.Short, VariantType.Integer, vbCurrency, VariantType.Long, vbSingle, vbDouble, vbDecimal
                     If IsNumeric(Data) = False Then Exit Sub
                     Str = Convert.ToString(Data, Globalization.CultureInfo.InvariantCulture)
                 Case vbBoolean

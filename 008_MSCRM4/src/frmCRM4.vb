@@ -20,7 +20,11 @@ Public Class frmCRM4
 		Me.Timer1.Enabled = True
 		MyName = "Dynamics 4"
 		MSD = New MSDynamicsCRM
-		WOFactory = GetObject(, "WOClientPlugin.clsPluginFactory")
+		Try
+			WOFactory = GetObject(, "WOClientPlugin.clsPluginFactory")
+		Catch ex As Exception
+			WOFactory = Nothing
+		End Try
         If WOFactory Is Nothing Then
             Me.Close()
             Exit Sub
@@ -40,9 +44,9 @@ Public Class frmCRM4
 			If VisitorContact.CRMType.ToLower = "case" Then
 				MSD.UpdateCallbackAsync(CallbackSession, VisitorContact.CRMType, VisitorContact.CRMID)
 			Else
-				' Add throws if a callback for the same type|ID is still pending. It is stored
+				' A callback still pending for the same type|ID is replaced by the newer one. It is stored
 				' before the update so MSD_ContactReturn can log it against the returned contact.
-				CallContacts.Add(VisitorContact.CRMType & "|" & VisitorContact.CRMID, CallbackSession)
+				CallContacts.Item(VisitorContact.CRMType & "|" & VisitorContact.CRMID) = CallbackSession
 				MSD.UpdateContactAsync(VisitorContact)
 			End If
 		End If
@@ -102,7 +106,7 @@ Public Class frmCRM4
 		If PluginName = MyName Then
 			' Data must hold at least two "|"-separated parts, otherwise Settings(1) throws.
 			Dim Settings() As String = Data.Split("|")
-			SFAURL = URL & "/" & Settings(0) & "/sfa/{type}/edit.aspx?id={{crmid}}"
+			SFAURL = URL.TrimEnd("/"c) & "/" & Settings(0) & "/sfa/{type}/edit.aspx?id={{crmid}}"
 			MSD.Login(User, Password, URL, Settings(0), Settings(1))
 		End If
 	End Sub

@@ -34,7 +34,7 @@ Public Class AppSettings
 
     Public Sub AddMapping(S As SearchMapping)
         If SearchTypes.Contains(S.EntityType.ToLower) = False Then
-            SearchTypes.Add(S.EntityType)
+            SearchTypes.Add(S.EntityType.ToLower)
         End If
 
         ' Replaces any existing mapping for the same entity type, compared without case.

@@ -32,7 +32,11 @@ Partial Public Class frmCRM2011
         MSD.Parent = Me
         ChatContacts = New Hashtable
         CallContacts = New Hashtable
-        WOFactory = GetObject(, "WOClientPlugin.clsPluginFactory")
+        Try
+            WOFactory = GetObject(, "WOClientPlugin.clsPluginFactory")
+        Catch ex As Exception
+            WOFactory = Nothing
+        End Try
         If WOFactory Is Nothing Then
             Me.Close()
             Exit Sub
@@ -65,9 +69,9 @@ Partial Public Class frmCRM2011
     Private Sub WOP_CallbackChange(ByRef VisitorContact As WOClientPlugin.tpVisitorContact, ByRef CallbackSession As WOClientPlugin.tpCallback) Handles WOP.CallbackChange
         ' Case records are not tracked, so no key is stored for them.
         If VisitorContact.CRMType.ToLower = "case" Then Exit Sub
-        ' The key has the same type|id form built in MSD_ContactReturn; Hashtable.Add throws if
-        ' that key is already pending.
-        CallContacts.Add(VisitorContact.CRMType & "|" & VisitorContact.CRMID, CallbackSession)
+        ' The key has the same type|id form built in MSD_ContactReturn; a key that is already
+        ' pending takes the newer session.
+        CallContacts(VisitorContact.CRMType & "|" & VisitorContact.CRMID) = CallbackSession
     End Sub
 
     Public Function GetSettings() As AppSettings
@@ -154,7 +158,7 @@ Partial Public Class frmCRM2011
                 End If
 
                 If OrgName.Length > 0 Then
-                    MainURL = URL & OrgName
+                    MainURL = URL.TrimEnd("/"c) & OrgName
                 Else
                     MainURL = URL
                 End If

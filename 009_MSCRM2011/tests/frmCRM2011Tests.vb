@@ -164,10 +164,12 @@ Public Class frmCRM2011Tests
             UseCrm(Run, Crm)
             Dim Linked As String = "CRMID=" & Contact.Id.ToString & ";CRMType=contact;Email=ann@example.com"
             Run.Send("CallbackChange", Linked, "")
+            Run.Send("CallbackChange", Linked, "")
             Run.Send("ContactFromWhosOn", Linked)
             Run.Send("SearchContactClicked", "contact", "Lee")
             Assert.NotNull(Run.WaitFor("PluginSearchResult"))
             Assert.DoesNotContain(Run.Lines, Function(L) L.StartsWith("ContactFromPlugin"))
+            Assert.DoesNotContain(Run.Lines, Function(L) L.StartsWith("! "))
         End Using
     End Sub
 

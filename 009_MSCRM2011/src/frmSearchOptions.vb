@@ -49,11 +49,15 @@ Public Class frmSearchOptions
         txtFields.Enabled = True
         txtHeadings.Enabled = True
         txtSearch.Enabled = True
+        txtFetchXML.Enabled = True
+        txtFieldToUpdate.Enabled = True
         btnStoreFields.Enabled = True
         Exit Sub
       End If
       ' Defaults exist only for these four types. They are shown, not stored, until Save Columns
       ' is pressed.
+      txtFetchXML.Text = ""
+      txtFieldToUpdate.Text = ""
       Select Case ListOptions.SelectedItem.ToString().ToLower()
         Case "lead"
           txtSearch.Text = "firstname,lastname,companyname,emailaddress1"

@@ -914,7 +914,7 @@ Public Class ChattingVisitors
             ' inside the loop.
             If MyServer.TransferQueue.Count > 0 Then
                 For Each Transfer In MyServer.TransferQueue.ToList()
-                    If Transfer.RegisterTime.Subtract(Now).TotalMilliseconds < 1000 Then ChatTransfer(Transfer.Text, False)
+                    If Now.Subtract(Transfer.RegisterTime).TotalMilliseconds < 1000 Then ChatTransfer(Transfer.Text, False)
                     MyServer.TransferQueue.Remove(Transfer)
                 Next
             End If

@@ -81,7 +81,7 @@ Namespace SyveLor
                 Dim p As Integer
                 ' FromID 0 replaces the whole list. Any other value appends to the current list,
                 ' and numbering carries on from its count.
-                If FromID = 0 Or Me.Visits Is Nothing Then
+                If (FromID = 0 And Mid(Data, 1, 6) <> "Error:") Or Me.Visits Is Nothing Then
                     Me.Visits = New List(Of clsVisitList)
                     p = 0
                 Else

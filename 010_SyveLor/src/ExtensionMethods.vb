@@ -380,14 +380,14 @@ Public Module ExtensionMethods
         Try
             If MessageData Is Nothing Then Return ""
             If MessageData.Length = 0 Then Return ""
-            Dim TmpStr As String = Replace(MessageData, "&amp;", "&")
-            TmpStr = Replace(TmpStr, "&lt;", "<")
+            Dim TmpStr As String = Replace(MessageData, "&lt;", "<")
             TmpStr = Replace(TmpStr, "&gt;", ">")
             TmpStr = Replace(TmpStr, "&quot;", """")
             TmpStr = Replace(TmpStr, "&#39;", "'")
             ' Numeric references such as "&#169;" left after the fixed replacements go to
-            ' HTMLDecode, which also decodes any other entity still present.
-            If TmpStr.IndexOf("&#") <> -1 Then TmpStr = HTMLDecode(TmpStr)
+            ' HTMLDecode, which also decodes "&amp;" and any other entity still present;
+            ' otherwise "&amp;" is decoded last so it is not decoded a second time.
+            If TmpStr.IndexOf("&#") <> -1 Then TmpStr = HTMLDecode(TmpStr) Else TmpStr = Replace(TmpStr, "&amp;", "&")
             Return TmpStr
         Catch
             Return MessageData
@@ -657,13 +657,18 @@ Public Module ExtensionMethods
                 mStream.Write(gZipBuffer, 4, gZipBuffer.Length - 4)
 
                 Dim buffer As Byte() = New Byte(dataLength - 1) {}
+                Dim offset As Integer = 0
+                Dim bytesRead As Integer
 
                 mStream.Position = 0
                 Using gZipStream As New GZipStream(mStream, CompressionMode.Decompress)
-                    gZipStream.Read(buffer, 0, buffer.Length)
+                    Do
+                        bytesRead = gZipStream.Read(buffer, offset, buffer.Length - offset)
+                        offset += bytesRead
+                    Loop While bytesRead > 0 AndAlso offset < buffer.Length
                 End Using
 
-                Return Encoding.Unicode.GetString(buffer, 0, buffer.Length)
+                Return Encoding.Unicode.GetString(buffer, 0, offset)
             End Using
         Catch
             ' Invalid Base64, fewer than 4 bytes or bad gzip data all give "".

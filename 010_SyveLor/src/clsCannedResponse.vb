@@ -593,9 +593,9 @@ Public Class clsCannedResponse
     Public Overloads Function CompareTo(other As clsCannedResponse) As Integer Implements IComparable(Of clsCannedResponse).CompareTo
         Try
             If Key = other.Key Then Return 0
-            ' Keys are ten digits, so a key above 2147483647 (any ParentID from 21475 up) makes
-            ' CInt overflow. The catch then reports the two items as equal.
-            If CInt(Key) > CInt(other.Key) Then Return 1
+            ' Keys are ten digits, so they are compared as Long values, which hold any such key.
+            ' A key that is not numeric makes the catch report the two items as equal.
+            If CLng(Key) > CLng(other.Key) Then Return 1
             Return -1
         Catch
             Return 0

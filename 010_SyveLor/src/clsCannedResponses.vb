@@ -630,6 +630,10 @@ Public Class clsCannedResponses
                     Res.ID = objUpdate.CannedID
                     Responses.Add(Res)
                 End If
+                If Res.Parent IsNot Nothing Then
+                    Res.Parent.Children.Remove(Res)
+                    Res.Parent.HasChildren = Res.Parent.Children.Count > 0
+                End If
                 Res.ParentID = objUpdate.ParentCannedID
                 Res.Response = objUpdate.Content
                 Res.Subject = objUpdate.Subject
@@ -672,6 +676,8 @@ Public Class clsCannedResponses
                 Tokenizer.PreparingCannedResponses = False
             Catch
                 SystemError("clsCannedResponses.UpdateSingleFromXML")
+            Finally
+                Tokenizer.PreparingCannedResponses = False
             End Try
         End Set
     End Property

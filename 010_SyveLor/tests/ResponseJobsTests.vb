@@ -46,6 +46,13 @@ Public Class ResponseJobsTests
         WaitFor("ChatCannedResponsesReceived")
         Assert.Null(Responses.ResponseFromID("3"))
         Assert.Same(Responses.Root, Responses.ResponseFromID("6").Parent)
+
+        ' "Opening hours" moves from the top to "Greetings".
+        Dim Hours As clsCannedResponse = Responses.ResponseFromID("6")
+        Assert.True(Server.SuperAdminSendCustomCommand("@CANNEDRESPONSEUPDATE:" & New clsCannedUpdateInfo With {.CannedID = 6, .ParentCannedID = 1, .Subject = "Opening hours"}.XML))
+        WaitFor("ChatCannedResponsesReceived")
+        Assert.Same(Responses.ResponseFromID("1"), Hours.Parent)
+        Assert.DoesNotContain(Hours, Responses.Root.Children)
     End Sub
 
     <Fact>

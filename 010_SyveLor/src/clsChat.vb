@@ -248,8 +248,8 @@ Public Class clsChat
                 End If
                 If UseDataURL.Length > 0 Then
                     Dim Encryptor As New clsStringEncryptor
-                    Encryptor.EncryptString(SiteKey & ":" & ChatUID)
-                    Return UseDataURL & "#/ViewTranscript/"
+                    Dim s As String = Encryptor.EncryptString(SiteKey & ":" & ChatUID)
+                    Return UseDataURL & "#/ViewTranscript/" & s.URLEncode
                 Else
                     Return ""
                 End If
@@ -421,7 +421,7 @@ Public Class clsChat
             Try
                 ' The department text is lowered but the search text is not, so only lower-case
                 ' search text can match it. Chat lines are compared ignoring case.
-                If ChattingVisitor.DepartmentAndSkills.ToLower.ToLower.Contains(SearchText) Then Return True
+                If ChattingVisitor IsNot Nothing AndAlso ChattingVisitor.DepartmentAndSkills.ToLower.ToLower.Contains(SearchText) Then Return True
                 For Each cl As clsChatLine In ChatLines
                     If cl.Text.IndexOf(SearchText, StringComparison.OrdinalIgnoreCase) <> -1 Then Return True
                 Next
@@ -472,11 +472,11 @@ Public Class clsChat
     Public ReadOnly Property KeyWords() As List(Of clsChatKeyword)
         Get
             Try
-                ' Visitor text from the stored line on is tokenised into the existing list, and
+                ' Visitor text after the stored line is tokenised into the existing list, and
                 ' the stored count then moves to the current line count. Returns Nothing if
                 ' tokenising throws.
-                If intChatLinesCount <= ChatLines.Count And ChatLines.Count > 0 Then
-                    strKeywords = Tokenizer.Tokenise(strKeywords, ChatText(intChatLinesCount, True), VisitorName, "", False)
+                If intChatLinesCount < ChatLines.Count And ChatLines.Count > 0 Then
+                    strKeywords = Tokenizer.Tokenise(strKeywords, ChatText(intChatLinesCount + 1, True), VisitorName, "", False)
                     intChatLinesCount = ChatLines.Count
 
                 End If
@@ -880,7 +880,7 @@ Public Class clsChat
 
                 'URL's and logo
                 Dim TranscriptURL As String = Me.TranscriptURL(UseWebChartsURL)
-                TranscriptURL = Me.DataURL(Me.DataURL())
+                If TranscriptURL.Length = 0 Then TranscriptURL = Me.DataURL()
 
                 If Not ForWebView And Not Site Is Nothing Then
                     ' Links appear only outside a web view and when a site is known. With a site
@@ -1075,7 +1075,7 @@ Public Class clsChat
 
                 'Set last visitor again Feb 2017
                 If line.IsOperator = False And line.IsServerMessage = False Then
-                    LastVisitorLine = line
+                    LastVisitorLine = LastLine
                 End If
 
                 ' The merged line is not added; only LastLine's text, time and updated flag
@@ -1211,20 +1211,21 @@ Public Class clsChat
             'Lines
             For Each cl In ChatLines
                 ' Each line is "HH:mm:ss<tab>speaker<tab>text" ended by vbCr. Speaker 0 is the
-                ' visitor, and operator lines carry their 1-based position in OperatorNames.
-                sb.Append(cl.Dated.ToString("HH:mm:ss") & vbTab & IIf(cl.IsOperator, ThisOperatorIndex(cl.OperatorName).ToString, "0").ToString & vbTab & cl.Text & vbCr)
+                ' visitor, 99 a server message, and other operator lines carry their 1-based
+                ' position in OperatorNames.
+                sb.Append(cl.Dated.ToString("HH:mm:ss") & vbTab & IIf(cl.IsServerMessage, "99", IIf(cl.IsOperator, ThisOperatorIndex(cl.OperatorName).ToString, "0")).ToString & vbTab & cl.Text & vbCr)
             Next
 
             'Pre chat survey
             sbPre = New StringBuilder
             For Each f In PreChatSurvey.Fields
-                sbPre.Append(f.FieldName & vbTab & f.FieldValue & vbCr)
+                sbPre.Append(f.FieldName & vbTab & Replace(Replace(f.FieldValue, vbCrLf, "%CRLF%"), vbCr, "%CRLF%") & vbCr)
             Next
 
             'Post chat survey
             sbPost = New StringBuilder
             For Each f In PostChatSurvey.Fields
-                sbPost.Append(f.FieldName & vbTab & f.FieldValue & vbCr)
+                sbPost.Append(f.FieldName & vbTab & Replace(Replace(f.FieldValue, vbCrLf, "%CRLF%"), vbCr, "%CRLF%") & vbCr)
             Next
 
             'WrapUp
@@ -1290,7 +1291,7 @@ Public Class clsChat
                     DateStarted = strParts.ToStringFromArray(3).DateFromString
                     LeftMessageEmail = strParts.ToStringFromArray(4)
                     LeftMessageText = strParts.ToStringFromArray(5)
-                    If UBound(strParts) > 6 Then DateFinished = strParts.ToStringFromArray(6).DateFromString
+                    If UBound(strParts) > 5 Then DateFinished = strParts.ToStringFromArray(6).DateFromString
 
                     If LeftMessageEmail.Length > 0 Then
                         ' LeftMessageEmail may carry "email|phone". Example "ab|12": i1 = 2, phone

@@ -225,7 +225,7 @@ Public Class clsChatLine
             Dim strTranslated = NewText.ExtractTag("translated")
             If strTranslated.Length > 0 Then
                 Dim i = NewText.IndexOf("<translated>")
-                If i > 0 Then NewText = Mid(NewText, 1, i - 1).Trim
+                If i > 0 Then NewText = Mid(NewText, 1, i).Trim
                 ' Each appended translation is joined to the existing one with CRLF, the same way
                 ' as the text.
                 If Translated.Length > 0 Then Translated &= vbCrLf
@@ -366,7 +366,7 @@ Public Class clsChatLine
                     IsTransferLine = True
                 End If
                 If Mid(Text, 1, 4) = "[OP]" Then
-                    If strLine.Contains("Forced Closed Session") Then
+                    If Text.Contains("Forced Closed Session") Then
                         strLine = HTMLEncode(OperatorName) & " " & HTMLEncode(TextStrings.OperatorClosedSession)
                         IsTransferLine = True
                     End If
@@ -473,7 +473,7 @@ Public Class clsChatLine
             If strInitials.Length > 0 Then Return strInitials
             If VisitorName.Length > 0 Then
                 If VisitorName.IndexOf(" ") > 0 Then
-                    For Each strPart In VisitorName.Split(" "c)
+                    For Each strPart In VisitorName.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                         strInitials &= strPart(0)
                         If strInitials.Length = 3 Then Exit For
                     Next

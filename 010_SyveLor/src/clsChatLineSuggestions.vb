@@ -81,7 +81,7 @@ Public Class clsChatLineSuggestions
             ' can be reused with other visitors.
             If Not String.IsNullOrEmpty(ThisChattingVisitor.VisitorName) Then Text = Text.Replace(ThisChattingVisitor.VisitorName, "%NAME%")
             If Not String.IsNullOrEmpty(ThisChattingVisitor.MyServer.MyConnectedUser.MyName) Then Text = Text.Replace(ThisChattingVisitor.MyServer.MyConnectedUser.MyName, "%MYNAME%")
-            Text = Text.Replace(ThisChattingVisitor.MyServer.MyConnectedUser.MyName, "Visitor")
+            If Not String.IsNullOrEmpty(ThisChattingVisitor.MyServer.MyConnectedUser.MyName) Then Text = Text.Replace(ThisChattingVisitor.MyServer.MyConnectedUser.MyName, "Visitor")
             Text = Text.Replace(vbTab, " ")
             Text = Text.Trim
             ' Only lines of 10 to 500 characters, after trimming, are learned.
@@ -128,8 +128,8 @@ Public Class clsChatLineSuggestions
                 If RecentlySent.Count >= 498 Then
                     Dim Oldest As Integer = FindOldestIndex(SiteKey)
                     ' The oldest entry of the same site is dropped. If that site has no entry
-                    ' older than now, the last list entry is dropped, whatever its site.
-                    If Oldest <> -1 Then RecentlySent.RemoveAt(Oldest) Else RecentlySent.RemoveAt(RecentlySent.Count - 1)
+                    ' older than now besides the new one, the last list entry is dropped, whatever its site.
+                    If Oldest > 0 Then RecentlySent.RemoveAt(Oldest) Else RecentlySent.RemoveAt(RecentlySent.Count - 1)
                 End If
             Else
                 LineExists.SentCount += 1

@@ -126,9 +126,10 @@ Public Class clsChattingVisitor
             Return strVisitorName
         End Get
         Set(value As String)
-            ' Changing the name does not reset the cached Initials.
+            ' Changing the name clears the cached Initials.
             If value <> strVisitorName Then
                 strVisitorName = value
+                strInitials = ""
             End If
         End Set
     End Property
@@ -664,7 +665,8 @@ Public Class clsChattingVisitor
             Try
                 ' 125 seconds shows as "2:05", with "(Queued)" added while QueuePosition is above
                 ' 0.
-                Return TimeSpan.FromSeconds(WaitedForSeconds).ToString("m\:ss") & IIf(QueuePosition > 0, " (" & TextStrings.Queued & ")", "").ToString()
+                Dim intSecs As Integer = WaitedForSeconds
+                Return (intSecs \ 60).ToString & ":" & (intSecs Mod 60).ToString("00") & IIf(QueuePosition > 0, " (" & TextStrings.Queued & ")", "").ToString()
             Catch ex As Exception
                 Return ""
             End Try
@@ -784,7 +786,7 @@ Public Class clsChattingVisitor
                 Return False
             ElseIf TalkingToConnection <= 0 Then
                 Return False
-            ElseIf cMyUser.IsTeamLeader AndAlso cMyUser.GroupName <> objUser.UserGroup Then
+            ElseIf cMyUser.IsTeamLeader AndAlso (objUser Is Nothing OrElse cMyUser.GroupName <> objUser.UserGroup) Then
                 Return False
             Else
                 If TalkingToConnection = cMyUser.MyConnection Then
@@ -846,7 +848,7 @@ Public Class clsChattingVisitor
                     Dim strURL As String = MyServer.ServerLicence.ChatURL
                     strURL = strURL.Replace("chatstart.htm", "chat.aspx")
                     strURL = strURL.Replace("/chat/", "/newchat/")
-                    If Mid(strURL, strURL.Length, 1) <> "/" Then strURL &= "/"
+                    If strURL.IndexOf("chat.aspx") = -1 AndAlso Mid(strURL, strURL.Length, 1) <> "/" Then strURL &= "/"
                     If strURL.IndexOf("chat.aspx") <> -1 Then
                         strURL = strURL.Replace("chat.aspx", "videochat.aspx")
                     Else
@@ -1177,7 +1179,7 @@ Public Class clsChattingVisitor
                         strURL = strURL.Replace("{username}", URLEncode(VisitorUsername))
                         strURL = strURL.Replace("{domain}", URLEncode(Site.Domain))
                         strURL = strURL.Replace("{sitekey}", URLEncode(Site.SiteKey))
-                        strURL = strURL.Replace("{name}", URLEncode(VisitorName))
+                        strURL = strURL.Replace("{name}", URLEncode(ContactName))
                         strURL = strURL.Replace("{chatuid}", URLEncode(ChatUID))
                         strURL = strURL.Replace("{operatorname}", URLEncode(ThisServer.MyConnectedUser.MyName))
                         strURL = strURL.Replace("{operatorusername}", URLEncode(ThisServer.MyConnectedUser.UserName))

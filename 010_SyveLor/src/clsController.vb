@@ -476,7 +476,8 @@ Public Class clsNewsFeed
                 End If
 
                 objArticle.Author = IPRSS.Items(intArticle).Author
-                objArticle.PublishedDate = Date.Parse(IPRSS.Items(intArticle).PubDate)
+                Dim dtePublished As Date
+                If Date.TryParse(IPRSS.Items(intArticle).PubDate, dtePublished) Then objArticle.PublishedDate = dtePublished
                 objArticle.Title = IPRSS.Items(intArticle).Title.HTMLDecode
                 objArticle.Summary = IPRSS.Items(intArticle).Description.HTMLDecode
 
@@ -503,12 +504,13 @@ Public Class clsNewsFeed
             IPRSS.Firewall.AutoDetect = True
             IPRSS.Timeout = 10
             IPRSS.FollowRedirects = RssFollowRedirects.frAlways
-            IPRSS.GetFeed("https://news.vendor.example/newsfeed/latest/")
+            IPRSS.GetFeed(strRSSLatestUrl)
 
             If IPRSS.Items.Count > 0 Then
                 objArticle = New clsNewsArticle
                 objArticle.Author = IPRSS.Items(0).Author
-                objArticle.PublishedDate = Date.Parse(IPRSS.Items(0).PubDate)
+                Dim dtePublished As Date
+                If Date.TryParse(IPRSS.Items(0).PubDate, dtePublished) Then objArticle.PublishedDate = dtePublished
                 objArticle.ID = IPRSS.Items(0).Guid
                 objArticle.Title = IPRSS.Items(0).Title.HTMLDecode
                 objArticle.Category = IPRSS.Items(0).Category

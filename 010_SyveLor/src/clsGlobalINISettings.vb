@@ -142,7 +142,7 @@ Public Class clsGlobalINISettings
     Public AutoDiscoverAdminPassword As String = ""
     Public TLSProxyServerStart As Boolean
     Public TLSProxyClientPort As Integer
-    Private ReadOnly strINIData As String = ""
+    Private strINIData As String = ""
 
     ''' <summary>
     ''' Holds the last text produced by the XML getter. Nothing else in this class writes to it.
@@ -555,6 +555,7 @@ Public Class clsGlobalINISettings
                 ' Under Option Compare Text this comparison ignores case. Input equal to
                 ' strINIData is not parsed again.
                 If value = strINIData Then Exit Property
+                strINIData = value
 
                 Dim Lines As List(Of String)
                 Dim strLine As String

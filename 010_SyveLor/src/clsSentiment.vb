@@ -225,7 +225,7 @@ Namespace SyveLor
                         intUse += 1
                         ' Set to true up to FormulaRelevantListSize
                         BayesList(Rel.Index).UseInFormula = True
-                        If intUse > FormulaRelevantListSize Then Exit For
+                        If intUse >= FormulaRelevantListSize Then Exit For
                     Next
 
                 Else

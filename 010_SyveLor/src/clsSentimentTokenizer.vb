@@ -120,7 +120,7 @@ Namespace SyveLor
         ''' </summary>
         Public Function IsNegateWord(ByVal Word As String) As Boolean
 
-            If strNegateWordsCount > 0 Then
+            If strNegateWordsList IsNot Nothing AndAlso strNegateWords.Length > 0 Then
 
                 Dim x As Integer
                 Dim blnFound As Boolean = False
@@ -146,7 +146,7 @@ Namespace SyveLor
 
         Public Function IsNegateConjunction(ByVal Word As String) As Boolean
 
-            If strNegateConjuntionsCount > 0 Then
+            If strNegateConjuctionsList IsNot Nothing AndAlso strNegateConjunctions.Length > 0 Then
 
                 Dim x As Integer
                 Dim blnFound As Boolean = False
@@ -520,7 +520,7 @@ Namespace SyveLor
 
                         If blnReplace Then
                             Position = Position + objEmoticon.Emoticon.Length + 1
-                            If Data.Length > Position AndAlso Mid(Data, Position, 1) <> " " Then
+                            If Data.Length >= Position AndAlso Mid(Data, Position, 1) <> " " Then
                                 blnReplace = False
                             End If
                         End If

@@ -266,7 +266,7 @@ Partial Public Class clsServer
                 End If
             Next
 
-            If Cnt > 0 Then
+            If lst.Count > 0 Then
                 Me.SendMessage("@GETUSERPHOTOS:" & String.Join(ChrW(9), lst))
             End If
             ' IsGettingImages is cleared whether or not a request was sent.
@@ -375,7 +375,7 @@ Partial Public Class clsServer
 
                             Case "disablevisitorevents"
                                 blnVisitorEventsEnabled = Not BoolFromString(ThisMessage)
-                                If blnVisitorEventsEnabled Then
+                                If Not blnVisitorEventsEnabled Then
                                     MyConnectedUser.VisitorEventsDisabled = True
                                 End If
 

@@ -554,7 +554,7 @@ Partial Public Class clsServer
             ' bracket the text is kept whole and the link stays empty.
             Dim intTimeOutPos As Integer = strParafields(1).IndexOf("[")
             Dim strLink As String = ""
-            If intTimeOutPos > 0 Then
+            If intTimeOutPos >= 0 Then
                 Dim intStartPos As Integer = strParafields(1).IndexOf("]", intTimeOutPos)
                 If intStartPos > intTimeOutPos Then
                     strLink = strParafields(1).Substring(intTimeOutPos + 1, intStartPos - intTimeOutPos - 1)
@@ -620,7 +620,7 @@ Partial Public Class clsServer
             ' An empty message is ignored. Fewer than three colon-separated fields throws, and the
             ' error is logged.
             If Text.Length = 0 Then Exit Sub
-            Dim arrText() As String = Text.Split(":"c)
+            Dim arrText() As String = Text.Split(New Char() {":"c}, 3)
             Dim strMessage As String = arrText(2)
             ' A transfer is raised only for a connection that is already a chatting visitor with a
             ' site. The site comes from that visitor, not from the fromsite field.

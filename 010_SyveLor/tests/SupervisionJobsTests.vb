@@ -107,6 +107,16 @@ Public Class SupervisionJobsTests
     End Sub
 
     <Fact>
+    Public Sub A_transfer_message_with_a_colon_arrives_whole()
+        LogIn()
+        OtherOperator("bob", "letmein")
+        Dim Chatter As clsChattingVisitor = AcceptedChat(NewVisitor("shop.example", "Carol"))
+        Assert.True(Server.TransferChatToDepartment(Chatter, "support", "Call Carol at 10:30"))
+        Dim Request As clsEventChatRequest = CType(Seen("bob.ChatRequest", Function(r) CType(r, clsEventChatRequest).IsTransfer), clsEventChatRequest)
+        Assert.Equal("Call Carol at 10:30", Request.TransferMessage)
+    End Sub
+
+    <Fact>
     Public Sub TransferChatToAll_with_no_other_operator_keeps_the_chat_and_says_so()
         LogIn()
         Dim Chatter As clsChattingVisitor = AcceptedChat(NewVisitor("shop.example", "Carol"))

@@ -11,7 +11,7 @@ Partial Public Class clsServer
 				Dim Tags = String.Join(vbTab, ThisChattingVisitor.Chat.Tags)
 				' TagsSent holds the last tab-joined list sent, so unchanged tags are not resent.
 				' For example, tags "a" and "b" give "a" & vbTab & "b".
-				If Tags <> ThisChattingVisitor.Chat.TagsSent Then
+				If Not String.Equals(Tags, ThisChattingVisitor.Chat.TagsSent, StringComparison.Ordinal) Then
 					ThisChattingVisitor.Chat.TagsSent = Tags
 					SendMessage("@CHATADDTAGS:" & ThisChattingVisitor.Site.SiteKey & ":" & ThisChattingVisitor.ChatUID & vbLf & Tags)
 				End If
@@ -262,6 +262,7 @@ Partial Public Class clsServer
 			Dim Queue = ThisChattingVisitor.Site.TransferQueues.FirstOrDefault(Function(x) x.Number = QueueNo.ToString)
 			If Queue Is Nothing Then Return False
 			Dim TransferLine As New clsChatLine(ThisChattingVisitor.CurrentTime)
+			TransferLine.IsTransferLine = True
 			If Not ThisChattingVisitor.Chat.IsMonitoredByMe And Not ThisChattingVisitor.IsOtherOperator Then
 				SendMessage("@TRANSFERQUEUE:" & ThisChattingVisitor.Connection.ToString & ":" & QueueNo)
 				TransferLine.Text = TextStrings.TransferredTo & " " & Queue.Name
@@ -459,7 +460,7 @@ Partial Public Class clsServer
 						End If
 					End If
 				End If
-				ThisMissedChat.Site.PreviousChatsTodaySetForReload()
+				If ThisMissedChat.Site IsNot Nothing Then ThisMissedChat.Site.PreviousChatsTodaySetForReload()
 				If Capabilities.Version18 Then
 					Return SendMessage("@MISSEDCHATRESPONDED:" & ThisMissedChat.ChatUID & ":" & ThisMissedChat.ResponseLinesForServer)
 				End If

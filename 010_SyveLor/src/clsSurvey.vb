@@ -273,9 +273,9 @@ Public Class clsSurveyResult
         ' Values without a dash come back unchanged even if they parse as dates.
         If IsDate = True AndAlso strFieldValue.Contains("-") Then
           Dim dtDateValue As DateTime = DateFromString(strFieldValue)
-          ' Time is added only when the millisecond part is non-zero, so 10:30:00.000 shows the
+          ' Time is added only when the time of day is non-zero, so 00:00:00.000 shows the
           ' date alone.
-          Return dtDateValue.ToShortDateString & IIf(dtDateValue.TimeOfDay.Milliseconds > 0,
+          Return dtDateValue.ToShortDateString & IIf(dtDateValue.TimeOfDay.Ticks > 0,
            " " & dtDateValue.ToLongTimeString(), "").ToString
         Else
           Return strFieldValue

@@ -56,6 +56,7 @@ Public Class GlobalsTests
         Assert.Equal("+44 (0)1234 567890", SyveLor.Globals.ExtractFirstPhoneNumber(Sentence.FieldValue))
         Assert.Equal({"a@b.example", "c@d.example"}, SyveLor.Globals.ExtractEmailAddresses("a@b.example, A@B.example and c@d.example.", True))
         Assert.Equal("", SyveLor.Globals.ExtractFirstPhoneNumber("order 12345"))
+        Assert.EndsWith(New Date(1, 1, 1, 10, 30, 0).ToLongTimeString, New clsSurveyResult With {.FieldValue = "2024-05-06 10:30:00"}.FieldValue)
     End Sub
 
     <Fact>

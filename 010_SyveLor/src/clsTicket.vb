@@ -91,9 +91,7 @@ Public Class clsTicket
             If Response Is Nothing Then
                 Response = New clsTicketResponse
                 Response.ResponseID = Items(1).IntFromString
-                ' The new response joins the list before its fields are parsed, so if parsing
-                ' fails below it stays there with only ResponseID set.
-                Responses.Add(Response)
+                ' The new response joins the list only after its fields are parsed below.
             End If
 
             ' Date.Parse follows the current culture. An unparsable date or too few fields ends in
@@ -108,6 +106,7 @@ Public Class clsTicket
             Response.Rating = Items(9).IntFromString
             Response.HasAttachments = Items(10).BoolFromString
             Response.CC = Items(11)
+            If GetResponseByID(Response.ResponseID) Is Nothing Then Responses.Add(Response)
 
             Return Response
 

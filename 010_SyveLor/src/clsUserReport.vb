@@ -155,7 +155,7 @@ Public Class clsUserReport
 			' Check for column number
 			If IsNumeric(ChartField) Then Return IntFromString(ChartField)
 			' Check for column name
-			If CurrentResults.HasData Then
+			If CurrentResults IsNot Nothing AndAlso CurrentResults.HasData Then
 				Dim i As Integer
 				For Each n In CurrentResults.ColumnNames
 					If n.ToLower = ChartField.ToLower Then Return i
@@ -168,7 +168,7 @@ Public Class clsUserReport
 	End Property
 	ReadOnly Property ChartFieldColumnName() As String
 		Get
-			If CurrentResults.HasData Then
+			If CurrentResults IsNot Nothing AndAlso CurrentResults.HasData Then
 				Return CurrentResults.ColumnNames(ChartFieldColumnNumber)
 			End If
 			Return ""
@@ -183,7 +183,7 @@ Public Class clsUserReport
 			' Check for column number
 			If IsNumeric(ChartLabel) Then Return IntFromString(ChartLabel)
 			' Check for column name
-			If CurrentResults.HasData Then
+			If CurrentResults IsNot Nothing AndAlso CurrentResults.HasData Then
 				Dim i As Integer
 				For Each n In CurrentResults.ColumnNames
 					If n.ToLower = ChartLabel.ToLower Then Return i
@@ -196,7 +196,7 @@ Public Class clsUserReport
 	End Property
 	ReadOnly Property ChartLabelColumnName() As String
 		Get
-			If CurrentResults.HasData Then
+			If CurrentResults IsNot Nothing AndAlso CurrentResults.HasData Then
 				Return CurrentResults.ColumnNames(ChartLabelColumnNumber)
 			End If
 			Return ""

@@ -48,6 +48,8 @@ Public Class clsUserReportResultSet
         Try
             ReceivedDate = Now
             HasData = False
+            ColumnCount = 0
+            LinesCount = 0
             'reset the true data arrays
             Lines = New List(Of String)
             ColumnNames = New List(Of String)
@@ -273,7 +275,7 @@ Public Class clsUserReportResultSet
                                         DatePart(DateInterval.WeekOfYear, NewDate,
                                         FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                                     ' A new week closes the previous one. Its sum is added under
-                                    ' the week and year of RecordDate, the previous dated row,
+                                    ' the week and year of RecordDate, the previous included row,
                                     ' while Dated takes the date of the row that opens the new
                                     ' week.
                                     If ThisWeek <> LastWeek Then
@@ -321,9 +323,8 @@ Public Class clsUserReportResultSet
                             End Select
                         End If
 
-                        ' RecordDate is updated for weekend rows too, even when they were left out
-                        ' of the sums.
-                        RecordDate = FirstDate
+                        ' RecordDate is updated only for rows that were included in the sums.
+                        If IncludeWeekends Or Not IsWeekend Then RecordDate = FirstDate
                     Else
                         NewItem = New clsUserReportResultItem
                         NewItem.TextLabel = LineStringValue(ChartLabelColumnNo)

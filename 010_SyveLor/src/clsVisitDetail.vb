@@ -90,7 +90,7 @@ Namespace SyveLor
           End If
         End If
         ' If the DNS begins with a bracket this is the contact name
-        If DNS.Substring(0, 1) = "(" Then
+        If Mid(DNS, 1, 1) = "(" Then
           intPosition = DNS.IndexOf(")")
           If intPosition > 0 Then
             ContactName = DNS.Substring(1, intPosition - 1)
@@ -209,8 +209,8 @@ Namespace SyveLor
               objFile = New clsVisitDetailFormVar
               aryFieldData = aryFormVarPart(intCounter).Split(ControlChars.Tab)
               ' Form name is optional
-              If aryFieldData(1).Length > 0 _
-              Or aryFieldData(2).Length > 0 Then
+              If aryFieldData.ToStringFromArray(1).Length > 0 _
+              Or aryFieldData.ToStringFromArray(2).Length > 0 Then
                 objFile.FormName = aryFieldData.ToStringFromArray(0)
                 objFile.FieldName = aryFieldData.ToStringFromArray(1)
                 objFile.FieldValue = aryFieldData.ToStringFromArray(2)

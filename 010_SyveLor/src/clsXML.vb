@@ -254,10 +254,12 @@ Public Class clsXML
                 ElseIf DateTime.TryParseExact(str, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, XPDate) Then
                     Var = XPDate
                     Return True
-                Else
-                    DateTime.TryParse(str, XPDate)
+                ElseIf DateTime.TryParse(str, XPDate) Then
                     Var = XPDate
                     Return True
+                Else
+                    Var = DateTime.MinValue
+                    Return False
                 End If
             Else
                 Var = DateTime.MinValue
@@ -363,11 +365,11 @@ Public Class clsXML
                     If XPString.Length > 0 Then
                         XPString = UDecode(XPString)
                         If InStr(1, XPString, "&") > 0 Then
-                            XPString = Replace(XPString, "&amp;", "&")
                             XPString = Replace(XPString, "&apos;", "'")
                             XPString = Replace(XPString, "&quot;", Chr(34))
                             XPString = Replace(XPString, "&lt;", "<")
                             XPString = Replace(XPString, "&gt;", ">")
+                            XPString = Replace(XPString, "&amp;", "&")
                         End If
                         If InStr(1, XPString, "#") > 0 Then
                             XPString = Replace(XPString, "&#xD;", vbCr)
@@ -417,7 +419,7 @@ Public Class clsXML
             End Select
         Catch
             SystemError("clsXML.XPVar", "")
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -487,7 +489,7 @@ Public Class clsXML
                     End If
                 Case VariantType.Date
                     strData = Format(Data, "yyyy-MM-dd HH:mm:ss")
-                Case VariantType.Short, VariantType.Integer, VariantType.Double, VariantType.Currency, VariantType.Long
+                Case VariantType.Short, VariantType.Integer, VariantType.Single, VariantType.Double, VariantType.Currency, VariantType.Decimal, VariantType.Long
                     If Not IsNumeric(Data) Then
                         Exit Sub
                     Else

@@ -55,6 +55,8 @@ Public Class colUserSkills
                 S.IsRoot = True
                 tList.Add(S)
                 Root = S
+                FinaliseSkills()
+                Received = True
                 Exit Sub
             End If
 
@@ -176,7 +178,7 @@ Public Class colUserSkills
 
     Private Sub FinaliseSkills()
         Try
-            If tList.Count = 0 Or Me.SkillFromID("0") Is Nothing Then
+            If tList.Count = 0 OrElse Not tList.Exists(Function(x) x.ID = "0") Then
                 Dim S As New clsSkill
                 S.Name = "Skills"
                 S.ID = "0"

@@ -118,7 +118,7 @@ Public Class colUserUploadedFiles
 			Try
 				' The marker is removed wherever it occurs, ignoring case, so stored hashes can
 				' match.
-				If FileName.Contains("&isop=true") Then
+				If FileName.IndexOf("&isop=true", StringComparison.OrdinalIgnoreCase) >= 0 Then
 					FileName = Replace(FileName, "&isop=true", "", 1, -1, CompareMethod.Text)
 				End If
 				' Called from the CR responses view to attachments will have HashedFileName as md5^.eml because

@@ -270,16 +270,13 @@ Public Class ChattingVisitors
             Try
                 Dim TalkedTo As Integer
                 For Each Chatter In Dictionary
-                    ' Stops at the first match, so the result is 0 or 1.
                     If Chatter.Value.Chat.IsActive Then
                         If Chatter.Value.TalkingToConnection = 0 Then
                             TalkedTo += 1
-                            Exit For
                         Else
                             If Chatter.Value.TalkingToMe Then
                                 If Chatter.Value.Chat.IsWaitingForResponse Then
                                     TalkedTo += 1
-                                    Exit For
                                 End If
                             End If
                         End If

@@ -306,11 +306,9 @@ Public Class dctChattingVisitors
                         If Vis.Value.Chat.IsActive Then
                             If Vis.Value.TalkingToConnection = 0 Then
                                 intWaiting += 1
-                                Exit For
                             ElseIf Vis.Value.TalkingToMe Then
                                 If Vis.Value.Chat.IsWaitingForResponse Then
                                     intWaiting += 1
-                                    Exit For
                                 End If
                             End If
                         End If
@@ -1138,7 +1136,7 @@ Public Class dctChattingVisitors
                 ' Each queued transfer is retried at most once and then dropped. QueueIt is False,
                 ' so a retry that still finds no active chat does not requeue it.
                 For Each Tr As clsTransferQueue In MyServer.TransferQueue.ToList
-                    If Tr.RegisterTime.Subtract(Now).TotalMilliseconds < 1000 Then
+                    If Now.Subtract(Tr.RegisterTime).TotalMilliseconds < 1000 Then
                         ChatTransfer(Tr.Text, False)
                     End If
                     MyServer.TransferQueue.Remove(Tr)
@@ -2095,8 +2093,8 @@ Public Class dctChattingVisitors
             If Vis IsNot Nothing AndAlso (Vis.Chat.IsMonitoredByMe And Vis.Chat.IsChatAquireRequested = False) Then
                 Dim objLine As New clsChatLine
                 Dim strOperatorName As String = TextStrings.HasLeftTheConversation
-                strOperatorName = TextStrings.ReplaceValues(strOperatorName, objLine.OperatorName, "", "")
                 objLine.OperatorName = Vis.TalkingToName
+                strOperatorName = TextStrings.ReplaceValues(strOperatorName, objLine.OperatorName, "", "")
                 objLine.IsOperator = True
                 objLine.IsFinish = True
                 objLine.Text = strOperatorName

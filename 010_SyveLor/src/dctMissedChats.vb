@@ -94,7 +94,7 @@ Public Class dctMissedChats
                 For Each ThisItem As KeyValuePair(Of String, clsChatMissed) In Dictionary
                     ' Also counts unanswered callbacks whose chat has no site, because
                     ' CallbackReady is False for them.
-                    If ThisItem.Value.WantsCallback And Not ThisItem.Value.CallbackReady Then Return True
+                    If Not ThisItem.Value.ResponseStarted AndAlso ThisItem.Value.WantsCallback And Not ThisItem.Value.CallbackReady Then Return True
                 Next
                 Return False
             Catch

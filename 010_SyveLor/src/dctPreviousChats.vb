@@ -552,7 +552,7 @@ Public Class dctPreviousChats
                 ' Clamping puts negative ratings into the same "0" group as a rating of 0.
                 If ThisChat.Rating < 0 Then ThisChat.Rating = 0
                 ' This block is entered with 19 or more fields and reads indices 17 to 22.
-                ' Language at index 23 is read only when there are 25 or more fields.
+                ' Language at index 23 is read only when there are 24 or more fields.
                 If Parts.Count > 18 Then
                     'Extended properties
                     ThisChat.Missed = Parts(17).BoolFromString
@@ -561,7 +561,7 @@ Public Class dctPreviousChats
                     ThisChat.WantsDept = Parts(20)
                     ThisChat.SentimentScore = Parts(21).IntFromString
                     ThisChat.WrapUpValue = Parts(22)
-                    If Parts.Count > 24 Then ThisChat.Language = Parts(23)
+                    If Parts.Count > 23 Then ThisChat.Language = Parts(23)
                     ' Fields 24 to 30 are read whenever the server reports Version19, whatever the
                     ' field count.
                     If ThisServer.Capabilities.Version19 Then

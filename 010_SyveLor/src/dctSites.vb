@@ -847,7 +847,7 @@ Public Class dctSites
                 .ChatAllowFileUpload = IIf(Parts(28).IntFromString > 0, True, False)
                 .ChatDisableFileSend = Parts(29).BoolFromString
 
-                If Parts.Count > 31 Then
+                If Parts.Count > 32 Then
                     .VideoChatActive = Parts(30).BoolFromString
                     .VideoChatUserName = Parts(31)
                     .VideoChatPassword = Parts(32)
@@ -933,7 +933,7 @@ Public Class dctSites
                         End If
 
                         With .Alerts(LastX)
-                            .SiteKey = .SiteKey
+                            .SiteKey = ThisSite.SiteKey
                             .AlertNo = SiteParts(0).IntFromString
                             .Name = SiteParts(1)
                             .Colour = SiteParts(2).IntFromString
@@ -2193,13 +2193,13 @@ Public Class dctSites
             Dim ChattingVisitor = ChattingVisitors.ChattingVisitorFromIP(Visitor, IP, UserName)
 
             If ChattingVisitor IsNot Nothing Then
+                ChattingVisitor.Chat.VisitDetailReceived = True
+                ChattingVisitor.Chat.ChatVisitDetail = New clsVisitDetail(Visitor, IP, UserName)
+                ChattingVisitor.Chat.ChatVisitDetail.ChattingVisitor = ChattingVisitor
                 If ThisVisitor IsNot Nothing Then
                     ChattingVisitor.Chat.Visitor = ThisVisitor
                     ChattingVisitor.Chat.ChatVisitDetail.Visitor = ThisVisitor
                 End If
-                ChattingVisitor.Chat.VisitDetailReceived = True
-                ChattingVisitor.Chat.ChatVisitDetail = New clsVisitDetail(Visitor, IP, UserName)
-                ChattingVisitor.Chat.ChatVisitDetail.ChattingVisitor = ChattingVisitor
                 ChattingVisitor.Chat.ChatVisitDetail.Update(Data, True)
                 ' The detail's contact email fills in only an empty address; one already known is
                 ' kept.

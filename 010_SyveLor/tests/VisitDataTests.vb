@@ -184,6 +184,13 @@ Public Class VisitDataTests
     End Sub
 
     <Fact>
+    Public Sub A_chats_visit_detail_links_its_pages_to_the_visitors_site()
+        LogIn()
+        Dim Chatter As clsChattingVisitor = AcceptedChat(NewVisitor("shop.example", "Dee"))
+        Eventually(Function() If(Chatter.Chat.ChatVisitDetail.PagesViewed.FirstOrDefault()?.PageURL, "").StartsWith("http://shop.example/"))
+    End Sub
+
+    <Fact>
     Public Sub A_translated_chat_sends_each_line_with_its_translation_both_ways()
         Server.TranslateURL = "http://127.0.0.1:" & ChatServer.WebPort.ToString & "/"
         LogIn()

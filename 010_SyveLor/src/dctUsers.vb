@@ -228,8 +228,8 @@ Public Class dctUsers
                             .Department = arrDetail(4)
                             .Email = arrDetail(5)
                             .PhotoAssigned = BoolFromString(arrDetail(6))
-                            ' IsBot is read from field 7 only when there are more than 8 fields.
-                            If arrDetail.Count > 8 Then .IsBot = BoolFromString(arrDetail(7))
+                            ' IsBot is read from field 7 only when that field is present.
+                            If arrDetail.Count > 7 Then .IsBot = BoolFromString(arrDetail(7))
                             ' Fields 8 to 11 exist only with Version19 or ExtendedUserListInfo.
                             ' Fields 12 and 13 exist only with Version19.
                             If MyServer.Capabilities.Version19 = True Or MyServer.Capabilities.ExtendedUserListInfo = True Then

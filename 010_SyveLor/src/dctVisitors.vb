@@ -11,7 +11,7 @@ Public Class dctVisitors
         Try
             ' A duplicate GridKey leaves the existing visitor in place and returns Nothing.
             If Dictionary.TryAdd(ThisItem.GridKey, ThisItem) = True Then
-                intCount += 1
+                System.Threading.Interlocked.Increment(intCount)
                 Return ThisItem
             Else
                 Return Nothing
@@ -35,7 +35,7 @@ Public Class dctVisitors
         Try
             Dim objVisitor As clsVisitor = Nothing
             If Dictionary.TryRemove(Index, objVisitor) = True Then
-                intCount -= 1
+                System.Threading.Interlocked.Decrement(intCount)
                 ' Keeps the tracked count from going negative.
                 If intCount < 0 Then intCount = 0
                 Return True

@@ -29,7 +29,7 @@ Partial Class Form1
         Me.TabPage1 = New System.Windows.Forms.TabPage()
         Me.lblProgress = New System.Windows.Forms.Label()
         Me.chkLang = New System.Windows.Forms.CheckBox()
-        Me.chkFull = New System.Windows.Forms.CheckBox()
+        Me.chkStandard = New System.Windows.Forms.CheckBox()
         Me.txtRegisteredTo = New System.Windows.Forms.TextBox()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.ProgressBar1 = New System.Windows.Forms.ProgressBar()
@@ -80,7 +80,7 @@ Partial Class Form1
         '
         Me.TabPage1.Controls.Add(Me.lblProgress)
         Me.TabPage1.Controls.Add(Me.chkLang)
-        Me.TabPage1.Controls.Add(Me.chkFull)
+        Me.TabPage1.Controls.Add(Me.chkStandard)
         Me.TabPage1.Controls.Add(Me.txtRegisteredTo)
         Me.TabPage1.Controls.Add(Me.Label2)
         Me.TabPage1.Controls.Add(Me.ProgressBar1)
@@ -119,17 +119,17 @@ Partial Class Form1
         Me.chkLang.Text = "Create Separate &Language Specific GeoIP Databases"
         Me.chkLang.UseVisualStyleBackColor = True
         '
-        'chkFull
+        'chkStandard
         '
-        Me.chkFull.AutoSize = True
-        Me.chkFull.Checked = True
-        Me.chkFull.CheckState = System.Windows.Forms.CheckState.Checked
-        Me.chkFull.Location = New System.Drawing.Point(15, 243)
-        Me.chkFull.Name = "chkFull"
-        Me.chkFull.Size = New System.Drawing.Size(138, 25)
-        Me.chkFull.TabIndex = 9
-        Me.chkFull.Text = "&Standard Level"
-        Me.chkFull.UseVisualStyleBackColor = True
+        Me.chkStandard.AutoSize = True
+        Me.chkStandard.Checked = True
+        Me.chkStandard.CheckState = System.Windows.Forms.CheckState.Checked
+        Me.chkStandard.Location = New System.Drawing.Point(15, 243)
+        Me.chkStandard.Name = "chkStandard"
+        Me.chkStandard.Size = New System.Drawing.Size(138, 25)
+        Me.chkStandard.TabIndex = 9
+        Me.chkStandard.Text = "&Standard Level"
+        Me.chkStandard.UseVisualStyleBackColor = True
         '
         'txtRegisteredTo
         '
@@ -317,7 +317,7 @@ Partial Class Form1
     Friend WithEvents TabPage1 As TabPage
     Friend WithEvents lblProgress As Label
     Friend WithEvents chkLang As CheckBox
-    Friend WithEvents chkFull As CheckBox
+    Friend WithEvents chkStandard As CheckBox
     Friend WithEvents txtRegisteredTo As TextBox
     Friend WithEvents Label2 As Label
     Friend WithEvents ProgressBar1 As ProgressBar

@@ -144,8 +144,8 @@ Public Class Form1
             GEOIP.DatabasePath = SaveToPath
             GEOIP.DatabaseRegisteredTo = txtRegisteredTo.Text
             ' The checked box, captioned Standard Level, gives the "Standard" edition and the
-            ' unchecked box gives "Full", whatever the control's name says.
-            If chkFull.Checked = True Then
+            ' unchecked box gives "Full".
+            If chkStandard.Checked = True Then
                 GEOIP.DatabaseEdition = "Standard"
             Else
                 GEOIP.DatabaseEdition = "Full"

@@ -77,7 +77,7 @@ Public Class Form1Tests
         Dim frm = OpenForm(DataPath, OutPath)
         frm.txtRegisteredTo.Text = "Example Ltd"
         ' The unchecked "Standard Level" box gives the Full edition
-        frm.chkFull.Checked = False
+        frm.chkStandard.Checked = False
         frm.btnGo.PerformClick()
 
         frm.TabControl1.SelectedTab = frm.TabPage2

@@ -88,8 +88,7 @@ Public Class clsXML
     ''' </summary>
     Public Property XML() As String
         Get
-            Dim rVal As String = XMLString
-            Return rVal
+            Return XMLString
         End Get
         Set(value As String)
             'Store the passed XML
@@ -131,8 +130,7 @@ Public Class clsXML
     ''' <remarks>Used for large message bodies</remarks>
     Public Property ExtractUntil() As String
         Get
-            Dim rVal As String = XMLExtractUntil
-            Return rVal
+            Return XMLExtractUntil
         End Get
         Set(value As String)
             If value.Length > 0 Then

@@ -69,21 +69,21 @@ Public Class colSitesListView : Inherits ObservableCollection(Of clsSiteListView
     Private Sub RemoveDeleted()
         Try
             Dim i As Integer
-            Dim Done As Boolean
+            Dim Removed As Boolean
             Dim P As clsSiteListView
             ' Restarts the scan after each removal, since removing shifts later indexes and would
             ' skip the next entry.
             Do
-                Done = False
+                Removed = False
                 For i = 0 To Me.Count - 1
                     P = Item(i)
                     If P.Removed Then
-                        Done = True
+                        Removed = True
                         Remove(P)
                         Exit For
                     End If
                 Next
-            Loop Until Not Done
+            Loop Until Not Removed
         Catch ex As Exception
             SystemError("colSitesListView.RemoveDeleted", "")
         End Try

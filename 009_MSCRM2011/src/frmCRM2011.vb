@@ -18,10 +18,10 @@ Partial Public Class frmCRM2011
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
 
-        AddHandler Load, AddressOf frmCRM4_Load
+        AddHandler Load, AddressOf frmCRM2011_Load
     End Sub
 
-    Private Sub frmCRM4_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmCRM2011_Load(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Mono raises Load again each time the window is re-created (Save and Cancel change
         ' ShowInTaskbar); the plug-in attaches once.
         If MSD IsNot Nothing Then Exit Sub

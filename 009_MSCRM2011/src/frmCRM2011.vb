@@ -202,7 +202,7 @@ Partial Public Class frmCRM2011
     End Sub
 
 
-    Private Sub MSG_SettingsChange(Setting As String) Handles MSD.SettingsChange
+    Private Sub MSD_SettingsChange(Setting As String) Handles MSD.SettingsChange
         Try
             If WOP IsNot Nothing Then WOP.PluginConfigurationChange(MyName, Setting)
         Catch ex As Exception

@@ -1122,13 +1122,13 @@ Public Class clsTheme
     Public Function OperatorStatusColor(ThisOperator As clsConnectedUser) As SolidColorBrush
         If ThisOperator IsNot Nothing Then
             Select Case ThisOperator.Status
-                Case 0
+                Case clsServer.opStatus.OnLine
                     Return MyStatusOnline
-                Case 1
+                Case clsServer.opStatus.Busy
                     Return MyStatusBusy
-                Case 2
+                Case clsServer.opStatus.BeRightBack
                     Return MyStatusBeRightBack
-                Case 3
+                Case clsServer.opStatus.Away
                     Return MyStatusAway
                 Case 4
                     Return TextColorLighter

@@ -195,15 +195,15 @@ Class MainWindow
     Private Sub Setup_PercentageComplete(Percent As Integer, State As Integer) Handles Setup.PercentageComplete
         intPercent = Percent
 
-        ' Any state other than 0, 1 or 2 keeps the previous text but still updates the percentage.
+        ' Any other state keeps the previous text but still updates the percentage.
         Select Case State
-            Case 0
+            Case DeploymentProgressState.DownloadingDeploymentInformation
                 strProgressText = "Downloading Deployment Manifest"
-            Case 1
+            Case DeploymentProgressState.DownloadingApplicationInformation
                 strProgressText = "Downloading Application Manifest"
-            Case 2
+            Case DeploymentProgressState.DownloadingApplicationFiles
 
-                ' In state 2, a value above 70 (71 or more) shows "Almost Ready".
+                ' While the files download, a value above 70 (71 or more) shows "Almost Ready".
                 If intPercent > 70 Then
                     strProgressText = "Almost Ready"
                 Else

@@ -12,15 +12,13 @@ namespace WOClientPlugin
         private void Init()
         {
             System.Runtime.InteropServices.ComTypes.IConnectionPoint ConnectionPoint = null;
-            // Interface ID that the sinks implement. The Guid(byte[]) constructor reads the first
-            // three groups little-endian, so these bytes do not map one-to-one onto the textual
-            // GUID form. Keep them in this order.
-            System.Guid Guid = new System.Guid(new System.Byte[] { 160, 209, 213, 125, 227, 174, 149, 76, 141, 70, 245, 46, 45, 44, 253, 181 });
+            // Interface ID that the sinks implement.
+            System.Guid Guid = typeof(__clsWOPlugin).GUID;
             // The ComTypes declaration has no PreserveSig, so a failing HRESULT is thrown as an
             // exception. In that case m_ConnectionPoint stays null and the next add tries the
             // lookup again.
             m_ConnectionPointContainer.FindConnectionPoint(ref Guid, out ConnectionPoint);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint)ConnectionPoint;
+            m_ConnectionPoint = ConnectionPoint;
             // A fresh list each time, so after the last removal has dropped the connection point,
             // sink counting starts again from zero.
             m_aEventSinkHelpers = new System.Collections.ArrayList();

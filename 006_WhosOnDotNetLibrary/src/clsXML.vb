@@ -808,14 +808,14 @@ Public Class clsXML
     ''' <remarks></remarks>
     Private Function XOREncryption(ByVal DataIn As String) As String
         Try
-            Dim Jim As String
+            Dim HexByte As String
             Dim TempDec As String = ""
             For i As Integer = 1 To DataIn.Length
                 Dim TempVal = Asc(Mid(DataIn, i, 1))
                 Dim TempKey = Asc(Mid(CodeKey, i Mod (CodeKey.Length) + 1, 1))
-                Jim = Hex(TempVal Xor TempKey)
-                If Len(Jim) = 1 Then Jim = "0" & Jim
-                TempDec &= Jim
+                HexByte = Hex(TempVal Xor TempKey)
+                If Len(HexByte) = 1 Then HexByte = "0" & HexByte
+                TempDec &= HexByte
             Next i
             Return TempDec
         Catch

@@ -299,7 +299,7 @@ Partial Public Class clsChatServer
 
     ' The commands only a super-admin (rights flag 1) may give.
     Private Sub SuperAdminCommand(Op As clsOperatorConnection, CMD As String, Args As String)
-        If Not Op.User.HasRight(1) Then
+        If Not Op.User.HasRight(RightSuperAdmin) Then
             WriteLog("Refused to " & Op.User.DisplayName & " (not a super-admin): " & CMD)
             Op.Send("@MESSAGEBOX:Only a super-admin may do that.")
             Exit Sub

@@ -514,15 +514,15 @@ Partial Public Class clsChatServer
     ' The rights of clsUserRights.Flags by position (1 SuperAdmin, 3 CanOperatorChatStore, 8
     ' CanSaveSettings, 10 CanViewReports), and the Admin and Supervisor values of the record.
     Private Shared Function MaySaveSettings(U As clsServerUser) As Boolean
-        Return U.HasRight(1) OrElse U.HasRight(8)
+        Return U.HasRight(RightSuperAdmin) OrElse U.HasRight(8)
     End Function
 
     Private Shared Function CanViewReports(U As clsServerUser) As Boolean
-        Return U.HasRight(1) OrElse U.HasRight(10)
+        Return U.HasRight(RightSuperAdmin) OrElse U.HasRight(10)
     End Function
 
     Private Shared Function IsAdmin(U As clsServerUser) As Boolean
-        Return U.HasRight(1) OrElse Value(U.Values, "Admin").Equals("True", StringComparison.OrdinalIgnoreCase)
+        Return U.HasRight(RightSuperAdmin) OrElse Value(U.Values, "Admin").Equals("True", StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Shared Function IsSupervisor(U As clsServerUser) As Boolean

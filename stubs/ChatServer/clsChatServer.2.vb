@@ -37,7 +37,7 @@ Partial Public Class clsChatServer
     Private SendingLog As Boolean                   'Lines logged while the log is being sent are kept, not sent again
 
     ''' <summary>Start-up data for a new login of these jobs.</summary>
-    Private Sub LoginData2(Op As clsOperatorConnection)
+    Private Sub SupervisionLoginData(Op As clsOperatorConnection)
         ' The operator list; the others hear of the new one.
         Op.Send("@CLIENTS:" & String.Join(Chr(27), Operators.Select(AddressOf ClientRecord)))
         SendClientEvent(Op)
@@ -45,7 +45,7 @@ Partial Public Class clsChatServer
     End Sub
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage2(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function SupervisionMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Select Case CMD
             Case "@TRANSFER", "@TRANSFERDEPT", "@TRANSFERSKILLS", "@TRANSFERFROMBOT"
                 If Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op Then StartTransfer(Op, CMD, Args, Visitor)
@@ -276,7 +276,7 @@ Partial Public Class clsChatServer
     End Sub
 
     ''' <summary>An operator has gone: the others hear of it, and what they monitored or listened to ends.</summary>
-    Private Sub OperatorLeft2(Op As clsOperatorConnection)
+    Private Sub SupervisionOperatorLeft(Op As clsOperatorConnection)
         For Each Other As clsOperatorConnection In Operators
             Other.Send("@CLIENTREMOVE:" & Op.Connection.ToString)
         Next

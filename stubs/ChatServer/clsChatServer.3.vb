@@ -48,12 +48,12 @@ Partial Public Class clsChatServer
     Private Const RightSeeOtherDepts As Integer = 11
 
     ''' <summary>Start-up data for a new login of these jobs.</summary>
-    Private Sub LoginData3(Op As clsOperatorConnection)
+    Private Sub ResponseJobsLoginData(Op As clsOperatorConnection)
         Op.Send("@MISSEDCHATS:" & String.Join(Chr(27), MissedChats.Select(AddressOf MissedChatRecord)))
     End Sub
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage3(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function ResponseJobsMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Select Case CMD
             Case "@GETCANNEDRESPONSES"
                 Op.Send("@CANNEDRESPONSES:" & String.Join(Chr(27), Canned.Select(AddressOf CannedRecord)))

@@ -47,7 +47,7 @@ Partial Public Class clsChatServer
         "2" & vbTab & "Chats per day" & vbTab & "Chats" & vbTab & "0" & vbTab & "Chats" & vbTab & "Date" & vbTab & "YYYNN" & vbTab}
 
     ''' <summary>Start-up data for a new login of these jobs.</summary>
-    Private Sub LoginData4(Op As clsOperatorConnection)
+    Private Sub AdminJobsLoginData(Op As clsOperatorConnection)
         Dim U As clsServerUser = Op.User
         ' @NAMEDUSER (clsServer.UpdateNamedUser): admin, name, department, email, phone, mobile, title,
         ' maximum chats, client licence, supervisor, password change, auto accept, bot, minimum
@@ -68,7 +68,7 @@ Partial Public Class clsChatServer
     End Sub
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage4(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function AdminJobsMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Dim U As clsServerUser = Op.User
         Select Case CMD
             Case "@GETCHATVISIT"

@@ -15,7 +15,7 @@ Partial Public Class clsChatServer
     Private ReadOnly KeptFiles As New Dictionary(Of String, Byte())(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage5(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function VisitorActionsMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Dim Fields() As String = (Args & vbTab & vbTab & vbTab).Split(CChar(vbTab))
         Dim Mine As Boolean = Visitor IsNot Nothing AndAlso Visitor.ChatOperator Is Op
         Select Case CMD
@@ -73,7 +73,7 @@ Partial Public Class clsChatServer
     End Function
 
     ''' <summary>The visitor's commands of these jobs: /file, /field, /survey, and the text of /typing.</summary>
-    Public Sub VisitorCommand5(Visitor As clsVisitorConnection, Command As String, Argument As String)
+    Public Sub VisitorActionsCommand(Visitor As clsVisitorConnection, Command As String, Argument As String)
         SyncLock Lock
             Dim Op As clsOperatorConnection = Visitor.ChatOperator
             Select Case Command

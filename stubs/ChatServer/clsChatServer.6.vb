@@ -23,7 +23,7 @@ Partial Public Class clsChatServer
     Private GeoIP As clsWhosOnGeoIP                 'Opened at the first lookup
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage6(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function VisitDataMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Select Case CMD
             Case "@BLOCK"
                 ' ip: its visitors are sent away and refused from now on.
@@ -216,7 +216,7 @@ Partial Public Class clsChatServer
 
     ' The settings of these jobs in a site's @SD record (dctSites.Update): translation on, its
     ' account, and the prospect types (Esc after each).
-    Private Shared Sub SiteRecord6(Site As clsServerSite, Fields() As String)
+    Private Shared Sub VisitDataSiteRecord(Site As clsServerSite, Fields() As String)
         Fields(9) = If(Site.TranslationLanguage.Length > 0, "Y", "N")
         Fields(10) = Site.TranslationUser
         Fields(11) = Site.TranslationPassword
@@ -230,7 +230,7 @@ Partial Public Class clsChatServer
 
     ' The same in @SDXML after the domain, each in its place among the site's sitexml tags (the
     ' client reads them in order and skips a tag that comes too early).
-    Private Shared Function SiteXML6(Site As clsServerSite) As String
+    Private Shared Function VisitDataSiteXML(Site As clsServerSite) As String
         Dim E = Function(Text As String) Security.SecurityElement.Escape(Text)
         Dim Before = Function(Tag As String, XML As String) SiteXMLOrder.Skip(Array.IndexOf(SiteXMLOrder, Tag) + 1).Select(Function(t) XML.IndexOf("<" & t & ">")).Where(Function(i) i >= 0).DefaultIfEmpty(XML.Length).Min
         Dim Result As String = Site.MoreXML

@@ -126,7 +126,7 @@ Partial Public Class clsChatServer
 #End Region
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage7(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function LoginKindsMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Select Case CMD
             Case "@SENDTWOFACTORAUTH"
                 ' site key, chat UID, send to, code, message (tab separated)

@@ -12,7 +12,7 @@ Imports System.Text.RegularExpressions
 Partial Public Class clsChatServer
 
     ''' <summary>Start-up data for a new login of these jobs: the user's co-browse server and licence.</summary>
-    Private Sub LoginData8(Op As clsOperatorConnection)
+    Private Sub OutsideServicesLoginData(Op As clsOperatorConnection)
         ' @CLIENTSETTINGS LF "name=value" lines, values URL-encoded (clsServer.UpdateClientSettings)
         Dim Lines As IEnumerable(Of String) = {"RemoteControlServer", "RemoteControlLicence"}.Where(Function(n) Op.User.Values.ContainsKey(n)).
             Select(Function(n) n.ToLowerInvariant & "=" & Uri.EscapeDataString(Op.User.Values(n)))
@@ -20,7 +20,7 @@ Partial Public Class clsChatServer
     End Sub
 
     ''' <summary>Serves a command of these jobs; False when it is not one of them.</summary>
-    Private Function OperatorMessage8(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
+    Private Function OutsideServicesMessage(Op As clsOperatorConnection, CMD As String, Args As String, Visitor As clsVisitorConnection) As Boolean
         Select Case CMD
             Case "@GETUSERPHOTOS"
                 ' user names, tab separated: @USERPHOTO:user name LF the image in Base64 for each with a photo

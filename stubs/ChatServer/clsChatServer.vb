@@ -110,7 +110,7 @@ Partial Public Class clsChatServer
                 Case "@GETSDXML"
                     ' Servers with Version19 send the site detail as XML (dctSites.UpdateFromXML reads the tags in this order).
                     Dim Site As clsServerSite = Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Args)
-                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & SiteXML6(Site) & "</Site>")
+                    If Site IsNot Nothing Then Op.Send("@SDXML:<Site><SiteKey>" & Site.SiteKey & "</SiteKey><Name>" & System.Security.SecurityElement.Escape(Site.Name) & "</Name><Domain>" & System.Security.SecurityElement.Escape(Site.Domain) & "</Domain>" & VisitDataSiteXML(Site) & "</Site>")
                 Case "@GET"
                     Op.Send("@CV:" & String.Join(Chr(27), Visitors.Select(AddressOf VisitorRecord)))
                     Op.Send("@CHATTING:" & ChatList())
@@ -157,8 +157,8 @@ Partial Public Class clsChatServer
                     SendClientEvent(Op)
                 Case Else
                     ' The other pieces of this class serve the remaining operator jobs.
-                    If Not (OperatorMessage2(Op, CMD, Args, Visitor) OrElse OperatorMessage3(Op, CMD, Args, Visitor) OrElse OperatorMessage4(Op, CMD, Args, Visitor) OrElse
-                        OperatorMessage5(Op, CMD, Args, Visitor) OrElse OperatorMessage7(Op, CMD, Args, Visitor) OrElse OperatorMessage8(Op, CMD, Args, Visitor) OrElse OperatorMessage6(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
+                    If Not (SupervisionMessage(Op, CMD, Args, Visitor) OrElse ResponseJobsMessage(Op, CMD, Args, Visitor) OrElse AdminJobsMessage(Op, CMD, Args, Visitor) OrElse
+                        VisitorActionsMessage(Op, CMD, Args, Visitor) OrElse LoginKindsMessage(Op, CMD, Args, Visitor) OrElse OutsideServicesMessage(Op, CMD, Args, Visitor) OrElse VisitDataMessage(Op, CMD, Args, Visitor)) Then WriteLog("Not served: " & CMD)
             End Select
         End SyncLock
     End Sub
@@ -214,7 +214,7 @@ Partial Public Class clsChatServer
         Op.Send("@STATUS:" & Op.Status.ToString)
         Op.Send("@SITES:" & String.Join(";", Settings.Sites.Select(Function(s) s.SiteKey)) & ";")
         If Services.Contains(Op) Then Exit Sub
-        LoginData2(Op) : LoginData3(Op) : LoginData4(Op) : LoginData8(Op)
+        SupervisionLoginData(Op) : ResponseJobsLoginData(Op) : AdminJobsLoginData(Op) : OutsideServicesLoginData(Op)
     End Sub
 
     ''' <summary>An operator's connection has closed: their chats go back to the queue.</summary>
@@ -223,7 +223,7 @@ Partial Public Class clsChatServer
             If ServiceLeft(Op) Then Exit Sub
             If Not Operators.Remove(Op) Then Exit Sub
             WriteLog(Op.User.DisplayName & " left (connection " & Op.Connection.ToString & ")")
-            OperatorLeft2(Op)
+            SupervisionOperatorLeft(Op)
             For Each Visitor As clsVisitorConnection In Visitors.Where(Function(v) v.ChatOperator Is Op).ToList
                 RequeueChat(Visitor)
             Next
@@ -423,7 +423,7 @@ Partial Public Class clsChatServer
         ' Ticketing is on, mail from the site's own domain (clsServer.SendTicket needs the address).
         Fields(21) = "Y"
         Fields(23) = "tickets@" & Site.Domain
-        SiteRecord6(Site, Fields)
+        VisitDataSiteRecord(Site, Fields)
         Return String.Join(vbTab, Fields)
     End Function
 

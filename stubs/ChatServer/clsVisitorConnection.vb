@@ -94,8 +94,8 @@ Public Class clsVisitorConnection
                 Select Case Command
                     Case "/page" : Server.VisitorPage(Me, If(Argument.Length > 0, Argument, "/"))
                     Case "/chat" : Server.VisitorAsksChat(Me, Argument)
-                    Case "/typing" : Server.VisitorTyping(Me) : Server.VisitorCommand5(Me, Command, Argument)
-                    Case "/file", "/field", "/survey" : Server.VisitorCommand5(Me, Command, Argument)
+                    Case "/typing" : Server.VisitorTyping(Me) : Server.VisitorActionsCommand(Me, Command, Argument)
+                    Case "/file", "/field", "/survey" : Server.VisitorActionsCommand(Me, Command, Argument)
                     Case "/address" : LookupAddress = Argument
                     Case "/quit" : Exit Do
                     Case Else

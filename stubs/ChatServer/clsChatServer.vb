@@ -179,11 +179,11 @@ Partial Public Class clsChatServer
         ElseIf Lines(0).TrimEnd(ChrW(13)) <> Settings.Authentication Then
             Refusal = "The authentication string is not valid."
         ElseIf Kind.EndsWith("service") Then
-            ' A service or local service logs in with no user name or password (clsChatServer.7.vb).
+            ' A service or local service logs in with no user name or password (clsChatServer.LoginKinds.vb).
             ServiceLogin(Op, Values)
             Exit Sub
         ElseIf OpenIdSignIn(Op, User, Values) Then
-            ' The user signs in on the OpenId page instead of with a password (clsChatServer.7.vb).
+            ' The user signs in on the OpenId page instead of with a password (clsChatServer.LoginKinds.vb).
             Exit Sub
         ElseIf User Is Nothing OrElse Not Values.ContainsKey("password") OrElse Values("password") <> User.Password Then
             Refusal = "The user name or password is not valid."
@@ -199,8 +199,8 @@ Partial Public Class clsChatServer
     End Sub
 
     ' Gives an accepted login its connection number, the login reply and the start-up data. A
-    ' service's connection (clsChatServer.7.vb) is kept apart from the operators and gets no
-    ' operator's start-up data.
+    ' service's connection (clsChatServer.LoginKinds.vb) is kept apart from the operators and gets
+    ' no operator's start-up data.
     Private Sub LoginAccepted(Op As clsOperatorConnection, User As clsServerUser, Values As Dictionary(Of String, String))
         LastConnection += 1
         Op.Connection = LastConnection
@@ -255,7 +255,7 @@ Partial Public Class clsChatServer
         Visitor.Tell(Visitor.ChatOperator.User.DisplayName & " has left the chat. Please wait for another operator.")
         Visitor.ChatOperator = Nothing
         SendChatList()
-        ' A chat being transferred goes to the transfer's operators only (clsChatServer.2.vb).
+        ' A chat being transferred goes to the transfer's operators only (clsChatServer.Supervision.vb).
         If Not OfferTransfer(Visitor) Then SendToChatOperators(ChatRequestMessage(Visitor), True)
     End Sub
 
@@ -432,7 +432,7 @@ Partial Public Class clsChatServer
         Dim LastPage As KeyValuePair(Of Date, String) = Visitor.Pages.Last
         ' Flags by position: 4 chatting, 5 prospect; the others are off.
         Dim Flags As String = "NNN" & If(Visitor.ChatUID.Length > 0, "Y", "N") & If(Visitor.ProspectTypes <> 0, "Y", "N") & "NNNNNNNNNN"
-        ' 10 invited (clsChatServer.5.vb)
+        ' 10 invited (clsChatServer.VisitorActions.vb)
         If Visitor.Invited Then Mid(Flags, 10, 1) = "Y"
         Return String.Join(vbTab, {Visitor.GridKey, Visitor.Connection.ToString, "1", "0", Visitor.Pages.Count.ToString, "200",
             Visitor.IP, "", Visitor.UserName, LastPage.Value, "", LastPage.Key.ToString("HH:mm:ss"), "nc", "", Flags,

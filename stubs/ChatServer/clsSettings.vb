@@ -31,7 +31,7 @@ Public Class clsServerSite
     Public Name As String = ""
     Public Domain As String = ""
     Public MoreXML As String = ""                   'More tags of its @SDXML (setting sitexml=)
-    ' Set by the settings translation, prospects and wrapup (clsChatServer.6.vb).
+    ' Set by the settings translation, prospects and wrapup (clsChatServer.VisitData.vb).
     Public TranslationLanguage As String = ""       'The language of the site's visitors; "": no translation
     Public TranslationUser As String = ""           'The site's account with the translation service
     Public TranslationPassword As String = ""
@@ -52,7 +52,7 @@ Public Class clsSettings
     Public ReadOnly Users As New List(Of clsServerUser)
     Public ReadOnly Sites As New List(Of clsServerSite)
     Public ReadOnly Skills As New List(Of String())     'ID, parent ID, name, description, keywords, site keys
-    Public ReadOnly CannedResponses As New List(Of String)   'The "canned=" records as written (clsChatServer.3.vb reads them)
+    Public ReadOnly CannedResponses As New List(Of String)   'The "canned=" records as written (clsChatServer.ResponseJobs.vb reads them)
 
     Public Shared Function Load(FileName As String) As clsSettings
         Return Parse(IO.File.ReadAllLines(FileName))
@@ -85,7 +85,7 @@ Public Class clsSettings
                     Settings.Sites.Add(New clsServerSite With {.SiteKey = Parts(0), .Name = Parts(1), .Domain = Parts(2)})
                 Case "canned" : Settings.CannedResponses.Add(Value)
                 Case "photo"
-                    ' user name|image file: the photo is marked assigned ("Y") in the user lists (clsChatServer.8.vb)
+                    ' user name|image file: the photo is marked assigned ("Y") in the user lists (clsChatServer.OutsideServices.vb)
                     Dim PhotoUser As clsServerUser = Settings.Users.First(Function(u) u.UserName.Equals(Parts(0), StringComparison.OrdinalIgnoreCase))
                     PhotoUser.PhotoFile = Parts(1)
                     PhotoUser.Values("Photo") = "Y"

@@ -1,8 +1,9 @@
 ' Stand-in chat server (see clsChatServer.vb): the operator jobs of transfer, monitoring and supervision, super-admin.
 ' It keeps who monitors each chat and the transfer it waits for, the operators who listen to all
 ' chats, the lines operators send each other, and the server log, in memory; the chats' lines are
-' those clsChatServer.4.vb keeps. Supervisory rights are IsSupervisor's (clsChatServer.4.vb), the
-' others the rights flags (1 SuperAdmin, 3 CanOperatorChatStore, 9 CanTrain).
+' those clsChatServer.AdminJobs.vb keeps. Supervisory rights are IsSupervisor's
+' (clsChatServer.AdminJobs.vb), the others the rights flags (1 SuperAdmin, 3 CanOperatorChatStore,
+' 9 CanTrain).
 Imports System.Net
 Imports System.Security
 
@@ -287,7 +288,7 @@ Partial Public Class clsChatServer
         LogReaders.Remove(Op)
     End Sub
 
-    ' The name of the user's group (clsChatServer.4.vb's user groups), as @NAMEDUSER gives it.
+    ' The name of the user's group (clsChatServer.AdminJobs.vb's user groups), as @NAMEDUSER gives it.
     Private Function GroupName(User As clsServerUser) As String
         Dim Group As Dictionary(Of String, String) = UserGroups.FirstOrDefault(Function(g) g("GroupID") = UserValue(User, "GroupID"))
         Return If(Group Is Nothing, "", Value(Group, "UserGroupName"))

@@ -24,9 +24,9 @@ Partial Public Class clsChatServer
     Private ReadOnly UserGroups As New List(Of Dictionary(Of String, String))
     Private ReadOnly WorkPeriods As New List(Of Dictionary(Of String, String))
     ' The files operators uploaded (@UPLOAD), as @UPLOADEDFILES lists them: name, hashed name, URL
-    ' (empty: the chats' addresses on the web port give it, clsChatServer.5.vb), dated, last
-    ' accessed, size, user, visitor name, by a visitor, pinned. The hashed name is the SHA-1 of the
-    ' contents, "_" and the name.
+    ' (empty: the chats' addresses on the web port give it, clsChatServer.VisitorActions.vb), dated,
+    ' last accessed, size, user, visitor name, by a visitor, pinned. The hashed name is the SHA-1 of
+    ' the contents, "_" and the name.
     Private ReadOnly UploadedFiles As New List(Of String())
 
     ' The fields of the records, by the names that clsUser/clsUserGroup/clsWorkPeriod.INIData write:
@@ -232,7 +232,8 @@ Partial Public Class clsChatServer
 
     ' @PREVCHAT: site:chat LF the chat in the form of clsChat.ChatData: the header (site:ip:user
     ' name, visitor, operators, start, left message email and text, end), then after Esc the lines
-    ' (time, speaker, text; CR between), empty surveys, and the wrap-up and tags (clsChatServer.6.vb).
+    ' (time, speaker, text; CR between), empty surveys, and the wrap-up and tags
+    ' (clsChatServer.VisitData.vb).
     Private Shared Function PreviousChatLines(Chat As clsServerChat) As String
         Return "@PREVCHAT:" & Chat.Site.SiteKey & ":" & Chat.ChatUID & vbLf &
             String.Join(vbTab, {Chat.Site.SiteKey & ":" & Chat.IP & ":" & Chat.UserName, Chat.VisitorName, String.Join(",", Chat.Operators.Select(Function(u) u.DisplayName)),
@@ -276,7 +277,7 @@ Partial Public Class clsChatServer
                     Count += n
                 Loop
                 Dim Request As String = Text.Encoding.UTF8.GetString(Body)
-                ' The OpenId sign-in page (clsChatServer.7.vb) answers its own addresses.
+                ' The OpenId sign-in page (clsChatServer.LoginKinds.vb) answers its own addresses.
                 If OpenIdPage(Head.ToString, Request, Stream) Then Exit Sub
                 Dim Status As String = "404 Not Found", Answer As String = "", Data() As Byte = Nothing
                 If Head.ToString.StartsWith("POST /CannedResponseService.asmx") AndAlso Request.Contains("<ChatSearchCompressed ") Then
@@ -285,12 +286,12 @@ Partial Public Class clsChatServer
                         "<ChatSearchCompressedResponse xmlns=""http://www.livechat-vendor.example/webservices/kb/""><ChatSearchCompressedResult>" &
                         System.Security.SecurityElement.Escape(ChatSearch(Request)) & "</ChatSearchCompressedResult></ChatSearchCompressedResponse></soap:Body></soap:Envelope>"
                 ElseIf Head.ToString.StartsWith("GET ") AndAlso WebPage(Head.ToString.Split(" "c)(1), Answer) Then
-                    ' A page of clsChatServer.8.vb
+                    ' A page of clsChatServer.OutsideServices.vb
                     Status = "200 OK"
                 ElseIf Head.ToString.StartsWith("POST /psltranslationservices.asmx", StringComparison.OrdinalIgnoreCase) AndAlso Request.Contains("<Translate ") Then
                     Status = "200 OK" : Answer = TranslateAnswer(Request)
                 ElseIf Head.ToString.StartsWith("GET ") AndAlso KeptFile(Head.ToString.Split(" "c)(1), Data) Then
-                    ' A file sent in a chat (clsChatServer.5.vb)
+                    ' A file sent in a chat (clsChatServer.VisitorActions.vb)
                     Status = "200 OK"
                 End If
                 Dim ContentType As String = If(Data Is Nothing, "text/xml; charset=utf-8", "application/octet-stream")
@@ -551,6 +552,6 @@ Public Class clsServerChat
     Public Ended As Date                                     'MinValue while it goes on
     Public ReadOnly Lines As New List(Of String)             'Time, speaker (0 the visitor, else the place in Operators from 1) and text, tab separated
     Public VisitDetail As String = ""                        'The visit as it was when the chat ended (@VISITDETAILCHAT)
-    Public WrapUpValue As String = ""                        'The wrap-up its operator chose (clsChatServer.6.vb)
+    Public WrapUpValue As String = ""                        'The wrap-up its operator chose (clsChatServer.VisitData.vb)
     Public ReadOnly Tags As New List(Of String)
 End Class

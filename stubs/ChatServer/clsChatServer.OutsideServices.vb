@@ -102,7 +102,7 @@ Partial Public Class clsChatServer
 
 End Class
 
-' What these jobs keep with a chat (the rest of the class is in clsChatServer.4.vb).
+' What these jobs keep with a chat (the rest of the class is in clsChatServer.AdminJobs.vb).
 Partial Class clsServerChat
     Public ReadOnly BotFeedback As New List(Of String)       'The @BOTFEEDBACK records about it, as sent
     Public BotOutcome As String = ""                         'success or failure, as a bot marked it

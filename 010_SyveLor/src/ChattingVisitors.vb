@@ -958,12 +958,10 @@ Public Class ChattingVisitors
                             Dim NewVis = ThisVis.Clone
                             Dim NewChat = ThisVis.Chat.Clone
                             If NewChat.Visitor IsNot Nothing Then
-                                Dim NewVisit = ThisVis.Chat.Visitor.Clone
-                                NewChat.Visitor = NewVisit
+                                NewChat.Visitor = ThisVis.Chat.Visitor.Clone
                             End If
                             If NewChat.ChatVisitDetail IsNot Nothing Then
-                                Dim NewVisitDetail = ThisVis.Chat.ChatVisitDetail.Clone
-                                NewChat.ChatVisitDetail = NewVisitDetail
+                                NewChat.ChatVisitDetail = ThisVis.Chat.ChatVisitDetail.Clone
                             End If
 
                             NewVis.Chat = NewChat

@@ -391,8 +391,7 @@ Namespace SyveLor
                     dblScore -= 1
                 End If
 
-                Score = dblScore / 1000
-                Return Score
+                Return dblScore / 1000
             Catch
                 Return Score
             End Try

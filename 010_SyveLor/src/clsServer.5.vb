@@ -175,8 +175,7 @@ Partial Public Class clsServer
     End Function
 
     Public Function SendRead(ByRef Chat As clsChat) As Boolean
-        Dim success As Boolean = False
-        Return success
+        Return False
     End Function
 
     Public Function SendTicket(ByRef ThisPreviousChat As clsPreviousChat) As Boolean

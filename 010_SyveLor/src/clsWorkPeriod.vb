@@ -248,8 +248,7 @@ Public Class clsWorkPeriod
                     ' unchanged and each colon becomes the culture's time separator, so only
                     ' digits and colons are expected here. The date is today's, and callers use
                     ' only the time.
-                    Dim T As Date = Date.Parse(Now.ToString("yyyy-MM-dd " & FirstPeriodStart(DayNumber)))
-                    Return T
+                    Return Date.Parse(Now.ToString("yyyy-MM-dd " & FirstPeriodStart(DayNumber)))
                 Catch
                     Return #12:00:00 AM#
                 End Try
@@ -263,8 +262,7 @@ Public Class clsWorkPeriod
         Get
             If FirstPeriodEnd(DayNumber).Trim.Length > 0 Then
                 Try
-                    Dim T As Date = Date.Parse(Now.ToString("yyyy-MM-dd " & FirstPeriodEnd(DayNumber)))
-                    Return T
+                    Return Date.Parse(Now.ToString("yyyy-MM-dd " & FirstPeriodEnd(DayNumber)))
                 Catch
                     Return #12:00:00 AM#
                 End Try
@@ -278,8 +276,7 @@ Public Class clsWorkPeriod
         Get
             If SecondPeriodStart(DayNumber).Trim.Length > 0 Then
                 Try
-                    Dim T As Date = Date.Parse(Now.ToString("yyyy-MM-dd " & SecondPeriodStart(DayNumber)))
-                    Return T
+                    Return Date.Parse(Now.ToString("yyyy-MM-dd " & SecondPeriodStart(DayNumber)))
                 Catch
                     Return #12:00:00 AM#
                 End Try
@@ -293,8 +290,7 @@ Public Class clsWorkPeriod
         Get
             If SecondPeriodEnd(DayNumber).Trim.Length > 0 Then
                 Try
-                    Dim T As Date = Date.Parse(Now.ToString("yyyy-MM-dd " & SecondPeriodEnd(DayNumber)))
-                    Return T
+                    Return Date.Parse(Now.ToString("yyyy-MM-dd " & SecondPeriodEnd(DayNumber)))
                 Catch
                     Return #12:00:00 AM#
                 End Try
@@ -457,8 +453,7 @@ Public Class colWorkPeriods
 
     ReadOnly Property Count() As Integer
         Get
-            Dim Result As Integer = List.Count
-            Return Result
+            Return List.Count
         End Get
     End Property
 

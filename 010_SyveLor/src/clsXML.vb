@@ -81,8 +81,7 @@ Public Class clsXML
 
     Public Shadows Property XML() As String
         Get
-            Dim strReturn As String = XMLString
-            Return strReturn
+            Return XMLString
         End Get
         Set(value As String)
             If value IsNot Nothing Then
@@ -112,8 +111,7 @@ Public Class clsXML
 
     Public Shadows Property ExtractUntil() As String
         Get
-            Dim strReturn As String = XMLExtractUntil
-            Return strReturn
+            Return XMLExtractUntil
         End Get
         Set(value As String)
             If value.Length > 0 Then

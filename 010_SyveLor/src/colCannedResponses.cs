@@ -59,8 +59,7 @@ namespace SyveLor
 
 		public int Count {
 			get {
-				int returnValue = List.Count;
-				return returnValue;
+				return List.Count;
 			}
 		}
 

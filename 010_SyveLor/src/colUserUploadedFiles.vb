@@ -79,8 +79,7 @@ Public Class colUserUploadedFiles
 	End Sub
 	Public ReadOnly Property Count() As Integer
 		Get
-			Dim n As Integer = List.Count
-			Return n
+			Return List.Count
 		End Get
 	End Property
 	Sub Clear()

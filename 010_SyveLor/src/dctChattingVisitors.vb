@@ -1202,12 +1202,10 @@ Public Class dctChattingVisitors
 
                                         Dim ClonedChat As clsChat = VisToRemove.Chat.Clone()
                                         If ClonedChat.Visitor IsNot Nothing Then
-                                            Dim ClonedVisitor As clsVisitor = VisToRemove.Chat.Visitor.Clone
-                                            ClonedChat.Visitor = ClonedVisitor
+                                            ClonedChat.Visitor = VisToRemove.Chat.Visitor.Clone
                                         End If
                                         If ClonedChat.ChatVisitDetail IsNot Nothing Then
-                                            Dim ClonedVisitorDetail As clsVisitDetail = VisToRemove.Chat.ChatVisitDetail.Clone
-                                            ClonedChat.ChatVisitDetail = ClonedVisitorDetail
+                                            ClonedChat.ChatVisitDetail = VisToRemove.Chat.ChatVisitDetail.Clone
                                         End If
 
                                         c.Chat = ClonedChat

@@ -116,14 +116,14 @@ Namespace SyveLor
                     INI.Append("Title=" & Title & vbLf)
                     ' SuperAdmin makes both Admin and Supervisor True in the output, whatever
                     ' those flags hold.
-                    INI.Append("Admin=" & CType(IIf(Rights.Admin Or Rights.SuperAdmin, "True", "False"), String).ToString & vbLf)
-                    INI.Append("Supervisor=" & CType(IIf(Rights.Supervisor Or Rights.SuperAdmin, "True", "False"), String).ToString & vbLf)
-                    INI.Append("KeepLog=" & CType(IIf(KeepLog, "True", "False"), String).ToString & vbLf)
+                    INI.Append("Admin=" & CType(IIf(Rights.Admin Or Rights.SuperAdmin, "True", "False"), String) & vbLf)
+                    INI.Append("Supervisor=" & CType(IIf(Rights.Supervisor Or Rights.SuperAdmin, "True", "False"), String) & vbLf)
+                    INI.Append("KeepLog=" & CType(IIf(KeepLog, "True", "False"), String) & vbLf)
                     INI.Append("Rights=" & Rights.Flags & vbLf)
                     ' A SuperAdmin's SiteKeys are always sent blank.
                     INI.Append("SiteKeys=" & CType(IIf(Rights.SuperAdmin = False, SiteKeys, ""), String).ToString & vbLf)
                     INI.Append("MaxChats=" & MaxChats.ToString & vbLf)
-                    INI.Append("AutoAcceptChats=" & CType(IIf(AutoAccept, "True", "False"), String).ToString & vbLf)
+                    INI.Append("AutoAcceptChats=" & CType(IIf(AutoAccept, "True", "False"), String) & vbLf)
                     INI.Append("Lang=" & Language & vbLf)
                     INI.Append("SkillsList=" & SkillsList & vbLf)
                     INI.Append("WorkPeriodID=" & WorkPeriodID & vbLf)

@@ -85,19 +85,19 @@ Namespace SyveLor
                     INI.Append("UserGroupName=" & GroupName & vbLf)
                     INI.Append("Department=" & Department & vbLf)
                     ' Booleans are written as the literal text True or False.
-                    INI.Append("Admin=" & CType(IIf(Rights.Admin, "True", "False"), String).ToString & vbLf)
+                    INI.Append("Admin=" & CType(IIf(Rights.Admin, "True", "False"), String) & vbLf)
                     INI.Append("Rights=" & Rights.Flags & vbLf)
                     INI.Append("SiteKeys=" & SiteKeys & vbLf)
                     INI.Append("WorkPeriodID=" & WorkPeriodID & vbLf)
                     INI.Append("Lang=" & Language & vbLf)
                     INI.Append("MaxChats=" & MaxChats.ToString & vbLf)
-                    INI.Append("AutoAcceptChats=" & CType(IIf(AutoAccept, "True", "False"), String).ToString & vbLf)
+                    INI.Append("AutoAcceptChats=" & CType(IIf(AutoAccept, "True", "False"), String) & vbLf)
                     INI.Append("SkillIDList=" & SkillsList & vbLf)
                     ' Only XMLTag passes through ENCODELine. Every other value is written raw, so
                     ' a value holding vbLf would split into a separate line.
                     INI.Append("XMLTag=" & Globals.ENCODELine(XMLTag) & vbLf)
                     INI.Append("ModeratorList=" & ModeratorList & vbLf)
-                    INI.Append("Supervisor=" & CType(IIf(Rights.Supervisor, "True", "False"), String).ToString & vbLf)
+                    INI.Append("Supervisor=" & CType(IIf(Rights.Supervisor, "True", "False"), String) & vbLf)
                     Return INI.ToString
                 Catch ex As Exception
                     SystemError("clsUserGroup.INIData", "")

@@ -27,7 +27,7 @@ namespace SyveLor
 
 		public IEnumerator GetEnumerator()
 		{
-			return (IEnumerator)List.GetEnumerator();
+			return List.GetEnumerator();
 		}
 
 		public clsCannedResponse Add(ref clsCannedResponse ThisItem)

@@ -257,7 +257,7 @@ Public Class colUserSkills
                 If IDs.Length = 0 Then Return ""
                 ' IDs is a comma-separated list; empty and unknown IDs are skipped, e.g. "2,,9"
                 ' with 2 = Sales and 9 unknown gives "Sales".
-                Dim aNames() As String = CStr(IDs).Split(",")
+                Dim aNames() As String = IDs.Split(",")
                 Dim sk As clsSkill
                 Dim Desc As String = ""
                 For Each id As String In aNames

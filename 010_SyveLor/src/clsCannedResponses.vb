@@ -350,7 +350,7 @@ Public Class clsCannedResponses
         Set(ByVal value As String)
             strData = value
             ' Records here are split on Chr(27); the compressed form uses line feeds.
-            UpdateFromString(strData, Chr(27))
+            UpdateFromString(strData, vbEsc)
         End Set
     End Property
 

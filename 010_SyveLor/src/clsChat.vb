@@ -1231,7 +1231,7 @@ Public Class clsChat
             'WrapUp
             WrapUpLine = WrapUp.Message & vbTab & WrapUp.Value & vbCr
 
-            Return s & Chr(27) & sb.ToString & Chr(27) & sbPre.ToString & Chr(27) & sbPost.ToString & Chr(27) & WrapUpLine
+            Return s & vbEsc & sb.ToString & vbEsc & sbPre.ToString & vbEsc & sbPost.ToString & vbEsc & WrapUpLine
         End Get
 
         Set(ByVal Data As String)
@@ -1267,7 +1267,7 @@ Public Class clsChat
                 End If
 
                 'Extract header, Conversation, Pre chat survey, Post chat survey
-                Extract = Data.Split(Chr(27))
+                Extract = Data.Split(vbEsc)
 
                 'Get header record
                 If Extract.ToStringFromArray(0).Length > 0 Then

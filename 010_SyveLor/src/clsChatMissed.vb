@@ -86,10 +86,10 @@ Public Class clsChatMissed
                 For Each ThisChatLine As clsChatLine In ResponseLines
                     If Not ThisChatLine.IsLocal Then
                         If ThisChatLine.IsLink Then
-                            strReply &= "<link><url>" & ThisChatLine.FileURL & "</url><name>" & ThisChatLine.Text & "</name></link>" & ChrW(27)
+                            strReply &= "<link><url>" & ThisChatLine.FileURL & "</url><name>" & ThisChatLine.Text & "</name></link>" & vbEsc
                         Else
                             If ThisChatLine.Text.Length > 0 Then
-                                strReply &= ThisChatLine.Text & ChrW(27)
+                                strReply &= ThisChatLine.Text & vbEsc
                             End If
                         End If
                     End If

@@ -7,7 +7,7 @@ Partial Public Class clsServer
         Try
             ' Messages are separated by ESC (character 27). Empty segments are skipped and unknown
             ' commands are ignored.
-            Dim lst As List(Of String) = Batch.Split(Chr(27)).ToList
+            Dim lst As List(Of String) = Batch.Split(vbEsc).ToList
             Dim ThisMessage, Cmd As String
 
             Dim VisitorsUpdated As List(Of clsVisitor) = Nothing
@@ -153,7 +153,7 @@ Partial Public Class clsServer
         Try
             ' Expects ESC-separated links, then canned responses. If there is no second part, the
             ' links are already stored before the index error is logged.
-            Dim data() As String = Text.Split(Chr(27))
+            Dim data() As String = Text.Split(vbEsc)
             Me.LinksFromServer = data(0)
             Me.CannedResponses.Update(data(1))
         Catch ex As Exception

@@ -64,7 +64,7 @@ Partial Public Class clsServer
             Else
                 ' A list of its own parses the rows, so the site's previous chats are left alone.
                 Dim Found As New dctPreviousChats
-                For Each Row As String In Text.Split(Chr(27))
+                For Each Row As String In Text.Split(vbEsc)
                     Dim FoundChat As clsPreviousChat = Found.UpdateSingle(ThisSite, Row)
                     If FoundChat IsNot Nothing Then
                         FoundChat.IsFromSearch = True

@@ -125,7 +125,7 @@ Public Class clsTicket
             Responses.Clear()
             ' Responses are separated by ESC (character 27). For example, "a<ESC><ESC>b<ESC>"
             ' splits into four segments, and two of them are non-empty.
-            Dim ResponseLines = strData.Split(Chr(27))
+            Dim ResponseLines = strData.Split(vbEsc)
             For intLoop = 0 To ResponseLines.Count - 1
                 ' Empty segments, such as the one after a trailing separator, are skipped.
                 If ResponseLines(intLoop).Length <> 0 Then AddResponse(ResponseLines(intLoop))

@@ -60,7 +60,7 @@ Public Class clsUserReportResultSet
 
             If Data.Length > 0 Then
                 'get the raw data rows
-                Lines = Data.Split(Chr(27)).ToList
+                Lines = Data.Split(vbEsc).ToList
                 'identify the column details
                 ColumnNames = Lines(0).Split(vbTab).ToList
                 ColumnTypes = Lines(1).Split(vbTab).ToList

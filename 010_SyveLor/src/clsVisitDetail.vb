@@ -58,7 +58,7 @@ Namespace SyveLor
         ' The record has three sections split by ESC (Chr 27). The first holds tab-separated visit
         ' fields, the second holds CR-separated page rows and the third holds CR-separated
         ' form-variable rows. Each row has its own tab-separated fields.
-        aryResult = Data.Split(Chr(27))
+        aryResult = Data.Split(vbEsc)
         aryFieldData = aryResult.ToStringFromArray(0).Split(ControlChars.Tab)
         aryPagesPart = aryResult.ToStringFromArray(1).Split(Chr(13))
         aryFormVarPart = aryResult.ToStringFromArray(2).Split(Chr(13))

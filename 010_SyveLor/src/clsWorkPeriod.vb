@@ -483,7 +483,7 @@ Public Class colWorkPeriods
             Dim WorkPeriod As clsWorkPeriod
 
             ' Each record has tab-separated fields: ID, name, creator, then Day1-Day7.
-            Dim d() As String = Text.Split(Chr(27)) ' escape character as a record separator
+            Dim d() As String = Text.Split(vbEsc)
             Dim e() As String
             For i = 0 To UBound(d)
                 If d(i).Length > 0 Then

@@ -32,7 +32,7 @@ Public Class colUserReports
     ''' </summary>
     Public Sub UpdateFromServer(Data As String)
         Try
-            Dim RowList = Data.Split(Chr(27)).ToList
+            Dim RowList = Data.Split(vbEsc).ToList
             Dim RowItem As clsUserReport
             Dim Items As String()
 

@@ -60,7 +60,7 @@ Public Class colUserSkills
                 Exit Sub
             End If
 
-            Dim lines As List(Of String) = Text.Split(Chr(27)).ToList
+            Dim lines As List(Of String) = Text.Split(vbEsc).ToList
             Dim a() As String
             For Each e As String In lines
 

@@ -48,7 +48,7 @@ Public Class colUserUploadedFiles
 			' Records are separated by Chr(27) and fields by Chr(9), in a fixed order: name, hash,
 			' URL, dated, last accessed, size, user, visitor name, by-visitor flag, pinned. Empty
 			' records are skipped.
-			Dim ItemsArray As List(Of String) = Data.Split(Chr(27)).ToList
+			Dim ItemsArray As List(Of String) = Data.Split(vbEsc).ToList
 			Dim NextFile As clsUserUploadedFile
 			Dim s() As String
 			' The list is cleared before parsing. If a record fails, the records already parsed

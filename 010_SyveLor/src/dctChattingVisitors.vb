@@ -1093,7 +1093,7 @@ Public Class dctChattingVisitors
                 Return True
             End If
 
-            colLines = Text.Split(Chr(27)).ToList
+            colLines = Text.Split(vbEsc).ToList
             Dim colVisitorKeys As New List(Of String)
             Dim ThisLine As String
             Dim Visitor As clsChattingVisitor
@@ -2658,7 +2658,7 @@ Public Class dctChattingVisitors
             Dim UserName As String = arr(1)
 
             Dim Vis As clsChattingVisitor = ChattingVisitorFromIP(IPAddress, UserName, "")
-            Dim arrChats() As String = Text.Split(Chr(27))
+            Dim arrChats() As String = Text.Split(vbEsc)
 
             If Vis Is Nothing Then Return Nothing
 

@@ -290,7 +290,7 @@ Public Class dctConnectedUsers
       Dim _ConnectionsStillConnected As New List(Of String)
 
       ' Remove those not on the list
-      Dim ArrayOfLines() As String = Text.Split(Chr(27))
+      Dim ArrayOfLines() As String = Text.Split(vbEsc)
       ' This loop variable shadows the field intCount; the count is not changed here.
       For intCount As Integer = 0 To ArrayOfLines.GetUpperBound(0)
         If ArrayOfLines(intCount).Length > 0 Then

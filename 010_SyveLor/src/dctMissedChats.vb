@@ -172,7 +172,7 @@ Public Class dctMissedChats
         Try
             If Text.Length = 0 Then Return Nothing
             Dim objMissedChat As clsChatMissed = Nothing
-            Dim strItem() As String = Text.Split(ChrW(27))
+            Dim strItem() As String = Text.Split(vbEsc)
             Dim strFields() As String
             Dim X As Integer
             Dim strChatUID As String = ""

@@ -484,7 +484,7 @@ Public Class dctPreviousChats
             ThisSite = ForSite
             ' Rows are separated by Chr(27) and fields within a row by Chr(9). Empty rows, such as
             ' one after a trailing separator, are skipped.
-            Dim Rows() As String = Text.Split(Chr(27))
+            Dim Rows() As String = Text.Split(vbEsc)
             For n As Integer = 0 To UBound(Rows)
                 If Rows(n).Length > 0 Then
                     Me.UpdatePreviousChat(ThisSite, Rows(n))

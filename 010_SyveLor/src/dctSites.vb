@@ -835,7 +835,7 @@ Public Class dctSites
 
                 ' Field 25 is ESC-separated and replaces the list. An empty field still yields one
                 ' empty entry, because String.Split returns one element for an empty string.
-                Alerts = Parts(25).Split(Chr(27))
+                Alerts = Parts(25).Split(vbEsc)
                 .ProspectTypes = New Collections.Generic.List(Of String)
 
                 For I = 0 To UBound(Alerts)
@@ -912,7 +912,7 @@ Public Class dctSites
                 ' Alerts are ESC-separated "number|name|colour|icon" entries matched by number. A
                 ' known number is updated in place, an unknown one is appended, and alerts absent
                 ' from the message are kept. Each non-empty entry needs four parts.
-                Alerts = Parts(6).Split(Chr(27))
+                Alerts = Parts(6).Split(vbEsc)
 
                 For X = 0 To UBound(Alerts)
                     If Alerts(X).Length > 0 Then
@@ -1046,7 +1046,7 @@ Public Class dctSites
             ' Records are ESC-separated, and each is tab-separated with the site key first. The
             ' whole array, key included, goes to DayTotalsFromStringArray, and unknown sites are
             ' skipped.
-            Parts = Text.Split(Chr(27))
+            Parts = Text.Split(vbEsc)
 
             For X = 0 To UBound(Parts)
 
@@ -1086,7 +1086,7 @@ Public Class dctSites
             Dim ThisSite As clsSite
             Dim strSiteKey As String
 
-            Parts = Text.Split(Chr(27))
+            Parts = Text.Split(vbEsc)
 
             For X = 0 To UBound(Parts)
 
@@ -1164,7 +1164,7 @@ Public Class dctSites
             ' runs once per site.
             ClearCurrentVisitors()
 
-            strVisitor = strCurrentVisitors.Split(Chr(27))
+            strVisitor = strCurrentVisitors.Split(vbEsc)
 
             For I = 0 To UBound(strVisitor)
                 ' Length is used as a Boolean here: any non-zero length counts as True.
@@ -1500,7 +1500,7 @@ Public Class dctSites
             Dim arrTickets() As String
             Dim Row As Integer
 
-            arrTickets = strData.Split(Chr(27))
+            arrTickets = strData.Split(vbEsc)
 
             For Row = 0 To arrTickets.Count - 1
                 If arrTickets(Row).Length Then
@@ -1682,7 +1682,7 @@ Public Class dctSites
             Dim ThisSite As clsSite
             Dim siteKey As String
 
-            arrCount = strCounts.Split(Chr(27))
+            arrCount = strCounts.Split(vbEsc)
 
             For X = 0 To arrCount.Count - 1
 
@@ -2541,7 +2541,7 @@ Public Class dctSites
             datePrevMonthEnd = DateAdd(DateInterval.Month, -1, dateLastMonthStart)
             datePrevMonthEnd = DateAdd(DateInterval.Day, -1, datePrevMonthEnd)
 
-            ServerReply = Data.Split(Chr(27))
+            ServerReply = Data.Split(vbEsc)
 
             ' Record 0 names the columns, and column positions come from these names rather than
             ' fixed offsets. DSFieldNumber reads dsFieldNames, so this line must run before the

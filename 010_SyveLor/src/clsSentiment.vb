@@ -196,7 +196,7 @@ Namespace SyveLor
                     ' Folds both directions onto 0.5..1 so relevance is distance from neutral. 0.3
                     ' and 0.7 both give 0.7, a distance of 0.2.
                     If BayesList(intCount).Sentiment <> 0.0 Then
-                        If BayesList(intCount).Sentiment > 0.5 Then
+                        If BayesList(intCount).Sentiment > GenericNeutral Then
                             dblSentiment = BayesList(intCount).Sentiment
                         Else
                             dblSentiment = 1 - BayesList(intCount).Sentiment
@@ -210,7 +210,7 @@ Namespace SyveLor
                         Rel.Index = intCount
                         Rel.Value = dblSentiment
                         Rel.Count = BayesList(intCount).TokenCount
-                        Rel.DistanceFrom50 = Math.Round(Math.Abs(0.5 - dblSentiment), 3)
+                        Rel.DistanceFrom50 = Math.Round(Math.Abs(GenericNeutral - dblSentiment), 3)
                         colRel.Add(Rel)
                     End If
                 Next
@@ -308,7 +308,7 @@ Namespace SyveLor
                     BayesList(T).Sentiment = GenericScore(BayesList(T).Token)
 
                     ' Make strong sentiment words with a repeat count even stronger
-                    If BayesList(T).TokenCount > 1 And BayesList(T).Sentiment <> 0.5 Then
+                    If BayesList(T).TokenCount > 1 And BayesList(T).Sentiment <> GenericNeutral Then
                         ' Repeats push a score further from 0.5 by count/100, with the count
                         ' capped at 10. A 0.7 word seen 3 times becomes about 0.73, and 0.3 seen
                         ' 12 times becomes about 0.2. Scores therefore stay within about 0.2 to
@@ -318,7 +318,7 @@ Namespace SyveLor
                         If intMult > 10 Then intMult = 10
                         Dim strength As Double = intMult / 100
 
-                        If BayesList(T).Sentiment > 0.5 Then
+                        If BayesList(T).Sentiment > GenericNeutral Then
                             BayesList(T).Sentiment += strength
                         Else
                             BayesList(T).Sentiment -= strength
@@ -326,7 +326,7 @@ Namespace SyveLor
                     End If
 
                     ' Take all neutral scored words out of the formula calc
-                    If BayesList(T).Sentiment = 0.5 Then BayesList(T).Sentiment = 0
+                    If BayesList(T).Sentiment = GenericNeutral Then BayesList(T).Sentiment = 0
                 End If
                 Return True
             Catch

@@ -675,15 +675,15 @@ Public Class clsChattingVisitor
     Public ReadOnly Property WaitedFor As String
         Get
             Try
-                Dim lngSecons As Integer = WaitedForSeconds
-                If lngSecons = 0 Then Return ""
+                Dim Seconds As Integer = WaitedForSeconds
+                If Seconds = 0 Then Return ""
                 Dim strReturn As String
                 ' 0 seconds gives an empty string. Under a minute shows plain seconds, and longer
                 ' waits use the long duration text.
-                If lngSecons < 60 Then
-                    strReturn = lngSecons.ToString & " " & TextStrings.Seconds
+                If Seconds < 60 Then
+                    strReturn = Seconds.ToString & " " & TextStrings.Seconds
                 Else
-                    strReturn = CLng(lngSecons).DurationFromSecondsLong
+                    strReturn = CLng(Seconds).DurationFromSecondsLong
                 End If
                 ' Queued is not shown for async channels.
                 If QueuePosition > 0 AndAlso ChannelIsAsync = False Then strReturn &= " (" & TextStrings.Queued & ")"

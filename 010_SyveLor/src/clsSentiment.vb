@@ -384,14 +384,14 @@ Namespace SyveLor
                 ' subtract one, so 0.7 becomes 0.699 to 0.704. The same text can therefore score
                 ' differently between calls.
                 Dim r As Integer = Random.Next(1, 10)
-                Dim dblScore As Integer = CInt((Score * 1000))
+                Dim Thousandths As Integer = CInt((Score * 1000))
                 If r < 5 Then
-                    dblScore += r
+                    Thousandths += r
                 Else
-                    dblScore -= 1
+                    Thousandths -= 1
                 End If
 
-                Return dblScore / 1000
+                Return Thousandths / 1000
             Catch
                 Return Score
             End Try

@@ -37,14 +37,11 @@ Namespace SyveLor
 
         Private strNegateWordsList() As String
         Private strNegateWords As String = ""
-        ''' <summary>
-        ''' Holds the last index (UBound) of the list, not the number of entries. The lookups loop
-        ''' to it inclusively.
-        ''' </summary>
-        Private strNegateWordsCount As Integer = 0
+        ''' <summary>UBound of strNegateWordsList.</summary>
+        Private NegateWordsLastIndex As Integer = 0
         Private strNegateConjunctions As String = ""
         Private strNegateConjuctionsList() As String
-        Private strNegateConjuntionsCount As Integer = 0
+        Private NegateConjunctionsLastIndex As Integer = 0
 
         ' Compiled Regular Expressions
 
@@ -88,13 +85,13 @@ Namespace SyveLor
             Set(value As String)
                 ' Entries must be separated by exactly ", ", so "a,b" stays one entry. They are
                 ' lower-cased to match Prepare's output. An empty value leaves the old array in
-                ' place but sets the count to 0, which stops lookups.
+                ' place but sets the last index to 0, which stops lookups.
                 strNegateWords = value.ToLower.Trim
                 If strNegateWords.Length > 0 Then
                     strNegateWordsList = Split(strNegateWords, ", ")
-                    strNegateWordsCount = UBound(strNegateWordsList)
+                    NegateWordsLastIndex = UBound(strNegateWordsList)
                 Else
-                    strNegateWordsCount = 0
+                    NegateWordsLastIndex = 0
                 End If
             End Set
         End Property
@@ -107,9 +104,9 @@ Namespace SyveLor
                 strNegateConjunctions = value.ToLower.Trim
                 If strNegateConjunctions.Length > 0 Then
                     strNegateConjuctionsList = Split(strNegateConjunctions, ", ")
-                    strNegateConjuntionsCount = UBound(strNegateConjuctionsList)
+                    NegateConjunctionsLastIndex = UBound(strNegateConjuctionsList)
                 Else
-                    strNegateConjuntionsCount = 0
+                    NegateConjunctionsLastIndex = 0
                 End If
             End Set
         End Property
@@ -125,7 +122,7 @@ Namespace SyveLor
                 Dim x As Integer
                 Dim blnFound As Boolean = False
 
-                For x = 0 To strNegateWordsCount
+                For x = 0 To NegateWordsLastIndex
 
                     If strNegateWordsList(x) = Word Then
                         blnFound = True
@@ -151,7 +148,7 @@ Namespace SyveLor
                 Dim x As Integer
                 Dim blnFound As Boolean = False
 
-                For x = 0 To strNegateConjuntionsCount
+                For x = 0 To NegateConjunctionsLastIndex
 
                     If strNegateConjuctionsList(x) = Word Then
                         blnFound = True

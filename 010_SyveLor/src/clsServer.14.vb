@@ -5,10 +5,10 @@ Imports System.Timers
 Namespace SyveLor
 Partial Public Class clsServer
 
-    ' The members below are called by the other pieces of clsServer and were held by none of them.
-    ' The requests they send (@GETCANNEDRESPONSES, @GETDS) are answered by the messages that
-    ' HandleMessage already reads (@CANNEDRESPONSES, @DS). RequestReport sends the request that
-    ' clsUserReport.ExecuteXML builds and nothing sent (@RUNREPORT, answered by @REPORTRESULTS).
+    ' Requests sent to the server, and handlers that the other pieces of clsServer call.
+    ' @GETCANNEDRESPONSES and @GETDS are answered by @CANNEDRESPONSES and @DS (read in
+    ' HandleMessage), and RequestReport's @RUNREPORT, with the XML that clsUserReport.ExecuteXML
+    ' builds, by @REPORTRESULTS.
 
     ''' <summary>
     ''' Asks the server for the canned responses; they arrive as @CANNEDRESPONSES.

@@ -131,7 +131,7 @@ Namespace SyveLor
         End If
         TotalCost = aryFieldData.ToStringFromArray(27).SngFromString()
         TotalRevenue = aryFieldData.ToStringFromArray(28).SngFromString()
-        ' issue #479 stopped contact name overwritten by dns when contactname is missing, to make chat colors consistent across pages
+        ' Stops the contact name being overwritten by dns when contactname is missing, to make chat colors consistent across pages
         If ContactName.Length = 0 Then ContactName = aryFieldData.ToStringFromArray(29)
         ContactEmail = aryFieldData.ToStringFromArray(30)
         ContactCompany = aryFieldData.ToStringFromArray(31)
@@ -167,7 +167,7 @@ Namespace SyveLor
           ' Site.
           ProspectTypes = Site.ProspectTypeHeadings(aryFieldData.ToStringFromArray(22).IntFromString())
           FirstAlertDescription = Site.AlertDescription(Me.FirstAlertNumber.IntFromString())
-          ' #569 Validate site url
+          ' Validate site url
           strSiteUrl = Site.Domain
           If Mid(strSiteUrl, 1, 4).ToLower <> "http" Then strSiteUrl = "http://" + strSiteUrl
           ' Make sure it ends with a forward slash
@@ -182,7 +182,7 @@ Namespace SyveLor
           For intCounter = 0 To aryPagesPart.GetUpperBound(0)
             If aryPagesPart(intCounter).Length > 0 Then
               objPage = New clsVisitDetailPage
-              ' issue #115. Remove the date before sending the result to the output stream
+              ' Remove the date before sending the result to the output stream
               aryFieldData = aryPagesPart(intCounter).Split(ControlChars.Tab)
               ' The first field is "<date> <time>". Everything up to and including the first space
               ' is dropped, so only the time part is parsed.
@@ -610,7 +610,7 @@ Namespace SyveLor
     Public VisitDetailUpdated As Boolean
 
     ''' <summary>
-    ''' Same but for chatting screen - issue #486
+    ''' Same but for chatting screen
     ''' </summary>
     ''' <remarks>The flag prevents multiple requests while the file doesn't exist</remarks>
     Public VisitDetailForChatUpdated As Boolean

@@ -1,7 +1,7 @@
 ' Stand-in for the chat server that 010_SyveLor's clsServer connects to (that server can't be had).
 ' It keeps the users and sites of its settings file, and the visitors and chats of this run, in
 ' memory; checks each operator login; routes every line between a visitor and the operator talking
-' to them; and sends the messages that clsServer.HandleMessage (clsServer.9.vb) reads, in the
+' to them; and sends the messages that clsServer.HandleMessage reads, in the
 ' framing and login exchange that 010's clsSocket.vb documents. Commands it does not serve are
 ' logged and left unanswered.
 Imports System.Net

@@ -150,8 +150,8 @@ Public Class clsGlobalINISettings
     Private strXMLData As String = ""
 
     ''' <summary>
-    ''' Field initializers run before this call, so SetDefaults overrides them. For example,
-    ''' WebPassword becomes "Admin" even though its initializer is "".
+    ''' Field initializers run before this call, so SetDefaults overrides them. WebPassword stays
+    ''' "", so no admin web password is built in.
     ''' </summary>
     Public Sub New()
         SetDefaults()
@@ -169,7 +169,7 @@ Public Class clsGlobalINISettings
         ReverseDNS = True
         InactivityMins = 10
         WebUserName = "Admin"
-        WebPassword = "Admin"
+        WebPassword = ""
         UTDefaultLang = "en"
         Theme = 2
         ChatTimeOutMins = 15

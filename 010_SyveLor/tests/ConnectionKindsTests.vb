@@ -76,6 +76,8 @@ Public Class ConnectionKindsTests
         WaitFor("Connected")
         WaitFor("AllSitesUpdated")
         Assert.Equal("127.0.0.1", Server.LocalServer.LocalServerIP)
+        ' A settings file saved from the defaults holds no built-in admin web password.
+        Assert.Equal("", Server.LocalServer.LocalServerSettings.WebPassword)
     End Sub
 
     <Fact>

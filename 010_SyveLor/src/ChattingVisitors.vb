@@ -12,12 +12,12 @@ Public Class ChattingVisitors
     Public Changed As Boolean
     Private intCount As Integer
 
-    Public ReadOnly Property Ordered As ConcurrentDictionary(Of String, clsChattingVisitor)
+    Public ReadOnly Property Ordered As List(Of KeyValuePair(Of String, clsChattingVisitor))
         Get
-            ' Builds a new collection sorted by "name connection" on each read. The entries are
-            ' the same objects as in Dictionary, but adding to or removing from the result does
-            ' not change Dictionary.
-            Return New ConcurrentDictionary(Of String, clsChattingVisitor)(Dictionary.OrderBy(Function(x) $"{x.Value.VisitorName} {x.Value.Connection}").ToDictionary(Function(x) x.Key, Function(x) x.Value))
+            ' Builds a new list sorted by "name connection" on each read. The entries are the
+            ' same objects as in Dictionary, but adding to or removing from the result does not
+            ' change Dictionary.
+            Return Dictionary.OrderBy(Function(x) $"{x.Value.VisitorName} {x.Value.Connection}").ToList
         End Get
     End Property
 

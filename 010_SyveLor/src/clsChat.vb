@@ -786,6 +786,9 @@ Public Class clsChat
                 ' the content after it stays in the page.
                 html = html.Replace("<!-- start chat -->", "<!-- chat -->")
                 html = html.Replace("<!-- start notes -->", "<!-- notes -->")
+                ' Placeholders are replaced only when a % is present, and in the template alone,
+                ' before the chat's own text goes in, so a visitor's % tokens stay as typed.
+                If html.IndexOf("%") <> -1 Then html = ChatTextReplacements(html)
 
                 'logo
                 If UseWebChartsURL.Length > 0 Then
@@ -894,9 +897,6 @@ Public Class clsChat
 
                 'Title
                 html = html.Replace("<title>WhosOn Chat</title>", "<title>" & ChatTitle(s).HTMLEncode & "</title>")
-                ' Placeholders are replaced only when a % is present. This runs after the title is
-                ' set, so the title text is replaced too.
-                If html.IndexOf("%") <> -1 Then html = ChatTextReplacements(html)
 
                 ' The chat UID is left as an HTML comment just before </body>.
                 html = html.Replace("</body>", "<!-- uid " & ChatUID & " -->" & vbCrLf & "</body>")

@@ -498,6 +498,12 @@ Public Class clsPreviousChat
                     strTemplate = CustomHTMLTemplate
                 End If
 
+                ' This runs on the template alone, before any placeholder is filled, so % tokens
+                ' inside inserted chat text or notes stay as typed.
+                If strTemplate.IndexOf("%") <> -1 Then
+                    strTemplate = Me.Chat.ChatTextReplacements(strTemplate)
+                End If
+
                 'Replace any repeated/looped elements of the template with placeholders
                 intStartTemplateSection = strTemplate.IndexOf("<!-- start surveys -->", StringComparison.OrdinalIgnoreCase)
                 intEndTemplateSection = strTemplate.IndexOf("<!-- end surveys -->", StringComparison.OrdinalIgnoreCase)
@@ -647,12 +653,6 @@ Public Class clsPreviousChat
 
                 ' Replace affects every "</body>", so each one gets the uid comment.
                 strTemplate = strTemplate.Replace("</body>", "<!-- uid " & Me.ChatUID & " -->" & Chr(13) & Chr(10) & "</body>")
-
-                ' This runs after every placeholder is filled, so % tokens anywhere in the
-                ' assembled page are replaced, including any inside inserted chat text or notes.
-                If strTemplate.IndexOf("%") <> -1 Then
-                    strTemplate = Me.Chat.ChatTextReplacements(strTemplate)
-                End If
 
                 If HighlightWords.Length > 0 Then
                     ' Highlighting is applied last so that it covers the whole assembled page.

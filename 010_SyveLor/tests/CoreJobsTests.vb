@@ -87,6 +87,13 @@ Public Class CoreJobsTests
         Dim Chatter As clsChattingVisitor = Server.ChattingVisitors.ChattingVisitorFromConnection(Request.Connection)
         Assert.Equal(1, Chatter.QueuePosition)
         Assert.Equal(0, Chatter.TalkingToConnection)
+
+        ' With more chats asking, Ordered lists them by name.
+        For Each Name In {"Zoe", "Abe"}
+            NewVisitor("shop.example", Name).Say("/chat")
+            WaitFor("ChatRequest")
+        Next
+        Assert.Equal({"Abe", "Carol", "Zoe"}, Server.ChattingVisitors.Ordered.Select(Function(x) x.Value.VisitorName))
     End Sub
 
     <Fact>
@@ -120,6 +127,16 @@ Public Class CoreJobsTests
         Carol.Say("A bigger size, please")
         Assert.Equal(False, WaitFor("ChatTypingStatusChanged"))
         Assert.Equal("A bigger size, please", WaitFor("ChatLineReceived"))
+    End Sub
+
+    <Fact>
+    Public Sub A_chats_page_shows_a_visitors_placeholders_as_typed()
+        LogIn()
+        Dim Carol As TestVisitor = NewVisitor("shop.example", "Carol")
+        Dim Chatter As clsChattingVisitor = AcceptedChat(Carol)
+        Carol.Say("Is %NAME% here?")
+        WaitFor("ChatLineReceived")
+        Assert.Contains("Is %NAME% here?", Chatter.Chat.ChatHTML)
     End Sub
 
     <Fact>

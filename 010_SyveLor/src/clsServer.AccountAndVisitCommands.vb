@@ -80,7 +80,7 @@ Partial Public Class clsServer
 
     Public Function SendTranscriptPreviousChat(ByRef ThisPreviousChat As clsPreviousChat, SendTo As String, SendFrom As String, Subject As String, Optional SMS As Boolean = False, Optional PDF As Boolean = False) As Boolean
         Try
-            If ThisPreviousChat Is Nothing Or SendTo.Length = 0 Then
+            If ThisPreviousChat Is Nothing Then
                 Return False
             End If
             If Not (Capabilities.Version18) Then
@@ -99,6 +99,7 @@ Partial Public Class clsServer
                     Subject = ThisPreviousChat.TranscriptSubject
                 End If
             End If
+            If SendTo.Length = 0 Then Return False
             Subject = Subject.Replace(vbTab, " ")
             Dim Message As String = ""
             ' A PDF request carries a message with a format marker. Otherwise the message field is

@@ -514,7 +514,7 @@ Public Class clsSite
 
     Public Sub PreviousChatsTodaySetForReload()
         On Error Resume Next
-        PreviousChatsLastRequestedForToday = Now.AddMinutes(-11) 'Needs to be over 10 to ask for whole day.
+        PreviousChatsLastRequestedForToday = Now.AddMinutes(-61) 'Needs to be over the reload timeout (10, or 60 on Version19) to ask for whole day.
     End Sub
 
     ReadOnly Property PreviousChatsTodayNeedReload As Boolean

@@ -46,8 +46,8 @@ Public Class colUserUploadedFiles
 	Sub UpdateFromServer(ByVal Data As String)
 		Try
 			' Records are separated by Chr(27) and fields by Chr(9), in a fixed order: name, hash,
-			' URL, dated, last accessed, size, user, visitor name, by-visitor flag, pinned. Empty
-			' records are skipped.
+			' URL, dated, last accessed, size, user, visitor name, by-visitor flag, pinned, site
+			' key. Empty records are skipped.
 			Dim ItemsArray As List(Of String) = Data.Split(vbEsc).ToList
 			Dim NextFile As clsUserUploadedFile
 			Dim s() As String
@@ -68,7 +68,7 @@ Public Class colUserUploadedFiles
 					NextFile.UploadedByVisitorName = s(7)
 					NextFile.UploadedByVisitor = BoolFromString(s(8))
 					NextFile.Pinned = BoolFromString(s(9))
-					NextFile.SiteKey = IntFromString(s(9))
+					NextFile.SiteKey = IntFromString(s(10))
 					List.Add(NextFile)
 				End If
 			Next

@@ -72,6 +72,10 @@ Public Class AdminJobsTests
         Assert.Equal("carol@example.com", Mail.To.Single.Address)
         Assert.Equal(Chat.TranscriptSubject, Mail.Subject)
         Assert.Contains("Carol: Where is my order?", Mail.Body)
+        ' With no address given, the chat's contact email is used.
+        Chat.ContactEmail = "carol@shop.example"
+        Assert.True(Server.SendTranscriptPreviousChat(Chat, "", "dee@shop.example", ""))
+        Assert.Equal("carol@shop.example", WaitForList(Function() ChatServer.SentTranscripts, Function(m) m.Length = 2)(1).To.Single.Address)
     End Sub
 
     <Fact>
@@ -107,6 +111,9 @@ Public Class AdminJobsTests
         Assert.True(Chat.Missed)
         Assert.Equal("", Chat.TakenByUser)
         Assert.Equal(0, Chat.ChattedForSeconds)
+        ' A new missed chat marks today's chats to be asked for again.
+        Assert.True(SpinWait.SpinUntil(Function() Server.MissedChats.MissedChatFromChatUID(Chat.ChatUID) IsNot Nothing, 10000))
+        Assert.True(Server.Sites("2").PreviousChatsTodayNeedReload)
     End Sub
 
     <Fact>
@@ -133,6 +140,8 @@ Public Class AdminJobsTests
         Assert.True(Server.DeleteChats(Server.Sites("1"), Chat.ChatUID))
         Assert.Equal(Chat.ChatUID, WaitFor("ChatUIDDeleted"))
         Assert.Null(Server.Sites("1").PreviousChats(Chat.ChatUID))
+        ' Today's chats are then due to be asked for again.
+        Assert.True(Server.Sites("1").PreviousChatsTodayNeedReload)
 
         ' The server no longer has it: a later login gets no chats.
         Dim Bob As clsServer = OtherOperator("bob", "letmein")
@@ -310,6 +319,7 @@ Public Class AdminJobsTests
             Assert.Equal({"price list.txt", "dee"}, {Uploaded.FileName, Uploaded.UploadedByUser})
             Assert.Equal(8, Uploaded.Size)
             Assert.EndsWith("_price list.txt", Uploaded.HashedFileName)
+            Assert.Equal(1, Uploaded.SiteKey)
         Finally
             IO.File.Delete(Path)
         End Try

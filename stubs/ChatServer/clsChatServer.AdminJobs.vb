@@ -25,8 +25,8 @@ Partial Public Class clsChatServer
     Private ReadOnly WorkPeriods As New List(Of Dictionary(Of String, String))
     ' The files operators uploaded (@UPLOAD), as @UPLOADEDFILES lists them: name, hashed name, URL
     ' (empty: the chats' addresses on the web port give it, clsChatServer.VisitorActions.vb), dated,
-    ' last accessed, size, user, visitor name, by a visitor, pinned. The hashed name is the SHA-1 of
-    ' the contents, "_" and the name.
+    ' last accessed, size, user, visitor name, by a visitor, pinned, site key. The hashed name is the
+    ' SHA-1 of the contents, "_" and the name.
     Private ReadOnly UploadedFiles As New List(Of String())
 
     ' The fields of the records, by the names that clsUser/clsUserGroup/clsWorkPeriod.INIData write:
@@ -167,7 +167,7 @@ Partial Public Class clsChatServer
                 Dim Hashed As String = HashedName(Contents, Name)
                 UploadedFiles.RemoveAll(Function(f) f(1) = Hashed)
                 KeepFile(Settings.Sites.FirstOrDefault(Function(s) s.SiteKey = Header.Substring(0, Math.Max(0, Header.IndexOf(":"c)))), Name, Contents)
-                UploadedFiles.Add({Name, Hashed, "", Now.ToString("yyyy-MM-dd HH:mm:ss"), Now.ToString("yyyy-MM-dd HH:mm:ss"), Contents.Length.ToString, U.UserName, "", "N", "N"})
+                UploadedFiles.Add({Name, Hashed, "", Now.ToString("yyyy-MM-dd HH:mm:ss"), Now.ToString("yyyy-MM-dd HH:mm:ss"), Contents.Length.ToString, U.UserName, "", "N", "N", Header.Substring(0, Math.Max(0, Header.IndexOf(":"c)))})
                 Op.Send("@UPLOADED:" & Header.Substring(0, Header.IndexOf(":"c) + 1) & Name)
                 SendUploadedFiles(Op)
                 WriteLog(U.DisplayName & " uploaded " & Name & " (" & Contents.Length.ToString & " bytes)")

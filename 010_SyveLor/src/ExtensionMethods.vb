@@ -136,9 +136,9 @@ Public Module ExtensionMethods
     Public Function DblFromString(ByVal Data As String) As Double
         Try
             Dim Value As Double
-            ' Float takes a leading sign, a "." and an exponent: "-1.5" gives -1.5 and "1e3"
-            ' 1000; "1,000" gives 0.
-            If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.Float, CultureInfo.InvariantCulture, Value) Then Return Value
+            ' Float takes a leading sign, a "." and an exponent, and AllowThousands "," separators:
+            ' "-1.5" gives -1.5, "1e3" 1000 and "1,000" 1000.
+            If Data.Length > 0 AndAlso Double.TryParse(Data, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Value) Then Return Value
             Return 0
         Catch
             Return 0

@@ -44,6 +44,11 @@ Public Class GlobalsTests
     End Sub
 
     <Fact>
+    Public Sub NumbersKeepTheirSignAndThousandsAsReportValues()
+        Assert.Equal(-1234.5, "-1,234.5".DblFromString)
+    End Sub
+
+    <Fact>
     Public Sub SurveyValuesAreRecognisedAsEmailOrPhone()
         Dim Email As New clsSurveyResult With {.FieldValue = "ann.lee@shop.example.com"}
         Dim Phone As New clsSurveyResult With {.FieldValue = "+44 (0)1234 567890"}

@@ -1058,16 +1058,15 @@ Public Class clsTheme
                     If ThisChattingVisitor.Site Is Nothing Then
                         Return ChattingVisitorBorderNotChatting
                     Else
-                        ' Warning is tested before error, and a limit of 0 turns its test off.
+                        ' Error is tested before warning, and a limit of 0 turns its test off.
                         ' With ChatSLAWarning 60 and ChatSLAError 120, a visitor waiting 150
-                        ' seconds still gets RedBrush; the error branch is reached only when the
-                        ' warning test fails, for example with a warning limit of 0. And does not
+                        ' seconds gets RedBrush and one waiting 90 the warning colour. And does not
                         ' short-circuit, so both comparisons always run.
-                        If ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAWarning And ThisChattingVisitor.Site.ChatSLAWarning > 0 Then
+                        If ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAError And ThisChattingVisitor.Site.ChatSLAError > 0 Then
                             ' RedBrush is the field, not a published resource, so custom overrides
                             ' do not affect this colour.
                             Return RedBrush
-                        ElseIf ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAError And ThisChattingVisitor.Site.ChatSLAError > 0 Then
+                        ElseIf ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAWarning And ThisChattingVisitor.Site.ChatSLAWarning > 0 Then
                             Return ChattingVisitorBorderNotChatting30
                         Else
                             Return ChattingVisitorBorderNotChatting

@@ -345,7 +345,9 @@ Public Class MSD2011
             m_domain = domain
             m_urlorg = Settings.UrlOrganizationName
 
-            If crmthread Is Nothing Then
+            If crmthread Is Nothing OrElse Not crmthread.IsAlive Then
+                ' A worker that ended on a failed login is started again with the new fields.
+                ShuttingDown = False
                 crmthread = New Threading.Thread(AddressOf thread_run)
                 crmthread.Start()
             Else
@@ -882,8 +884,8 @@ Public Class MSD2011
         Catch ex As Exception
             TraceLog("DoLogin", " Exception " & ex.Message)
             If Not ShuttingDown Then
-                ' The first login failure sets ShuttingDown, which ends the worker loop. No later
-                ' errors are raised after that.
+                ' A login failure sets ShuttingDown, which ends the worker loop until the next
+                ' Login starts it again.
                 ShuttingDown = True
                 RaiseError(PluginError.NetworkError, ex)
             End If
@@ -905,6 +907,7 @@ Public Class MSD2011
                                                     myServerConfiguration.DeviceCredentials)
 
             CRM = CRMProxy
+            NeedReset = False
             RaiseEvent LoggedIn()
             Ready = True
         Catch ex As Exception
@@ -937,7 +940,9 @@ Public Class MSD2011
                 Process.Start(Parent.MainURL.Replace("{type}", WebChatTypeCode).Replace("{crmid}", RT))
             End If
         ElseIf RTC = "CHAT" Then
-            If Settings.ChatCreatesIncident Then
+            ' A case was made, and its id stored under the note's, only for a chat that is not
+            ' with a lead.
+            If Settings.ChatCreatesIncident AndAlso RequestTypes.ContainsKey(RT) Then
                 ' This is the new ticket incident, want to open that
                 RTC = RequestTypes.Item(RT)
                 Process.Start(Parent.MainURL.Replace("{type}", "112").Replace("{crmid}", RTC))
@@ -1016,7 +1021,7 @@ Public Class MSD2011
         Else
             'That's a workaround for campaign responses. Search results look the same but are different
             If Settings.GetSearchMappings.ContainsKey(Resp.EntityCollection.EntityName.ToLower) Then sm = Settings.GetSearchMappings()(Resp.EntityCollection.EntityName.ToLower)
-            Dim V2(Resp.EntityCollection.Entities.Count) As tpVisitorContact
+            Dim V2(Resp.EntityCollection.Entities.Count - 1) As tpVisitorContact
             Dim C As Integer = 0
             For Each Vis As Entity In Resp.EntityCollection.Entities
                 If sm IsNot Nothing Then

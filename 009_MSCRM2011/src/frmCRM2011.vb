@@ -151,7 +151,7 @@ Partial Public Class frmCRM2011
 
             Try
                 ' Data needs at least three '|' fields; with fewer, indexing throws after MainURL
-                ' is set and the empty Catch skips the remaining steps.
+                ' is set, the remaining steps are skipped and the error goes to the client.
                 Dim SettingsForCRM As String() = Data.Split("|")
                 If URL.EndsWith("/") And Not OrgName.StartsWith("/") Then
                     URL = URL.TrimEnd("/"c)
@@ -187,7 +187,7 @@ Partial Public Class frmCRM2011
 
 
             Catch ex As Exception
-
+                If WOP IsNot Nothing Then WOP.NotifyPluginError(MyName, PluginError.NetworkError, ex.Message)
             End Try
         End If
     End Sub

@@ -55,6 +55,17 @@ Public Class frmCRM2011Tests
             Dim Changes = Run.Lines.Where(Function(L) L.StartsWith("PluginConfigurationChange")).Select(Function(L) L.Split(vbTab)(2))
             Assert.Equal({"@SEARCHLISTTYPES:lead,contact", "@CRMNOCONTACTS", "@CRMCHATSAVE"}, Changes)
             Assert.Equal("http://127.0.0.1:" & Port & "/main.aspx?etc={type}&id={{crmid}}&pagetype=entityrecord", Run.Form(Of frmCRM2011).MainURL)
+
+            ' Settings sent again log in again: here the CRM double answers a search.
+            Threading.Thread.Sleep(500)
+            Dim Crm As New CrmDouble
+            Crm.Add("contact", "firstname", "Ann", "lastname", "Lee")
+            UseCrm(Run, Crm)
+            Run.Send("SearchContactClicked", "contact", "lee")
+            Assert.NotNull(Run.WaitFor("PluginSearchResult"))
+            ' Settings short of their fields are an error.
+            Run.Send("UpdatePluginSettings", Name, "ann", "secret", "http://127.0.0.1:" & Port & "/", "Org")
+            Assert.NotNull(Run.WaitFor("NotifyPluginError" & vbTab & Name & vbTab & "NetworkError" & vbTab & "Index"))
         End Using
     End Sub
 
@@ -120,6 +131,8 @@ Public Class frmCRM2011Tests
             Dim Line As String = Run.WaitFor("PluginSearchResult")
             Assert.StartsWith("PluginSearchResult" & vbTab & "lee" & vbTab & "contact" & vbTab & "CRMID=" & Contact.Id.ToString, Line)
             Assert.Contains("FriendlyName=Ann Lee", Line)
+            ' One field each for the name, text, type and the one match.
+            Assert.Equal(4, Line.Split(vbTab).Length)
             Run.Send("SearchContactClicked", "contact", "Nobody")
             Assert.Equal("NotifyPluginError" & vbTab & Name & vbTab & "QueryFailed" & vbTab, Run.WaitFor("NotifyPluginError"))
         End Using
@@ -153,6 +166,12 @@ Public Class frmCRM2011Tests
             Assert.Equal(Contact.Id, CType(CaseRecord("customerid"), EntityReference).Id)
             Dim Note As Entity = Crm.Records.Single(Function(E) E.LogicalName = "annotation")
             Assert.Equal(CaseRecord.Id, CType(Note("objectid"), EntityReference).Id)
+
+            ' A chat with a lead makes no case: the note goes on the lead and the client hears of it.
+            Dim Lead = Crm.Add("lead", "lastname", "Lee")
+            Run.Send("ChatChange", "CRMID=" & Lead.Id.ToString & ";CRMType=lead", Chat)
+            Assert.Contains("CRMType=annotation", Run.WaitFor("ContactFromPlugin"))
+            Assert.Single(Crm.Records, Function(E) E.LogicalName = "incident")
         End Using
     End Sub
 

@@ -422,7 +422,7 @@ Partial Public Class clsServer
                             If ThisTotal.NoChatRequests < 0 Then ThisTotal.NoChatRequests = 0
                             ThisTotal.LastUpdated = Now.AddMinutes(-30)
                         End If
-                        ThisSite.PreviousChatsLastRequestedForToday = Now.AddMinutes(-61)
+                        ThisSite.PreviousChatsTodaySetForReload()
 
                         ' The month summary flags are reset only for chats that are not from the
                         ' site's current day.

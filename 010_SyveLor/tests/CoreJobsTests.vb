@@ -127,13 +127,8 @@ Public Class CoreJobsTests
         Carol.Say("A bigger size, please")
         Assert.Equal(False, WaitFor("ChatTypingStatusChanged"))
         Assert.Equal("A bigger size, please", WaitFor("ChatLineReceived"))
-    End Sub
 
-    <Fact>
-    Public Sub A_chats_page_shows_a_visitors_placeholders_as_typed()
-        LogIn()
-        Dim Carol As TestVisitor = NewVisitor("shop.example", "Carol")
-        Dim Chatter As clsChattingVisitor = AcceptedChat(Carol)
+        ' The chat's page shows a visitor's placeholders as typed.
         Carol.Say("Is %NAME% here?")
         WaitFor("ChatLineReceived")
         Assert.Contains("Is %NAME% here?", Chatter.Chat.ChatHTML)
